@@ -1,0 +1,342 @@
+Option Strict On
+Option Explicit On
+Option Infer Off
+
+Imports NAudio.Wave
+Imports NAudio.Wave.SampleProviders
+Imports System.Collections.ObjectModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Media
+Imports System.Windows.Media.Imaging
+Imports System.Windows.Shapes
+Imports System.Windows.Threading
+
+Namespace IxtaFen
+    Partial Public Class TimelineControl
+        Inherits UserControl
+
+
+#Region "変数"
+
+        Private mediaEngine As MediaEngine
+
+        Private projectFolderPath As String
+        Private projectData As TimelineProjectData
+
+
+        Private currentViewStartTime As Double
+        Private currentViewDuration As Double '持ち時間
+
+        ''' <summary>
+        ''' A public field, so any holder of the control can move the playhead without raising an
+        ''' event or redrawing. The same holds for isMediaPlaying, alldraw, clipdraw and waku.
+        ''' </summary>
+        Public currentPlayheadTime As Double '現在の再生位置
+        Private isPlayheadDragging As Boolean
+
+        ''' <summary>
+        ''' An IntPtr carries no length, so the size is kept beside the pointer. Both are Friend, so
+        ''' any code in the assembly can read or replace them.
+        ''' </summary>
+        Friend unmanagedBuffer As IntPtr
+        Friend unmanagedBufferSize As Integer
+        Private bufferWidth As Integer
+        Private bufferHeight As Integer
+        Private bufferBpp As Integer
+        ''' <summary>
+        ''' WriteableBitmap is a DispatcherObject, so it may only be used from the thread that
+        ''' created it unless it is frozen.
+        ''' </summary>
+        Private previewBitmap As WriteableBitmap
+
+        Public Event ProgressStarted As ProgressStartedEventHandler
+        Public Event ProgressFinished As ProgressFinishedEventHandler
+        Public Event PreviewImageUpdated As PreviewImageUpdatedEventHandler
+
+        Public Event ClipSelected As ClipSelectedEventHandler
+        Public Event TrackSelected As TrackSelectedEventHandler
+        Public Event OverlayUpdated As OverlayUpdatedEventHandler
+        Public Event RequestLayerRebuild As RequestLayerRebuildEventHandler
+        Public Event RenderRequested As EventHandler
+
+        Private mediaPlaybackTimer As DispatcherTimer
+        Public isMediaPlaying As Boolean
+
+        Private timelineFrameRate As Double
+        Private playbackTimeOffset As Double
+
+        'ウェーブフォームのドラッグ用変数
+        Private isWaveformDragging As Boolean
+        Private waveformDragStartPoint As Point
+        Private waveformDragStartStartTime As Double
+
+        Private currentTotalHeight As Double
+
+        'ルーラードラッグ用フィールド変数
+        Private isRulerDragging As Boolean
+        Private rulerDragStartPoint As Point
+        Private rulerDragStartDuration As Double
+        Private rulerDragStartStartTime As Double
+
+        'ルーラー拡大ボタン用フィールド変数
+        Private isRulerZooming As Boolean
+
+        'ルーラースクロールボタン用フィールド変数
+        Private isRulerScrolling As Boolean
+
+        Private unmanagedBuffer_Reserve As IntPtr
+
+        Private preloadedClip As VideoClip
+
+
+        Private _clipClipboard As List(Of TimelineClipBase)
+
+        ' ファイルパスごとにVideoFileStreamを管理する辞書
+        Private fileHandlePool As Dictionary(Of String, List(Of IntPtr))
+        ' イメージシーケンスのハンドルを管理するための新しいコレクション
+        Private activeClipHandles As Dictionary(Of VideoClip, IntPtr)
+
+        '初期化数の上限
+        Private Const MaxInitializedCount As Integer = 10
+
+        Private initializedHandles As HashSet(Of IntPtr)
+
+        Private isContextMenuOpen As Boolean
+        ' 現在右クリックされているポイントを保持するフィールド
+        Private rightClickedPoint As Point
+        ' 現在右クリックされているトラックを保持するフィールド
+        Private rightClickedTrack As TrackInfo
+
+        Private _textRenderer As TextRenderer
+        Private _shapeRenderer As ShapeRenderer
+        Private _tableRenderer As TableRenderer
+        Private _imageRenderer As ImageRenderer
+
+
+        ' --- ウェーブフォーム要素に対するクリップ選択・ドラッグ用フィールド ---
+        Private _selectedClips As List(Of TimelineClipBase)
+
+        Private _waveformVisualHost As VisualHost
+
+        ' --- クリップ移動用（ドラッグ）フィールド ---
+        Private _isDraggingClip As Boolean
+        Private _dragStartMousePoint As Point
+        Private _dragStartClipStartTime As Double
+        Private _draggedClip As TimelineClipBase
+        Private _dragThreshold As Double
+
+        ' --- クリップリサイズ用（ドラッグ）フィールド ---
+        Private _isResizingClip As Boolean
+        Private _resizeMode As Integer
+
+        Private Const ResizeEdgeThreshold As Double = 8.0
+
+        ''' <summary>
+        ''' The setter only stores the value and raises no event, so anything that depends on it
+        ''' sees the change only on its next read. IsIndividualSelectionMode and IsCropMode behave
+        ''' the same way.
+        ''' </summary>
+        Public Property TableHighlightEnabled As Boolean
+            Get
+                Return _TableHighlightEnabled
+            End Get
+            Set(value As Boolean)
+                _TableHighlightEnabled = value
+            End Set
+        End Property
+        Private _TableHighlightEnabled As Boolean
+
+        ''' <summary>
+        ''' Dim at class level declares a Private field.
+        ''' </summary>
+        Dim _moveAnchorVideoClip As VideoClip
+
+        Public alldraw As Boolean
+        Public clipdraw As Boolean
+        Public waku As Integer
+
+        ' ビジュアル要素とクリップのマッピング辞書
+        Private _visualToClipMap As Dictionary(Of System.Windows.Media.Visual, VisualClip)
+
+        Private _timelineZoomRateNormal As Double
+        Private _timelineZoomRateShift As Double
+
+        Private _lastSentVideoVolume As Double
+
+        Public Property IsIndividualSelectionMode As Boolean
+            Get
+                Return _IsIndividualSelectionMode
+            End Get
+            Set(value As Boolean)
+                _IsIndividualSelectionMode = value
+            End Set
+        End Property
+        Private _IsIndividualSelectionMode As Boolean
+
+        Public Property IsCropMode As Boolean
+            Get
+                Return _IsCropMode
+            End Get
+            Set(value As Boolean)
+                _IsCropMode = value
+            End Set
+        End Property
+        Private _IsCropMode As Boolean
+
+        ' 状態保持用辞書
+        Private _resizeStartStates As Dictionary(Of TimelineClipBase, ResizeState)
+
+        Public ReadOnly Property Tracks As ObservableCollection(Of TrackInfo)
+            Get
+                ' Tracks, ProjectClips and ProjectMediaAssets read straight through projectData.
+                ' They throw NullReferenceException if read before projectData is assigned, and
+                ' they follow whichever project data is current after it is replaced.
+                Return projectData.Tracks
+            End Get
+        End Property
+
+        Public ReadOnly Property ProjectClips As ObservableCollection(Of TimelineClipBase)
+            Get
+                Return projectData.Clips
+            End Get
+        End Property
+
+        Public ReadOnly Property ProjectMediaAssets As ObservableCollection(Of MediaAsset)
+            Get
+                Return projectData.MediaAssets
+            End Get
+        End Property
+
+        Public Property IsTrackEnlarged As Boolean
+            Get
+                ' The flag lives in projectData rather than in the control, so it travels with the
+                ' project. Both get and set throw NullReferenceException while projectData is
+                ' Nothing.
+                Return projectData.IsTrackEnlarged
+            End Get
+            Set(value As Boolean)
+                projectData.IsTrackEnlarged = value
+            End Set
+        End Property
+
+        Public Event AppSettingsChanged As AppSettingsChangedEventHandler
+        Public Event ExportStarted As ExportStartedEventHandler
+        Public Event ExportFinished As ExportFinishedEventHandler
+
+        Private _wasapiOut As WasapiOut
+        ''' <summary>
+        ''' MixingSampleProvider requires every input to share its WaveFormat (sample rate and
+        ''' channel count), and AddMixerInput throws for an input that does not match.
+        ''' </summary>
+        Private _mixer As MixingSampleProvider
+        ' --- オーディオミキシング用変数 ---
+        Private _activeAudioReaders As Dictionary(Of Integer, AudioFileReader)
+        ' AudioFileReaderがISampleProviderなので、これを基本にします
+        Private _activeAudioProviders As Dictionary(Of Integer, ISampleProvider)
+        Private _activeAudioTrackMap As Dictionary(Of Integer, Integer)
+
+        ' スレッドセーフのためのロックオブジェクト
+        Private ReadOnly _handleLock As Object
+        ' 前回処理したクリップパス
+        Friend _lastClipPath As String
+        ' 前回処理した動画クリップのフレーム番号
+        Friend _lastTargetFrameNum As Long
+
+        ' D3D描画ターゲット
+        Private _d2dSource As System.Windows.Interop.D3DImage
+        ' D2D初期化済みフラグ
+        Private _isD2DInitialized As Boolean
+
+        ' 前回の動画更新時刻
+        Private _lastVideoUpdateTime As Double
+
+        ' 再生開始時のタイムライン時間 (秒)
+
+        ' 前回に描画を完了したスナップ時間を保存
+
+        'デフォルトのわく線
+        Public WakuEdges() As Geometry ' 4つの線分 (0:Top, 1:Right, 2:Bottom, 3:Left) §
+        Public WakuCorners() As Point  ' 4つの頂点 (0:TL, 1:TR, 2:BR, 3:BL) §
+
+        Private _isProcessingTimelineDraw As Boolean
+        Private _needsSubsequentTimelineDraw As Boolean
+
+        Private _isDraggingTrack As Boolean
+        Private _trackDragStartPoint As Point
+        Private _draggedTrackHeader As Border
+
+        Private Const MeshDiv As Integer = 1
+
+        ' 最大ハンドル数を定数化
+        Private Const MaxOpenHandles As Integer = 5
+
+        Private pathHandleMap As Dictionary(Of String, IntPtr)
+
+        Private _activeTrackIndex As Integer
+
+        ''' <summary>
+        ''' Shared, so every TimelineControl in the process reads and writes one GlobalAppSettings
+        ''' instance, and a change made through one control is seen by all of them.
+        ''' </summary>
+        Public Shared Property AppSettings As New GlobalAppSettings
+
+#End Region
+
+#Region "コントロール"
+
+        ''' <summary>
+        ''' WithEvents means any Handles clause on these fields is moved to the new object when a
+        ''' field is reassigned, and detached when the field is set to Nothing.
+        ''' </summary>
+        Friend WithEvents TimelineRootGrid As Grid
+        Friend WithEvents txtVideoFrameInfo_Timeline As TextBlock
+        Friend WithEvents btnExportVideo As Button
+        Friend WithEvents btnPlayback_Timeline As Button
+        Friend WithEvents btnstartPlayback_Timeline As Button
+        Friend WithEvents btnScreenshot As Button
+        Friend WithEvents btnSaveProject As Button
+        Friend WithEvents btnAddTextTrack As Button
+        Friend WithEvents menuAddDefaultTrack As MenuItem
+        Friend WithEvents menuAddPresetTrack As MenuItem
+        Friend WithEvents btnAddShapeTrack As Button
+        Friend WithEvents btnAddTableTrack As Button
+        Friend WithEvents btnAddImageTrack As Button
+        Friend WithEvents btnAddAudioTrack As Button
+        Friend WithEvents btnAddDogaTrack As Button
+        Friend WithEvents videoTrackHeaderBorder As Border
+        Friend WithEvents txtVideoMasterVolume As TextBlock
+        Friend WithEvents btnVideoVolUp As Button
+        Friend WithEvents btnVideoVolDown As Button
+        Friend WithEvents textTrackHeadersScrollViewer As ScrollViewer
+        Friend WithEvents textTrackHeadersPanel As StackPanel
+        Friend WithEvents timelineContentGrid As Grid
+        Friend WithEvents timeRulerScrollCanvas As Canvas
+        Friend WithEvents timeRulerZoomCanvas As Canvas
+        Friend WithEvents waveformTrackGrid As Grid
+        Friend WithEvents waveformCanvas As Canvas
+        Friend WithEvents textTrackContentScrollViewer As ScrollViewer
+        Friend WithEvents textTrackContentPanel As StackPanel
+        Friend WithEvents mouseCursorIndicator As Canvas
+        Friend WithEvents mouseCursorTransform As TranslateTransform
+        Friend WithEvents mouseCursorLine As Rectangle
+        Friend WithEvents clipStartIndicator As Canvas
+        Friend WithEvents clipStartTransform As TranslateTransform
+        Friend WithEvents clipStartLine As Rectangle
+        Friend WithEvents clipEndIndicator As Canvas
+        Friend WithEvents clipEndTransform As TranslateTransform
+        Friend WithEvents clipEndLine As Rectangle
+        Friend WithEvents playheadContainer As Canvas
+        Friend WithEvents playheadTransform As TranslateTransform
+        Friend WithEvents playheadLine As Rectangle
+        Friend WithEvents playheadHandle As Grid
+        Friend WithEvents txtTimelineTimeDisplay As TextBlock
+        Friend WithEvents sldVideoSeek_Timeline As Slider
+        Friend WithEvents TimelineHeight As Button
+        Friend WithEvents btnToggleTimelineHeight As Button
+
+#End Region
+
+    End Class
+
+End Namespace
