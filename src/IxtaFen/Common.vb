@@ -133,7 +133,7 @@ Namespace IxtaFen
             ' The in-animation needs an easing, a positive length and an existing slot 0. Without
             ' slot 0 the clip shows the main state from frame 0. It is checked first, so it wins
             ' where it overlaps the out-animation.
-            If AnimInEasing <> Easing.None AndAlso AnimInDuration > 0 AndAlso _contents.ContainsKey(0) Then
+            If AnimInEasing <> AnimEasing.None AndAlso AnimInDuration > 0 AndAlso _contents.ContainsKey(0) Then
                 If currentFrame < AnimInDuration Then
                     startObj = _contents(0)
                     endObj = _contents(100)
@@ -147,7 +147,7 @@ Namespace IxtaFen
             If Not inAnim Then
                 ' With 60 frames and AnimOutDuration 15, the out-animation starts at frame 45.
                 Dim animOutStart As Double = durationFrames - AnimOutDuration
-                If AnimOutEasing <> Easing.None AndAlso AnimOutDuration > 0 AndAlso _contents.ContainsKey(299) Then
+                If AnimOutEasing <> AnimEasing.None AndAlso AnimOutDuration > 0 AndAlso _contents.ContainsKey(299) Then
                     If currentFrame >= animOutStart Then
                         startObj = _contents(100)
                         endObj = _contents(299)
@@ -169,7 +169,7 @@ Namespace IxtaFen
                 ' The blended values are written into this clone, not into startObj, and the clone
                 ' keeps startObj's value for every field not listed below.
                 Dim tempObj = startObj.Clone()
-                tempObj.AdjustPosition = New Windows.Point(Lerp(startObj.AdjustPosition.X, endObj.AdjustPosition.X, progress), Lerp(startObj.AdjustPosition.Y, endObj.AdjustPosition.Y, progress))
+                tempObj.AdjustPosition = New System.Windows.Point(Lerp(startObj.AdjustPosition.X, endObj.AdjustPosition.X, progress), Lerp(startObj.AdjustPosition.Y, endObj.AdjustPosition.Y, progress))
                 tempObj.Rotation = Lerp(startObj.Rotation, endObj.Rotation, progress)
                 tempObj.DefaultFontSize = Lerp(startObj.DefaultFontSize, endObj.DefaultFontSize, progress)
                 tempObj.GlobalKerning = Lerp(startObj.GlobalKerning, endObj.GlobalKerning, progress)
@@ -181,10 +181,10 @@ Namespace IxtaFen
                     Dim sChar = startObj.Characters(i)
                     Dim eChar = endObj.Characters(i)
                     Dim tChar = tempObj.Characters(i)
-                    tChar.Offset = New Windows.Point(Lerp(sChar.Offset.X, eChar.Offset.X, progress), Lerp(sChar.Offset.Y, eChar.Offset.Y, progress))
+                    tChar.Offset = New System.Windows.Point(Lerp(sChar.Offset.X, eChar.Offset.X, progress), Lerp(sChar.Offset.Y, eChar.Offset.Y, progress))
                     tChar.RotationAngle = Lerp(sChar.RotationAngle, eChar.RotationAngle, progress)
                     tChar.FontSize = Lerp(sChar.FontSize, eChar.FontSize, progress)
-                    tChar.Scale = New Windows.Point(Lerp(sChar.Scale.X, eChar.Scale.X, progress), Lerp(sChar.Scale.Y, eChar.Scale.Y, progress))
+                    tChar.Scale = New System.Windows.Point(Lerp(sChar.Scale.X, eChar.Scale.X, progress), Lerp(sChar.Scale.Y, eChar.Scale.Y, progress))
                 Next
 
                 ' Position, size and kerning changed, so the result must be laid out again before

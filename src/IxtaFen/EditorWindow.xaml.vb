@@ -676,14 +676,14 @@ Namespace IxtaFen
                                 Dim clips As List(Of VisualClip) = _timelineControl.ProjectClips.OfType(Of VisualClip)().ToList()
                                 ' This iterates a copied list, so changes made while scaling
                                 ' cannot disturb the loop.
-                                For Each clip In clips
+                                For Each clip As VisualClip In clips
                                     If clip.TrackIndex > 1 OrElse clip.TrackIndex = -1 Then ' レイヤー2枚目以降、または別枠トラックの素材を変換
                                         Me.ScaleClipToPortrait(clip)
                                     End If
                                 Next
                             Else
                                 ' 選択クリップ対象
-                                For Each clip In _timelineControl.SelectedVisualClips.ToList()
+                                For Each clip As VisualClip In _timelineControl.SelectedVisualClips.ToList()
                                     ' The selection is also copied before scaling.
                                     Me.ScaleClipToPortrait(clip)
                                 Next

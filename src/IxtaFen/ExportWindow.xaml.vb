@@ -331,7 +331,7 @@ Partial Public Class ExportWindow
                 Dim ch = pBase.Characters(i)
                 Dim vChFont = GetResolvedFontInfo(ch.FontFamily, FontWeight.FromOpenTypeWeight(ch.FontWeight))
                 Dim charInfo As New MediaEngine.D2D_CharData With {
-                    .UnicodeChar = ch.Character,
+                    .UnicodeChar = AscW(ch.Character),
                         .FontFamily = vChFont.Item1,
                         .FontSize = CSng(ch.FontSize),
                         .FontWeight = vChFont.Item2,

@@ -542,7 +542,7 @@ Public Class MediaEngine
                 ' fDeleteOld is False because AllocHGlobal memory is uninitialized. True would try
                 ' to free whatever garbage sits in the FontFamily pointer slot.
                 Marshal.StructureToPtr(New MediaEngine.D2D_CharData With {
-                    .UnicodeChar = c_info.Character,
+                    .UnicodeChar = AscW(c_info.Character),
                     .FontFamily = resolvedCharFont.Name,
                     .FontSize = CSng(c_info.FontSize),
                     .FontWeight = resolvedCharFont.Weight,
@@ -663,7 +663,7 @@ Public Class MediaEngine
 
                                   ' The file name also ends in _thumb.jpg, so it does not collide
                                   ' with _imgthumb or _proxy files in the same Temp folder.
-                                  Dim thumbName As String = System.IO.Path.GetFileNameWithoutExtension(videoPath) & "_" & videoPath.GetHashCode().ToString("X") & "_thumb.jpg"
+                                  Dim thumbName As String = System.IO.Path.GetFileNameWithoutExtension(videoPath) & "_" & GetStableHashCode(videoPath) & "_thumb.jpg"
                                   Dim thumbPath As String = System.IO.Path.Combine(tempDir, thumbName)
 
                                   ' 既に存在する場合は生成をスキップ
@@ -742,9 +742,7 @@ Public Class MediaEngine
 
         Dim tempDir As String = System.IO.Path.Combine(projectFolderPath, "Temp")
         If Not System.IO.Directory.Exists(tempDir) Then System.IO.Directory.CreateDirectory(tempDir)
-        ' String.GetHashCode is used here, not GetStableHashCode, so the name depends on the full
-        ' path.
-        Dim proxyName As String = System.IO.Path.GetFileNameWithoutExtension(asset.FilePath) & "_" & asset.FilePath.GetHashCode().ToString("X") & "_proxy.mov"
+        Dim proxyName As String = System.IO.Path.GetFileNameWithoutExtension(asset.FilePath) & "_" & GetStableHashCode(asset.FilePath) & "_proxy.mov"
         asset.ProxyFilePath = System.IO.Path.Combine(tempDir, proxyName)
 
         ' 既にプロキシファイルが存在する場合はスキップ
@@ -983,7 +981,7 @@ Public Class MediaEngine
                                       Dim saveExt As String = If(isAlphaNeeded, ".png", ".jpg")
 
                                       ' 一時ディレクトリ用のキャッシュ名（元ファイル名＋パスに基づくハッシュ＋_imgthumb）
-                                      Dim thumbName As String = System.IO.Path.GetFileNameWithoutExtension(imagePath) & "_" & imagePath.GetHashCode().ToString("X") & "_imgthumb" & saveExt
+                                      Dim thumbName As String = System.IO.Path.GetFileNameWithoutExtension(imagePath) & "_" & GetStableHashCode(imagePath) & "_imgthumb" & saveExt
                                       Dim thumbPath As String = System.IO.Path.Combine(tempDir, thumbName)
 
                                       ' 既に存在する場合は生成をスキップ（キャッシュウェア）

@@ -147,7 +147,7 @@ Public Class TextRenderer
         For i As Integer = 0 To targetForStyle.Decorations.Count - 1
             Dim currentDecoration As DecorationLayer = targetForStyle.Decorations(i)
 
-            If currentDecoration.Type = DecorationLayerType.None Then
+            If currentDecoration.Type = DecorationType.None Then
                 Exit For
             End If
 

@@ -295,7 +295,7 @@ Namespace IxtaFen
                     Dim charBackPen As New Pen(Brushes.DarkGreen, 2.0) With {.DashStyle = New DashStyle({4, 4}, 0)} : charBackPen.Freeze()
                     Dim charFrontPen As New Pen(Brushes.LightGreen, 2.0) With {.DashStyle = New DashStyle({4, 4}, 4)} : charFrontPen.Freeze()
 
-                    For Each clip In _selectedClips
+                    For Each clip As TimelineClipBase In _selectedClips
                         Dim vc = TryCast(clip, VisualClip)
                         If vc IsNot Nothing Then
                             Dim cx As Double, cy As Double, hw As Double, hh As Double
@@ -358,8 +358,8 @@ Namespace IxtaFen
                                 Select Case cEditIndex
 
                                     Case 100
-                                        Dim isAnimIn As Boolean = tc.AnimInEasing <> EasingCurveType.None AndAlso tc.AnimInDuration > 0 AndAlso relTime < tc.AnimInDuration
-                                        Dim isAnimOut As Boolean = tc.AnimOutEasing <> EasingCurveType.None AndAlso tc.AnimOutDuration > 0 AndAlso relTime >= totalDur - tc.AnimOutDuration
+                                        Dim isAnimIn As Boolean = tc.AnimInEasing <> AnimEasing.None AndAlso tc.AnimInDuration > 0 AndAlso relTime < tc.AnimInDuration
+                                        Dim isAnimOut As Boolean = tc.AnimOutEasing <> AnimEasing.None AndAlso tc.AnimOutDuration > 0 AndAlso relTime >= totalDur - tc.AnimOutDuration
 
                                         If isAnimIn OrElse isAnimOut Then isClipLocked = True
                                     Case 0
@@ -405,7 +405,7 @@ Namespace IxtaFen
                                             ' where the text sits in slots 299 and 0. Each is
                                             ' drawn over a wider white stroke so it stays visible
                                             ' on any background.
-                                            If tc IsNot Nothing AndAlso tc.AnimOutEasing <> EasingCurveType.None AndAlso tc.AnimOutDuration > 0 AndAlso tc.AllContents.ContainsKey(299) Then
+                                            If tc IsNot Nothing AndAlso tc.AnimOutEasing <> AnimEasing.None AndAlso tc.AnimOutDuration > 0 AndAlso tc.AllContents.ContainsKey(299) Then
                                                 Dim exOutCx As Double, exOutCy As Double, exOutHw As Double, exOutHh As Double
                                                 GetClipMetrics(tc, exOutCx, exOutCy, exOutHw, exOutHh, 299)
                                                 Dim exOutRad As Double = tc.AllContents(299).Rotation * Math.PI / 180.0
@@ -414,7 +414,7 @@ Namespace IxtaFen
                                                 DrawGuidelineBox(dc, exPts, selectionPen, oddPen)
                                             End If
 
-                                            If tc IsNot Nothing AndAlso tc.AnimInEasing <> EasingCurveType.None AndAlso tc.AnimInDuration > 0 AndAlso tc.AllContents.ContainsKey(0) Then
+                                            If tc IsNot Nothing AndAlso tc.AnimInEasing <> AnimEasing.None AndAlso tc.AnimInDuration > 0 AndAlso tc.AllContents.ContainsKey(0) Then
                                                 Dim exInCx As Double, exInCy As Double, exInHw As Double, exInHh As Double
                                                 GetClipMetrics(tc, exInCx, exInCy, exInHw, exInHh, 0)
                                                 Dim exInRad As Double = tc.AllContents(0).Rotation * Math.PI / 180.0

@@ -274,7 +274,7 @@ Partial Public Class TimelineControl
             If _isResizingClip Then
                 ' A resize may leave fractional times, so start and duration are snapped to frames
                 ' when it is committed.
-                For Each clip In _selectedClips
+                For Each clip As TimelineClipBase In _selectedClips
                     clip.StartTime = SnapToFrame(clip.StartTime)
                     clip.Duration = SnapToFrame(clip.Duration)
                 Next
@@ -395,7 +395,7 @@ Partial Public Class TimelineControl
 
         ' 上に入れるなら、既存のクリップたちのトラック番号を1ずつ下げる
         If insertAtTop Then
-            For Each clip In projectData.Clips
+            For Each clip As TimelineClipBase In projectData.Clips
                 ' Ctrl inserts at position 0, so every clip index is shifted by one to keep
                 ' pointing at the same track. Clips with a negative TrackIndex are left as they
                 ' are.
@@ -648,7 +648,7 @@ Partial Public Class TimelineControl
         ' selected.
         Dim targets As List(Of TimelineClipBase) = _selectedClips.ToList()
         Dim anySplit As Boolean = False
-        For Each clip In targets
+        For Each clip As TimelineClipBase In targets
             If PerformSplit(clip) Then
                 anySplit = True
             End If
@@ -771,7 +771,7 @@ Partial Public Class TimelineControl
     ''' </summary>
     Public Sub CreateLetterboxBars()
         ' 1. 既存の全クリップを2段下にスライドさせる
-        For Each clip In projectData.Clips
+        For Each clip As TimelineClipBase In projectData.Clips
             ' Existing clips move down two rows to make room for the two bar tracks inserted at 0
             ' and 1.
             If clip.TrackIndex >= 0 Then

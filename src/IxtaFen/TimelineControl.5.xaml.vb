@@ -10,7 +10,6 @@ Imports System.Windows.Media.Media3D
 Imports System.Windows.Threading
 Imports System.Xml.Serialization
 Imports System.IO
-Imports IxtaFen.IxtaFen.TimelineControl.AppSettings
 
 Namespace IxtaFen
 Partial Public Class TimelineControl
@@ -77,7 +76,7 @@ Partial Public Class TimelineControl
                 Dim WaveformFolder As String = System.IO.Path.Combine(projectFolderPath, "Temp")
                 ' The cache name joins the file name with the hex hash of the full path, so
                 ' same-named files in different folders get separate waveform caches.
-                Dim uniqueHash As String = $"{System.IO.Path.GetFileNameWithoutExtension(droppedAsset.FilePath)}_{droppedAsset.FilePath.GetHashCode().ToString("X")}"
+                Dim uniqueHash As String = $"{System.IO.Path.GetFileNameWithoutExtension(droppedAsset.FilePath)}_{MediaEngine.GetStableHashCode(droppedAsset.FilePath)}"
                 Dim waveformCacheFile As String = System.IO.Path.Combine(WaveformFolder, uniqueHash & ".waveform")
 
                 ' All failures here end in a message box, and the Finally always ends the progress

@@ -637,12 +637,9 @@ Partial Public Class TimelineControl
                                 Try
                                     Dim tempDir = System.IO.Path.Combine(projectFolderPath, "Temp")
                                     ' The video waveform name is built from OriginalFilePath and
-                                    ' String.GetHashCode in hex. Media-pool and audio waveforms
-                                    ' use MediaEngine.GetStableHashCode of FilePath, so the two
-                                    ' names differ even for the same path. For example, a hash of
-                                    ' 255 on "D:\a\clip.mp4" gives "clip_FF.waveform".
+                                    ' MediaEngine.GetStableHashCode, as the timeline drop names it.
                                     Dim tmpBase = System.IO.Path.GetFileNameWithoutExtension(vc.OriginalFilePath)
-                                    Dim tmpHash = vc.OriginalFilePath.GetHashCode().ToString("X")
+                                    Dim tmpHash = MediaEngine.GetStableHashCode(vc.OriginalFilePath)
                                     Dim waveformPath = System.IO.Path.Combine(tempDir, tmpBase & "_" & tmpHash & ".waveform")
 
                                     If System.IO.File.Exists(waveformPath) Then

@@ -10,7 +10,6 @@ Imports NAudio.Wave.SampleProviders
 Imports System.Windows
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media.Effects
-Imports IxtaFen.Effects
 Imports System.Collections.Concurrent
 
 Namespace IxtaFen
@@ -52,16 +51,16 @@ Namespace IxtaFen
         Inherits DrawingVisual
 
         ' 呼び出し元のクリップ情報
-        Public Property vClip As Effects.VisualClip
+        Public Property vClip As VisualClip
 
-        Public Sub New(c As Effects.VisualClip)
+        Public Sub New(c As VisualClip)
             Me.vClip = c
         End Sub
     End Class
 
     Public Class ClipContainerVisual
         Inherits ContainerVisual
-        Public Property vClip As Effects.VisualClip
+        Public Property vClip As VisualClip
         ''' <summary>
         ''' Kept apart from the container's children, so a hit test can use this visual instead of
         ''' the whole container.
@@ -69,7 +68,7 @@ Namespace IxtaFen
         Public Property rawVisualForHitTest As Visual
         Public Property sourceBounds As Rect ' 元画像のサイズ
 
-        Public Sub New(c As Effects.VisualClip)
+        Public Sub New(c As VisualClip)
             vClip = c
         End Sub
     End Class

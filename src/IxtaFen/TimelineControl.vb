@@ -22,7 +22,7 @@ Namespace IxtaFen
         Private mediaEngine As MediaEngine
 
         Private projectFolderPath As String
-        Private projectData As TimelineProjectData
+        Private projectData As New TimelineProjectData
 
 
         Private currentViewStartTime As Double
@@ -60,7 +60,7 @@ Namespace IxtaFen
         Public Event RequestLayerRebuild As RequestLayerRebuildEventHandler
         Public Event RenderRequested As EventHandler
 
-        Private mediaPlaybackTimer As DispatcherTimer
+        Private mediaPlaybackTimer As New DispatcherTimer
         Public isMediaPlaying As Boolean
 
         Private timelineFrameRate As Double
@@ -90,17 +90,17 @@ Namespace IxtaFen
         Private preloadedClip As VideoClip
 
 
-        Private _clipClipboard As List(Of TimelineClipBase)
+        Private _clipClipboard As New List(Of TimelineClipBase)
 
         ' ファイルパスごとにVideoFileStreamを管理する辞書
-        Private fileHandlePool As Dictionary(Of String, List(Of IntPtr))
+        Private fileHandlePool As New Dictionary(Of String, List(Of IntPtr))
         ' イメージシーケンスのハンドルを管理するための新しいコレクション
-        Private activeClipHandles As Dictionary(Of VideoClip, IntPtr)
+        Private activeClipHandles As New Dictionary(Of VideoClip, IntPtr)
 
         '初期化数の上限
         Private Const MaxInitializedCount As Integer = 10
 
-        Private initializedHandles As HashSet(Of IntPtr)
+        Private initializedHandles As New HashSet(Of IntPtr)
 
         Private isContextMenuOpen As Boolean
         ' 現在右クリックされているポイントを保持するフィールド
@@ -108,14 +108,14 @@ Namespace IxtaFen
         ' 現在右クリックされているトラックを保持するフィールド
         Private rightClickedTrack As TrackInfo
 
-        Private _textRenderer As TextRenderer
-        Private _shapeRenderer As ShapeRenderer
-        Private _tableRenderer As TableRenderer
-        Private _imageRenderer As ImageRenderer
+        Private _textRenderer As New TextRenderer
+        Private _shapeRenderer As New ShapeRenderer
+        Private _tableRenderer As New TableRenderer
+        Private _imageRenderer As New ImageRenderer
 
 
         ' --- ウェーブフォーム要素に対するクリップ選択・ドラッグ用フィールド ---
-        Private _selectedClips As List(Of TimelineClipBase)
+        Private _selectedClips As New List(Of TimelineClipBase)
 
         Private _waveformVisualHost As VisualHost
 
@@ -157,7 +157,7 @@ Namespace IxtaFen
         Public waku As Integer
 
         ' ビジュアル要素とクリップのマッピング辞書
-        Private _visualToClipMap As Dictionary(Of System.Windows.Media.Visual, VisualClip)
+        Private _visualToClipMap As New Dictionary(Of System.Windows.Media.Visual, VisualClip)
 
         Private _timelineZoomRateNormal As Double
         Private _timelineZoomRateShift As Double
@@ -185,7 +185,7 @@ Namespace IxtaFen
         Private _IsCropMode As Boolean
 
         ' 状態保持用辞書
-        Private _resizeStartStates As Dictionary(Of TimelineClipBase, ResizeState)
+        Private _resizeStartStates As New Dictionary(Of TimelineClipBase, ResizeState)
 
         Public ReadOnly Property Tracks As ObservableCollection(Of TrackInfo)
             Get
@@ -231,20 +231,20 @@ Namespace IxtaFen
         ''' </summary>
         Private _mixer As MixingSampleProvider
         ' --- オーディオミキシング用変数 ---
-        Private _activeAudioReaders As Dictionary(Of Integer, AudioFileReader)
+        Private _activeAudioReaders As New Dictionary(Of Integer, AudioFileReader)
         ' AudioFileReaderがISampleProviderなので、これを基本にします
-        Private _activeAudioProviders As Dictionary(Of Integer, ISampleProvider)
-        Private _activeAudioTrackMap As Dictionary(Of Integer, Integer)
+        Private _activeAudioProviders As New Dictionary(Of Integer, ISampleProvider)
+        Private _activeAudioTrackMap As New Dictionary(Of Integer, Integer)
 
         ' スレッドセーフのためのロックオブジェクト
-        Private ReadOnly _handleLock As Object
+        Private ReadOnly _handleLock As New Object
         ' 前回処理したクリップパス
         Friend _lastClipPath As String
         ' 前回処理した動画クリップのフレーム番号
         Friend _lastTargetFrameNum As Long
 
         ' D3D描画ターゲット
-        Private _d2dSource As System.Windows.Interop.D3DImage
+        Private _d2dSource As New System.Windows.Interop.D3DImage
         ' D2D初期化済みフラグ
         Private _isD2DInitialized As Boolean
 
@@ -257,7 +257,7 @@ Namespace IxtaFen
 
         'デフォルトのわく線
         Public WakuEdges() As Geometry ' 4つの線分 (0:Top, 1:Right, 2:Bottom, 3:Left) §
-        Public WakuCorners() As Point  ' 4つの頂点 (0:TL, 1:TR, 2:BR, 3:BL) §
+        Public WakuCorners(3) As Point  ' 4つの頂点 (0:TL, 1:TR, 2:BR, 3:BL) §
 
         Private _isProcessingTimelineDraw As Boolean
         Private _needsSubsequentTimelineDraw As Boolean
@@ -271,7 +271,7 @@ Namespace IxtaFen
         ' 最大ハンドル数を定数化
         Private Const MaxOpenHandles As Integer = 5
 
-        Private pathHandleMap As Dictionary(Of String, IntPtr)
+        Private pathHandleMap As New Dictionary(Of String, IntPtr)
 
         Private _activeTrackIndex As Integer
 

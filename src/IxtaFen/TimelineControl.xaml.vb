@@ -241,7 +241,7 @@ Partial Public Class TimelineControl
 
         ' --- 1. プレビューに描画すべきクリップを特定 (動画がない場合でも続行) ---
         Dim clipToDraw As VideoClip = Nothing
-        For Each clip In projectData.Clips
+        For Each clip As TimelineClipBase In projectData.Clips
             Dim vClip = TryCast(clip, VideoClip)
             ' The 1 ms tolerance catches a playhead sitting on a clip start despite rounding. The
             ' end is exclusive, and the first match in list order wins.

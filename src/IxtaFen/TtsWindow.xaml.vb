@@ -135,7 +135,7 @@ Public Class TtsWindow
                 ' Completed, hit an Error or was Canceled, so GetResults can be called; on Error
                 ' or Canceled GetResults throws and the Catch below reports it.
                 While synthOp.Status = Windows.Foundation.AsyncStatus.Started
-                    Threading.Thread.Sleep(1)
+                    System.Threading.Thread.Sleep(1)
                 End While
                 Dim stream = synthOp.GetResults()
 
@@ -228,7 +228,7 @@ Public Class TtsWindow
                 ' Same synchronous wait as the preview; a failed synthesis throws at GetResults
                 ' and is rewrapped below.
                 While synthOp.Status = Windows.Foundation.AsyncStatus.Started
-                    Threading.Thread.Sleep(1)
+                    System.Threading.Thread.Sleep(1)
                 End While
                 Dim stream = synthOp.GetResults()
 
@@ -238,7 +238,7 @@ Public Class TtsWindow
                 Dim dataReader = Activator.CreateInstance(dataReaderType, stream)
                 Dim loadOp = dataReaderType.GetMethod("LoadAsync").Invoke(dataReader, New Object() {streamSize})
                 While loadOp.Status = Windows.Foundation.AsyncStatus.Started
-                    Threading.Thread.Sleep(1)
+                    System.Threading.Thread.Sleep(1)
                 End While
                 ' A zero-length stream gives an empty array, and a stream over Integer.MaxValue
                 ' bytes makes CInt throw.
@@ -329,7 +329,7 @@ Public Class TtsWindow
         Dim isChecked As Boolean = chkAllSettings.IsChecked.GetValueOrDefault()
 
         ' 1. データモデルの更新
-        For Each clip In ew._timelineControl.ProjectClips
+        For Each clip As TimelineClipBase In ew._timelineControl.ProjectClips
             If TypeOf clip Is TextClip Then
                 Dim tc = DirectCast(clip, TextClip)
                 ' Tracks are matched by reference, so tc.TrackIndex must be a valid index into

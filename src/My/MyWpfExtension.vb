@@ -17,17 +17,24 @@ Namespace My
         Private s_Log As New ThreadSafeObjectProvider(Of Global.Microsoft.VisualBasic.Logging.Log)
 
         ''' <summary>
+        ''' Returns the application object for the running application.
         ''' Returns Nothing when no WPF application is running, and throws InvalidCastException if
         ''' the running application is not this project's Application type.
         ''' </summary>
+        <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")> _
         Friend ReadOnly Property Application() As Application
             Get
                 Return CType(Global.System.Windows.Application.Current, Application)
             End Get
         End Property
 
+        ''' <summary>
+        ''' Returns information about the host computer.
+        ''' </summary>
+        <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")> _
         Friend ReadOnly Property Computer() As Global.Microsoft.VisualBasic.Devices.Computer
             Get
+                ' The first call on each thread creates the Computer.
                 Return s_Computer.GetInstance()
             End Get
         End Property
@@ -59,7 +66,6 @@ Namespace My
 
 
         <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         Friend NotInheritable Class MyWindows
             ''' <summary>
             ''' ThreadStatic, so each thread starts with Nothing here; that is why the table is
