@@ -890,11 +890,10 @@ Public Class MediaEngine
                                Try
                                    Using reader As New AudioFileReader(videoPath)
                                        Dim ppsPerReadCall As Integer = 100
-                                       ' The step counts interleaved floats across all channels.
-                                       ' At 44.1 kHz it is 441, which gives 100 entries per second
-                                       ' for mono but 200 for stereo (441 floats is about 5 ms of
-                                       ' stereo).
-                                       Dim samplesPerPixel As Integer = CInt(reader.WaveFormat.SampleRate / ppsPerReadCall)
+                                       ' The step counts interleaved floats across all channels,
+                                       ' so it covers 1/100 s whatever the channel count: at
+                                       ' 44.1 kHz stereo it is 882 floats.
+                                       Dim samplesPerPixel As Integer = CInt(reader.WaveFormat.SampleRate * reader.WaveFormat.Channels / ppsPerReadCall)
                                        ' A Step of 0 in the For loop below would never advance.
                                        ' CInt yields 0 for sample rates under 50 Hz.
                                        If samplesPerPixel = 0 Then samplesPerPixel = 1
