@@ -14,7 +14,7 @@ Public Class AppConfigWindow
     ''' Kept under a "Projects" folder beside the executable; BtnSave_Click creates that folder if
     ''' it is missing.
     ''' </summary>
-    Private ReadOnly _configPath As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Projects", "setting.hvedat")
+    Private Shared ReadOnly _configPath As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Projects", "setting.hvedat")
 
     Public Sub New()
         InitializeComponent()
@@ -58,23 +58,7 @@ Public Class AppConfigWindow
         ChkGa42.IsChecked = False
 
         ' With no file yet, the defaults above stand until the first save.
-        If Not File.Exists(_configPath) Then
-            Return
-        End If
-
-        ' One bad value ends the whole loop. Keys read before it stay applied and the rest keep
-        ' their defaults.
-        Try
-            Dim lines = File.ReadAllLines(_configPath, Encoding.UTF8)
-
-            For Each line In lines
-                Dim parts = line.Split("="c)
-                ' Lines without "=" are skipped.
-                If parts.Length < 2 Then Continue For
-
-                Dim key = parts(0).Trim()
-                Dim value = parts(1).Trim()
-
+        ReadSettingsFile(Sub(key, value)
                 Select Case key
                     Case "DefaultClipDuration"
                         ' Parsed with the current culture, matching the culture-dependent
@@ -108,6 +92,29 @@ Public Class AppConfigWindow
                     Case "HighQualityProxy"
                         ChkGa42.IsChecked = Boolean.Parse(value)
                 End Select
+        End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' setting.hvedat の各行を key と value に分けて apply に渡す。ファイルがなければ何もしない。
+    ''' このダイアログと TimelineControl.LoadAppSettings の両方が使う。
+    ''' </summary>
+    Public Shared Sub ReadSettingsFile(apply As Action(Of String, String))
+        If Not File.Exists(_configPath) Then
+            Return
+        End If
+
+        ' One bad value ends the whole loop. Keys read before it stay applied and the rest keep
+        ' their defaults.
+        Try
+            Dim lines = File.ReadAllLines(_configPath, Encoding.UTF8)
+
+            For Each line In lines
+                Dim parts = line.Split("="c)
+                ' Lines without "=" are skipped.
+                If parts.Length < 2 Then Continue For
+
+                apply(parts(0).Trim(), parts(1).Trim())
             Next
         Catch
             ' 読み込み時にエラーが発生しても、デフォルト値のままにする
