@@ -14,6 +14,8 @@ Partial Public Class ExportWindow
     Private _timelineControl As TimelineControl
     Private _ffmpegProcess As Process = Nothing
     Private _isExporting As Boolean = False
+    ' 中止ボタンで立てるフラグ（フレームループと各工程が見る）
+    Private _stopRequested As Boolean = False
 
     ' 分割した各レンダラーのインスタンス
     Private _textRenderer As New TextRenderer()
@@ -125,6 +127,7 @@ Partial Public Class ExportWindow
     End Sub
 
     Private Sub btnStopEncoding_Click(sender As Object, e As RoutedEventArgs)
+        _stopRequested = True
         ' The process can exit between the check and Kill, and the exception from that is
         ' swallowed.
         If _ffmpegProcess IsNot Nothing AndAlso Not _ffmpegProcess.HasExited Then
@@ -159,8 +162,9 @@ Partial Public Class ExportWindow
 
         Dim res As Integer = 0
         Dim dummyTime As Double = 0
-        ' Source frame index. With SourceStartTime 2.5 s at 30 FPS it is 75 + f_local.
-        Dim targetFrame As Long = CLng(vClip.SourceStartTime * vClip.FPS) + f_local
+        ' Source frame index from the timeline time at the source's own FPS. With StartTime 10 s,
+        ' SourceStartTime 2 s, time 12 s and FPS 60 it is (12 - 10 + 2) x 60 = 240.
+        Dim targetFrame As Long = CLng((time_global - vClip.StartTime + vClip.SourceStartTime) * vClip.FPS)
 
         ' プレビュー描画と同じシーケンス制御
         Do
@@ -208,6 +212,31 @@ Partial Public Class ExportWindow
             ' CropLeft 100 and CropRight 20 gives 1800.
             MediaEngine.DrawImageFrame(0, IntPtr.Zero, cID, 1, cW, cH, vClip.Width, vClip.Height, vClip.Position.X, vClip.Position.Y, vClip.Rotation, vClip.Scale, totalOp, cBpp, vClip.CropLeft, vClip.CropTop, Math.Max(1.0F, CSng(cW - vClip.CropLeft - vClip.CropRight)), Math.Max(1.0F, CSng(cH - vClip.CropTop - vClip.CropBottom)))
         End If
+    End Sub
+
+    Private Sub RenderStillSub(vClip As VideoClip, f_local As Long, time_global As Double)
+        ' 静止画はプレビューの RenderImageToD2D と同じく、元画像のピクセルを固定して DrawImageFrame に渡す
+        Dim imgPath As String = If(String.IsNullOrEmpty(vClip.OriginalFilePath), vClip.FilePath, vClip.OriginalFilePath)
+        Dim bmp As System.Windows.Media.Imaging.BitmapSource = ImageRenderer.GetImageSource(imgPath)
+        If bmp Is Nothing Then Exit Sub
+
+        Dim bpp As Integer = bmp.Format.BitsPerPixel \ 8
+        Dim w As Integer = bmp.PixelWidth
+        Dim h As Integer = bmp.PixelHeight
+        Dim pixelBytes(h * w * bpp - 1) As Byte
+        bmp.CopyPixels(pixelBytes, w * bpp, 0)
+        Dim handle As GCHandle = GCHandle.Alloc(pixelBytes, GCHandleType.Pinned)
+
+        ' クロップは元画像のピクセル単位（RenderMovieSub と同じ形）
+        Dim totalOp As Single = CSng(vClip.Opacity * GetFadeMultiplier(vClip, time_global))
+        MediaEngine.DrawImageFrame(0, handle.AddrOfPinnedObject(), imgPath.GetHashCode(), 0, w, h, vClip.Width, vClip.Height, vClip.Position.X, vClip.Position.Y, vClip.Rotation, vClip.Scale, totalOp, bpp, vClip.CropLeft, vClip.CropTop, Math.Max(1.0F, CSng(w - vClip.CropLeft - vClip.CropRight)), Math.Max(1.0F, CSng(h - vClip.CropTop - vClip.CropBottom)))
+
+        handle.Free()
+    End Sub
+
+    Private Sub RenderImageSub(c As ImageClip, f_local As Long, time_global As Double, trackIdx As Integer)
+        ' 画像クリップはプレビューと同じ描画処理を共用する
+        _timelineControl.RenderImageToD2D(trackIdx, c, GetFadeMultiplier(c, time_global))
     End Sub
 
 
@@ -536,6 +565,7 @@ Partial Public Class ExportWindow
 
         '２．基本設定
         _isExporting = True
+        _stopRequested = False
         '2.1.書き出し中のプログレスオーバレイを表示する
         ExportProgressOverlay.Visibility = Visibility.Visible
         ' 2.2.キャンセルボタンと開始ボタンを無効にする
@@ -614,6 +644,10 @@ Partial Public Class ExportWindow
 
             Me.Close()
 
+        Catch ex As OperationCanceledException
+            ' 中止ボタンで止めた場合
+            _timelineControl.ResetD2DConnection()
+            MessageBox.Show("書き出しを中止しました。", "中止", MessageBoxButton.OK, MessageBoxImage.Information)
         Catch ex As Exception
             ' WriteAllText overwrites the previous fatal log each time.
             File.WriteAllText(System.IO.Path.Combine(_projectFolderPath, "Export_FATAL_Error.log"), $"[FATAL] {DateTime.Now}{vbCrLf}{ex.Message}{vbCrLf}{ex.StackTrace}")
@@ -636,6 +670,7 @@ Partial Public Class ExportWindow
         If _isExporting Then Return
 
         _isExporting = True
+        _stopRequested = False
         MediaEngine.SentImageIDs.Clear()
 
         ExportProgressOverlay.Visibility = Visibility.Visible
@@ -705,6 +740,9 @@ Partial Public Class ExportWindow
             End If
             Me.Close()
 
+        Catch ex As OperationCanceledException
+            ' 中止ボタンで止めた場合
+            MessageBox.Show("書き出しを中止しました。", "中止", MessageBoxButton.OK, MessageBoxImage.Information)
         Catch ex As Exception
             File.WriteAllText(System.IO.Path.Combine(_projectFolderPath, "Export_FATAL_Error.log"), $"[FATAL] {DateTime.Now}{vbCrLf}{ex.Message}{vbCrLf}{ex.StackTrace}")
             MessageBox.Show($"書き出し中にエラーが発生しました: {ex.Message}")
@@ -835,6 +873,8 @@ Partial Public Class ExportWindow
     ' --- 全ての音声トラックを一つに束ねて最終的な一本の音声ファイルを生成する ---
     Private Async Function MixAudioTracksAsync(baseAudioPath As String, outputAudioPath As String) As Task
         Dim audioClips = _projectData.Clips.OfType(Of AudioClip)().ToList()
+        ' テキストクリップの読み上げ音声（InternalAudio）も他の音声クリップと同じく加える
+        audioClips.AddRange(_projectData.Clips.OfType(Of TextClip)().Where(Function(t) t.InternalAudio IsNot Nothing AndAlso Not audioClips.Contains(t.InternalAudio)).Select(Function(t) t.InternalAudio))
 
         ' オーディオクリップが存在しない場合は、音声をコピーして終了
         If audioClips.Count = 0 Then
@@ -992,11 +1032,15 @@ Partial Public Class ExportWindow
         Using proc As New Process()
             proc.StartInfo = psi
             proc.Start()
+            _ffmpegProcess = proc
             proc.BeginErrorReadLine()
             ' WaitForExit runs on the thread pool so the UI thread keeps processing while FFmpeg
             ' runs.
             Await Task.Run(Sub() proc.WaitForExit())
+            _ffmpegProcess = Nothing
         End Using
+        ' 中止ボタンが押されていたら以降の工程へ進まない
+        If _stopRequested Then Throw New OperationCanceledException()
     End Function
 
 #End Region
@@ -1124,6 +1168,8 @@ Partial Public Class ExportWindow
                                Dim lastFrameNum As Long = -2
 
                                For tF As Integer = 0 To totalExportFrames - 1
+                                   ' 中止ボタンが押されたらループを抜け、Finally でエンコーダを止める
+                                   If _stopRequested Then Exit For
 
                                    ' All drawing for a frame runs synchronously on the timeline's
                                    ' dispatcher thread. The worker thread only submits frames, so
@@ -1176,7 +1222,8 @@ Partial Public Class ExportWindow
                                                    ' 4. 描画中のクリップハンドルを辞書に登録
                                                    If Not exportedClips.ContainsKey(activeHandle) Then exportedClips(activeHandle) = -2
 
-                                                   ' アクティブ動画の描画
+                                                   ' アクティブ動画の描画（最終フレーム番号はハンドルごとに引き継ぐ）
+                                                   lastFrameNum = exportedClips(activeHandle)
                                                    RenderMovieSub(activeVClip, f_video, time, activeHandle, lastFrameNum)
 
                                                    exportedClips(activeHandle) = lastFrameNum
@@ -1231,6 +1278,7 @@ Partial Public Class ExportWindow
         ' The cache is emptied after export, and the preview's D2D is set up again.
         _originalHandles.Clear()
         _timelineControl.InitializeD2D()
+        If _stopRequested Then Throw New OperationCanceledException()
         sw.Stop()
         If sw.Elapsed.TotalSeconds > 0 Then
             Dim avgFps = totalExportFrames / sw.Elapsed.TotalSeconds
@@ -1278,8 +1326,11 @@ Partial Public Class ExportWindow
                                                    End If
                                                End Sub
             proc.Start()
+            _ffmpegProcess = proc
             proc.BeginErrorReadLine()
             Await Task.Run(Sub() proc.WaitForExit())
+            _ffmpegProcess = Nothing
+            If _stopRequested Then Throw New OperationCanceledException()
             ' A nonzero exit throws into the caller's Catch, which writes the fatal log.
             If proc.ExitCode <> 0 Then Throw New Exception($"Merge phase failed with code {proc.ExitCode}.")
         End Using
