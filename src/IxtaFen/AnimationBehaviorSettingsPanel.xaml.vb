@@ -42,17 +42,27 @@ Partial Public Class AnimationBehaviorSettingsPanel
         AddHandler CmbOutEasing.SelectionChanged, AddressOf OnEasingChanged
     End Sub
     ''' <summary>
-    ''' SelectedIndex is cast straight to AnimEasing, so the combo item order in the XAML must match
-    ''' the enum's values. Both easings are rewritten whichever combo changed.
+    ''' Each combo item's Tag names its AnimEasing member (the XAML order does not matter). Both
+    ''' easings are rewritten whichever combo changed.
     ''' </summary>
     Private Sub OnEasingChanged(sender As Object, e As SelectionChangedEventArgs)
         If _isInternalChange OrElse _targetClip Is Nothing Then Return
 
-        _targetClip.AnimInEasing = CType(CmbInEasing.SelectedIndex, AnimEasing)
-        _targetClip.AnimOutEasing = CType(CmbOutEasing.SelectedIndex, AnimEasing)
+        _targetClip.AnimInEasing = EasingFromCombo(CmbInEasing)
+        _targetClip.AnimOutEasing = EasingFromCombo(CmbOutEasing)
 
         ' 再描画と保存のトリガー
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
+    End Sub
+    ' 項目の Tag（AnimEasing の名前）から値を得る。未選択は None
+    Private Shared Function EasingFromCombo(cmb As ComboBox) As AnimEasing
+        Dim item = TryCast(cmb.SelectedItem, ComboBoxItem)
+        If item Is Nothing Then Return AnimEasing.None
+        Return CType([Enum].Parse(GetType(AnimEasing), CStr(item.Tag)), AnimEasing)
+    End Function
+    ' AnimEasing の名前と同じ Tag の項目を選ぶ（該当なしは未選択）
+    Private Shared Sub SelectEasing(cmb As ComboBox, easing As AnimEasing)
+        cmb.SelectedItem = cmb.Items.OfType(Of ComboBoxItem)().FirstOrDefault(Function(i) CStr(i.Tag) = easing.ToString())
     End Sub
     ''' <summary>
     ''' In frames are the start value; out frames are Maximum minus the end value. Example: Maximum
@@ -148,8 +158,8 @@ Partial Public Class AnimationBehaviorSettingsPanel
         ' Nothing clamps this; if in plus out exceed the total, the normal count shows negative.
         TxtNomalFrames.Text = normalFrames.ToString()
         ' UI：easing： クリップからイージングの設定を取得して設定
-        CmbInEasing.SelectedIndex = clip.AnimInEasing
-        CmbOutEasing.SelectedIndex = clip.AnimOutEasing
+        SelectEasing(CmbInEasing, clip.AnimInEasing)
+        SelectEasing(CmbOutEasing, clip.AnimOutEasing)
         ' ==========================================
         ' ② 土台（最大最小）を揺るぎなく固定する
         ' ==========================================

@@ -64,9 +64,9 @@ Namespace IxtaFen
         Private Sub SldVolume_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldVolume.ValueChanged
             If _isInternalChange OrElse _targetClip Is Nothing Then Return
             If TypeOf _targetClip Is VideoClip Then
-                ' The 0–200 slider value is stored unscaled. Image clips hide this section and
-                ' ignore it.
-                CType(_targetClip, VideoClip).Volume = e.NewValue
+                ' The 0–200 % slider value is stored as a gain (100 % = 1.0). Image clips hide
+                ' this section and ignore it.
+                CType(_targetClip, VideoClip).Volume = e.NewValue / 100.0
                 RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
             End If
         End Sub
@@ -100,7 +100,7 @@ Namespace IxtaFen
                     currentOriginalHeight = vidClip.Height
 
                     PanelVolumeSection.Visibility = Visibility.Visible
-                    SldVolume.Value = vidClip.Volume
+                    SldVolume.Value = vidClip.Volume * 100.0
                 End If
 
                 ' アセットをパス起因で検索し、サムネイルを表示する

@@ -94,6 +94,8 @@ Public Class SettingsPanel
             AddHandler RectPalette6.MouseRightButtonDown, AddressOf Palette_RightClick
             AddHandler TxtFontSize.KeyDown, AddressOf TxtFontSize_KeyDown
             AddHandler TxtFontSize.LostFocus, AddressOf TxtFontSize_LostFocus
+            AddHandler TxtSkewAngle.KeyDown, AddressOf TxtSkewAngle_KeyDown
+            AddHandler TxtSkewAngle.LostFocus, AddressOf TxtSkewAngle_LostFocus
             AddHandler CmbTextAlignment.SelectionChanged, AddressOf AlignmentChanged
             AddHandler CmbHorizontalAlignment.SelectionChanged, AddressOf AlignmentChanged
             AddHandler CmbVerticalAlignment.SelectionChanged, AddressOf AlignmentChanged
@@ -1377,6 +1379,7 @@ Public Class SettingsPanel
         Dim textObj As TextObject = TryCast(Me.DataContext, TextObject)
         If textObj Is Nothing Then Return
         '全体を90度傾ける。
+        textObj.IsVertical = True
         textObj.Rotation = 90
         If _targetClip IsNot Nothing Then _targetClip.Rotation = 90
         ' --- 全角記号以外を-90度、指定文字を浮かす ---
@@ -1554,6 +1557,7 @@ Public Class SettingsPanel
         If _isInternalChange Then Return
         Dim textObj = TryCast(Me.DataContext, TextObject)
         If textObj IsNot Nothing Then
+            textObj.IsLayoutIncludingDecoration = ChkLayoutIncludeDecoration.IsChecked.GetValueOrDefault()
             textObj.NeedsLayout = True
         End If
         RaiseEvent RenderRequested(Me, EventArgs.Empty)

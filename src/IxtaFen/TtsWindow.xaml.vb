@@ -144,14 +144,11 @@ Public Class TtsWindow
                     _mediaPlayer = New Windows.Media.Playback.MediaPlayer()
                 End If
 
-                ' MediaSource is resolved by name at runtime; if the type cannot be found GetType
-                ' returns Nothing, and the resulting exception is shown by the Catch below.
-                Dim createFromStreamMethod = Type.GetType("Windows.Media.Core.MediaSource, Windows, Version=255.255.255.255, Culture=neutral, PublicKeyToken=null, ContentType=WindowsRuntime").GetMethod("CreateFromStream")
                 ' The stream's own ContentType is passed with it so the player knows the audio
                 ' format.
-                Dim contentType = stream.[GetType]().GetProperty("ContentType").GetValue(stream).ToString()
+                Dim contentType = stream.ContentType
 
-                _mediaPlayer.Source = CType(createFromStreamMethod.Invoke(Nothing, New Object() {stream, contentType}), Windows.Media.Playback.IMediaPlaybackSource)
+                _mediaPlayer.Source = Windows.Media.Core.MediaSource.CreateFromStream(stream, contentType)
                 _mediaPlayer.Play()
             End Using
         Catch ex As Exception
@@ -201,6 +198,9 @@ Public Class TtsWindow
 
                 If editor IsNot Nothing Then
                     editor.settingsPanel.txtYomiage.Text = textToSave
+                    ' 新しい MP3 を再生エンジンに反映し、未保存状態にする
+                    editor._timelineControl.SyncInternalAudio(_ownerClip)
+                    editor._timelineControl.btnSaveProject.IsEnabled = True
                 End If
             End If
 
@@ -234,16 +234,15 @@ Public Class TtsWindow
 
                 ' Stream から Wav ファイルへの保存処理
                 Dim streamSize As UInteger = CUInt(CObj(stream).Size)
-                Dim dataReaderType As Type = Type.GetType("Windows.Storage.Streams.DataReader, Windows, Version=255.255.255.255, Culture=neutral, PublicKeyToken=null, ContentType=WindowsRuntime")
-                Dim dataReader = Activator.CreateInstance(dataReaderType, stream)
-                Dim loadOp = dataReaderType.GetMethod("LoadAsync").Invoke(dataReader, New Object() {streamSize})
+                Dim dataReader As New Windows.Storage.Streams.DataReader(stream)
+                Dim loadOp = dataReader.LoadAsync(streamSize)
                 While loadOp.Status = Windows.Foundation.AsyncStatus.Started
                     System.Threading.Thread.Sleep(1)
                 End While
                 ' A zero-length stream gives an empty array, and a stream over Integer.MaxValue
                 ' bytes makes CInt throw.
                 Dim buffer(CInt(streamSize) - 1) As Byte
-                dataReaderType.GetMethod("ReadBytes").Invoke(dataReader, New Object() {buffer})
+                dataReader.ReadBytes(buffer)
                 File.WriteAllBytes(wavPath, buffer)
 
                 DirectCast(dataReader, IDisposable).Dispose()
