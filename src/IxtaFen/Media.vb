@@ -591,6 +591,11 @@ Namespace IxtaFen
             End Set
         End Property
 
+        ' Bitiş zamanı (StartTime + Duration)
+        Public Function GetEndTime() As Double
+            Return StartTime + Duration
+        End Function
+
     End Class
 
 End Namespace

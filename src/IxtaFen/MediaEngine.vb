@@ -104,6 +104,42 @@ Public Class MediaEngine
     Public Shared Sub SetVolume(handle As IntPtr, volume As Double)
     End Sub
 
+    ''' <summary>
+    ''' パスを開いて fps・総フレーム数・幅を読み、すぐ閉じる (0 = 成功)
+    ''' </summary>
+    Public Function GetVideoInfo(path As String, ByRef fps As Double, ByRef totalFrames As Long, ByRef width As Integer) As Integer
+        Dim handle As IntPtr, h As Integer, bpp As Integer
+        Dim res As Integer = OpenMedia(path, handle, 0, 1, 0)
+        If res <> 0 Then Return res
+        res = GetVideoInfo(handle, width, h, bpp, fps, totalFrames)
+        CloseMedia(handle)
+        Return res
+    End Function
+
+    ''' <summary>
+    ''' タイムラインに置いた動画の再生準備 (InitializePlayback)
+    ''' </summary>
+    Public Function InitializePlaybackOptimized(handle As IntPtr) As Integer
+        Return InitializePlayback(handle)
+    End Function
+
+    ' SeekTo で指定した時刻のフレームを、次の FetchPlayerFrame がハンドルから取り出す
+    Private Shared _seekSeconds As Double
+
+    Public Shared Function SeekTo(seconds As Double) As Integer
+        _seekSeconds = seconds
+        Return 0
+    End Function
+
+    ''' <summary>
+    ''' SeekTo の時刻のフレームを buffer (1 行 stride バイト、動画の高さ分) に取り出す
+    ''' </summary>
+    Public Shared Sub FetchPlayerFrame(handle As IntPtr, buffer As IntPtr, stride As Integer)
+        Dim w As Integer, h As Integer, bpp As Integer, fps As Double, frames As Long, sec As Double
+        If GetVideoInfo(handle, w, h, bpp, fps, frames) <> 0 Then Return
+        GetFrameAt(handle, CLng(_seekSeconds * fps), buffer, stride * h, sec)
+    End Sub
+
 
     ' =========================================================================
     ' 描画エンジン関連 (HuntRenderEngine.dll - Canvas)

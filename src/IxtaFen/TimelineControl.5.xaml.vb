@@ -166,7 +166,9 @@ Partial Public Class TimelineControl
 
                         ' Set after the repack, so the playhead lands on the clip's final start.
                         Me.currentPlayheadTime = Newclip.StartTime
-                        EnsureBuffer(0, TimeLeap, newWidth)
+                        ' フレーム送り・スナップの基準は動画の fps (取れなければ 30)
+                        Me.timelineFrameRate = If(newFps > 0, newFps, 30.0)
+                        EnsureBuffer(newHandle)
                         SelectClip(Newclip, False)
                         UpdatePlayheadVisualPosition()
                         DrawAllClips(False)
@@ -376,6 +378,19 @@ Partial Public Class TimelineControl
         e.Handled = True ' ドロップ処理を完了
     End Sub
 
+    ''' <summary>
+    ''' 動画フレームの受け取りバッファ (unmanagedBuffer) を、このハンドルの動画 1 フレーム (幅×高さ×bpp) が入る大きさに保つ
+    ''' </summary>
+    Private Sub EnsureBuffer(handle As IntPtr)
+        Dim w As Integer, h As Integer, bpp As Integer
+        MediaEngine.GetVideoInfo(handle, w, h, bpp, 0, 0)
+        If w * h * bpp <= unmanagedBufferSize Then Return
+        If unmanagedBuffer <> IntPtr.Zero Then Marshal.FreeHGlobal(unmanagedBuffer)
+        unmanagedBufferSize = w * h * bpp
+        unmanagedBuffer = Marshal.AllocHGlobal(unmanagedBufferSize)
+        bufferWidth = w : bufferHeight = h : bufferBpp = bpp
+    End Sub
+
     Private Async Sub BtnScreenshot_Click(sender As Object, e As RoutedEventArgs)
         ' 1. 保存ダイアログ
         Dim sfd As New Microsoft.Win32.SaveFileDialog() With {
@@ -454,7 +469,17 @@ Partial Public Class TimelineControl
             ' 全レイヤーを合成してフル解像度でレンダリング
             Await Me.Dispatcher.InvokeAsync(Sub()
                                                 RenderPreview()
+                                                ' 合成したメインバッファ (1920x1080 BGRA) を受け取る
+                                                MediaEngine.GetFramePixels(unmanagedBuffer, bufferSize)
                                             End Sub, DispatcherPriority.Send) ' レンダリング完了をUIスレッドで確保
+
+            ' 合成結果 (BGRA) を PNG で保存
+            Dim frameBmp = System.Windows.Media.Imaging.BitmapSource.Create(finalWidth, finalHeight, 96.0, 96.0, System.Windows.Media.PixelFormats.Bgra32, Nothing, unmanagedBuffer, bufferSize, finalWidth * 4)
+            Dim encoder As New System.Windows.Media.Imaging.PngBitmapEncoder()
+            encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(frameBmp))
+            Using fs As New FileStream(saveFilePath, FileMode.Create)
+                encoder.Save(fs)
+            End Using
 
             ' ファイルハンドルの解放
             If videoHandle <> IntPtr.Zero Then

@@ -142,6 +142,98 @@ Partial Public Class TimelineControl
         End If
     End Sub
 
+    ''' <summary>
+    ''' 再生ヘッド位置のフレームを書き出しと同じ順 (背景、動画、トラック順のシェイプ・画像・テキスト・表) で合成し、D3DImage に出す
+    ''' </summary>
+    Private Sub RenderPreview()
+        If Not _isD2DInitialized Then Exit Sub
+        Dim t As Double = currentPlayheadTime
+        Dim bg = AppSettings.BackgroundColor
+
+        ' 描画中は WPF に半端な面を見せないようロックしておく
+        _d2dSource.Lock()
+        MediaEngine.BeginFrame(bg.R / 255.0F, bg.G / 255.0F, bg.B / 255.0F, 1.0F, CInt(t * 30.0), 0)
+
+        ' 一番下は再生ヘッド位置の動画クリップ
+        Dim v As VideoClip = GetVideoClipAtTime(t)
+        If v IsNot Nothing Then
+            Dim fade As Double = MediaEngine.GetFadeMultiplier(v, t, 30.0)
+            If v.IsSolidColor Then
+                MediaEngine.DrawShapeFrame(0, 1, v.SolidColor.R / 255.0F, v.SolidColor.G / 255.0F, v.SolidColor.B / 255.0F, 1.0F, 0.0F, 0.0F, 0.0F, 0.0F, 0, v.Position.X, v.Position.Y, 1920, 1080, v.Rotation, v.Scale, CSng(v.Opacity * fade), 0.0F, 0.0F, 0.0F, v.ClipID)
+            ElseIf v.IsStillImage Then
+                ' 静止画は画像クリップと同じ描き方 (サムネイルの画素を元素材の大きさで置く)
+                RenderImageToD2D(0, New ImageClip With {.Position = v.Position, .Rotation = v.Rotation, .Scale = v.Scale, .Opacity = v.Opacity,
+                                 .CropLeft = v.CropLeft, .CropTop = v.CropTop, .CropRight = v.CropRight, .CropBottom = v.CropBottom,
+                                 .Content = New ImageObject With {.FilePath = v.FilePath, .OriginalFilePath = v.OriginalFilePath, .Width = v.Width, .Height = v.Height}}, fade)
+            Else
+                ' クリップが変わったら (分割した同じファイルでも) シークから始める
+                Dim cID As Integer = v.GetHashCode()
+                If cID <> _lastVideoClipID Then _lastClipPath = Nothing
+                Dim status As String = ""
+                Dim res As Integer = GetD2DFrameProper(v, t, status)
+                ' 1 = 新しいフレーム、2 = 前のフレームのまま (書き出しの RenderMovieSub と同じ)
+                If res = 1 OrElse res = 2 Then
+                    If res = 1 Then
+                        _lastClipPath = If(String.IsNullOrEmpty(v.OriginalFilePath), v.FilePath, v.OriginalFilePath)
+                        _lastTargetFrameNum = CLng(((t - v.StartTime) + v.SourceStartTime) * v.FPS)
+                        If cID <> _lastVideoClipID Then
+                            MediaEngine.GetVideoInfo(GetHandleForClip(v), _cachedVideoW, _cachedVideoH, _cachedVideoBpp, 0, 0)
+                            _lastVideoClipID = cID
+                        End If
+                        MediaEngine.PrepareSlot(0)
+                    End If
+                    ' フレームはスロットに入っているので、バッファは渡さずスロットを描く
+                    MediaEngine.DrawImageFrame(0, IntPtr.Zero, cID, 1, _cachedVideoW, _cachedVideoH, v.Width, v.Height, v.Position.X, v.Position.Y, v.Rotation, v.Scale, CSng(v.Opacity * fade), _cachedVideoBpp, v.CropLeft, v.CropTop, Math.Max(1.0F, CSng(_cachedVideoW - v.CropLeft - v.CropRight)), Math.Max(1.0F, CSng(_cachedVideoH - v.CropTop - v.CropBottom)))
+                End If
+            End If
+        End If
+
+        ' 次にシェイプ・画像・テキスト・表を、トラック番号の大きい順に重ねる
+        For Each vc As VisualClip In projectData.Clips.OfType(Of VisualClip)().Where(Function(x) Not TypeOf x Is VideoClip).OrderBy(Function(x) x.TrackIndex).Reverse()
+            If t < vc.StartTime - 0.0001 OrElse t >= vc.StartTime + vc.Duration - 0.0001 Then Continue For
+            Dim fade As Double = MediaEngine.GetFadeMultiplier(vc, t, 30.0)
+            If TypeOf vc Is ShapeClip Then
+                Dim s As ShapeObject = DirectCast(vc, ShapeClip).Content
+                MediaEngine.DrawShapeFrame(vc.TrackIndex + 1, CInt(s.ShapeType), s.FillColor.R / 255.0F, s.FillColor.G / 255.0F, s.FillColor.B / 255.0F, CSng((100.0 - s.FillOpacity) / 100.0), s.BorderColor.R / 255.0F, s.BorderColor.G / 255.0F, s.BorderColor.B / 255.0F, CSng(s.BorderThickness), CInt(s.LineJoin), vc.Position.X, vc.Position.Y, s.Width, s.Height, vc.Rotation, vc.Scale, CSng(vc.Opacity * fade), s.OptionValue1, s.OptionValue2, s.OptionValue3, CInt(t * 30.0) + vc.ClipID)
+            ElseIf TypeOf vc Is ImageClip Then
+                RenderImageToD2D(vc.TrackIndex + 1, DirectCast(vc, ImageClip), fade)
+            ElseIf TypeOf vc Is TextClip Then
+                Dim tc As TextClip = DirectCast(vc, TextClip)
+                ' アニメーション中の状態は補間された複製なので、配置を計算し直してから描く
+                Dim obj As TextObject = tc.GetInterpolatedState(t).Item1
+                If obj.NeedsLayout Then _textRenderer.Render(obj, 1920.0, 1080.0, tc.AllContents(100))
+                MediaEngine.DrawTextToD2D(tc, obj, t, 30.0)
+            ElseIf TypeOf vc Is TableClip Then
+                _tableRenderer.DrawToD2D(DirectCast(vc, TableClip).Content, vc.Opacity * fade, TableHighlightEnabled)
+            End If
+        Next
+
+        MediaEngine.EndFrame()
+        ' 面が取れたときだけ差し替えて全体を更新する (0 = 表示するものなし)
+        UpdateD2DBackBuffer()
+        If _d2dSource.PixelWidth > 0 Then _d2dSource.AddDirtyRect(New Int32Rect(0, 0, _d2dSource.PixelWidth, _d2dSource.PixelHeight))
+        _d2dSource.Unlock()
+    End Sub
+
+    ''' <summary>
+    ''' 編集の最後に呼ぶ。未保存の印を付け、プレビューと選択枠を描き直す
+    ''' </summary>
+    Public Sub UpdateClip(isDragging As Boolean)
+        btnSaveProject.IsEnabled = True
+        RenderPreview()
+        UpdateWakuOnly()
+    End Sub
+
+    ''' <summary>
+    ''' 書き出しやスクリーンショットで描画エンジンを作り直した後、プレビューを新しい面につなぎ直す
+    ''' </summary>
+    Public Sub ResetD2DConnection()
+        MediaEngine.ReleaseRenderEngine()
+        _isD2DInitialized = False
+        InitializeD2D()
+        RenderPreview()
+    End Sub
+
     ' テスト描画メソッド（画面をランダムな色で塗りつぶす）
     Public Sub RenderD2DTest()
         If Not _isD2DInitialized Then Exit Sub
@@ -236,6 +328,32 @@ Partial Public Class TimelineControl
         DrawAllClips(False)
         e.Handled = True
     End Sub
+
+    ' 再生ヘッドのつまみをドラッグしてシークする
+    Private Sub PlayheadHandle_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles playheadHandle.MouseLeftButtonDown
+        isPlayheadDragging = True
+        playheadHandle.CaptureMouse()
+        e.Handled = True
+    End Sub
+
+    Private Sub PlayheadHandle_MouseMove(sender As Object, e As MouseEventArgs) Handles playheadHandle.MouseMove
+        If Not isPlayheadDragging OrElse timelineContentGrid.ActualWidth <= 0 Then Exit Sub
+        ' 例: 表示開始 10 秒、表示幅 20 秒、幅 800px で X = 200 なら 15 秒
+        Dim x As Double = e.GetPosition(timelineContentGrid).X
+        currentPlayheadTime = SnapToFrame(Math.Max(0.0, currentViewStartTime + (x / timelineContentGrid.ActualWidth) * currentViewDuration))
+        UpdatePlayheadVisualPosition()
+        RenderPreview()
+    End Sub
+
+    Private Sub PlayheadHandle_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs) Handles playheadHandle.MouseLeftButtonUp
+        If Not isPlayheadDragging Then Exit Sub
+        isPlayheadDragging = False
+        playheadHandle.ReleaseMouseCapture()
+        SyncVideoVolume(True)
+        UpdateWakuOnly()
+        e.Handled = True
+    End Sub
+
 #Region "再生関連"
     Private Sub btnPlayback_Click(sender As Object, e As RoutedEventArgs)
 
@@ -352,6 +470,10 @@ Partial Public Class TimelineControl
             If currentPlayheadTime >= audioClip.StartTime AndAlso currentPlayheadTime < audioClip.StartTime + audioClip.Duration Then
                 AddAudioClipToMixer(audioClip)
             End If
+        Next
+        ' 読み上げ (テキストクリップの内部オーディオ) も同じく再生ヘッドにかかるものを加える
+        For Each tc As TextClip In projectData.Clips.OfType(Of TextClip)()
+            If tc.InternalAudio IsNot Nothing AndAlso currentPlayheadTime >= tc.InternalAudio.StartTime AndAlso currentPlayheadTime < tc.InternalAudio.StartTime + tc.InternalAudio.Duration Then AddYomiageToMixer(tc, tc.InternalAudio.FilePath)
         Next
     End Sub
 
@@ -540,6 +662,163 @@ Partial Public Class TimelineControl
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
 
         btnPlayback_Click(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' 再生中、ストップウォッチから再生ヘッドを進めて描き直す。動画クリップの切り替え、途中から始まる音声の追加、終端での停止もここで行う
+    ''' </summary>
+    Private Sub MediaPlaybackTimer_Tick(sender As Object, e As EventArgs)
+        Dim prevTime As Double = currentPlayheadTime
+        Dim prevClip As VideoClip = GetVideoClipAtTime(prevTime)
+        currentPlayheadTime = playbackBaseTime + playbackStopwatch.Elapsed.TotalSeconds
+
+        ' 最後の動画クリップの終わりで止める
+        Dim videoClips = projectData.Clips.OfType(Of VideoClip)()
+        Dim endTime As Double = If(videoClips.Any(), videoClips.Max(Function(v) v.StartTime + v.Duration), 0.0)
+        If currentPlayheadTime >= endTime Then
+            currentPlayheadTime = endTime
+            btnPlayback_Click(Nothing, Nothing)
+            UpdatePlayheadVisualPosition()
+            Exit Sub
+        End If
+
+        ' 次の動画クリップに入ったら、前のデコーダーを止めて次を再生する
+        Dim nowClip As VideoClip = GetVideoClipAtTime(currentPlayheadTime)
+        If nowClip IsNot prevClip Then
+            If prevClip IsNot Nothing AndAlso Not prevClip.IsStillImage AndAlso Not prevClip.IsSolidColor Then MediaEngine.Pause(GetHandleForClip(prevClip))
+            If nowClip IsNot Nothing AndAlso Not nowClip.IsStillImage AndAlso Not nowClip.IsSolidColor Then MediaEngine.Play(GetHandleForClip(nowClip))
+            SyncVideoVolume(True)
+        End If
+
+        ' 再生中に始まった音声クリップと読み上げを加え、終わった音声クリップを外す
+        For Each ac As AudioClip In projectData.Clips.OfType(Of AudioClip)()
+            If ac.StartTime > prevTime AndAlso ac.StartTime <= currentPlayheadTime Then AddAudioClipToMixer(ac)
+            If currentPlayheadTime >= ac.StartTime + ac.Duration Then RemoveAudioFromMixer(ac.ClipID)
+        Next
+        For Each tc As TextClip In projectData.Clips.OfType(Of TextClip)()
+            If tc.InternalAudio IsNot Nothing AndAlso tc.InternalAudio.StartTime > prevTime AndAlso tc.InternalAudio.StartTime <= currentPlayheadTime Then AddYomiageToMixer(tc, tc.InternalAudio.FilePath)
+        Next
+
+        FastUpdateIndicators()
+
+        ' プレビューはフレームが変わったときだけ描く
+        Dim snapped As Double = SnapToFrame(currentPlayheadTime)
+        If snapped = _lastRenderedSnappedTime Then Exit Sub
+        _lastRenderedSnappedTime = snapped
+        RenderPreview()
+
+        ' 1 秒ごとに描画フレームレートをステータスに出す
+        _fpsFrameCount += 1
+        If Not _fpsStopwatch.IsRunning Then _fpsStopwatch.Restart()
+        If _fpsStopwatch.ElapsedMilliseconds >= 1000 Then
+            Dim mainWin = TryCast(Window.GetWindow(Me), EditorWindow)
+            If mainWin IsNot Nothing Then mainWin.txtStatusMessage.Text = $"再生中 {_fpsFrameCount * 1000.0 / _fpsStopwatch.ElapsedMilliseconds:F1} fps"
+            _fpsFrameCount = 0
+            _fpsStopwatch.Restart()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' 再生用の音声出力。ミキサーは無音でも鳴らし続け、再生・停止は入力の追加・削除で行う
+    ''' </summary>
+    Private Sub InitAudioEngine()
+        ' AddAudioClipToMixer が作る形式 (IEEE float ステレオ) に合わせる
+        _mixer = New MixingSampleProvider(WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)) With {.ReadFully = True}
+        _wasapiOut = New WasapiOut()
+        _wasapiOut.Init(_mixer)
+        _wasapiOut.Play()
+    End Sub
+
+    ''' <summary>
+    ''' ミキサーから 1 つの入力を外してリーダーを閉じる
+    ''' </summary>
+    Private Sub RemoveAudioFromMixer(clipID As Integer)
+        If Not _activeAudioReaders.ContainsKey(clipID) Then Return
+        _mixer.RemoveMixerInput(_activeAudioProviders(clipID))
+        _activeAudioReaders(clipID).Dispose()
+        _activeAudioReaders.Remove(clipID)
+        _activeAudioProviders.Remove(clipID)
+        _activeAudioTrackMap.Remove(clipID)
+    End Sub
+
+    ''' <summary>
+    ''' クリップ用のネイティブハンドルを返す。クリップごとに開き、同じファイルのハンドルが上限に達したらプールのものを共用する
+    ''' </summary>
+    Private Function GetHandleForClip(v As VideoClip) As IntPtr
+        If activeClipHandles.ContainsKey(v) Then Return activeClipHandles(v)
+        If Not fileHandlePool.ContainsKey(v.FilePath) Then fileHandlePool(v.FilePath) = New List(Of IntPtr)()
+        Dim pool As List(Of IntPtr) = fileHandlePool(v.FilePath)
+        Dim h As IntPtr = IntPtr.Zero
+        If pool.Count >= MaxOpenHandles Then
+            h = pool(0)
+        ElseIf MediaEngine.OpenMedia(v.FilePath, h, 0, 1, 0) = 0 Then
+            MediaEngine.InitializePlayback(h)
+            pool.Add(h)
+        Else
+            Return IntPtr.Zero
+        End If
+        activeClipHandles(v) = h
+        Return h
+    End Function
+
+    ''' <summary>
+    ''' 時刻 t にある動画クリップが c か (GetVideoClipAtTime と同じ判定)
+    ''' </summary>
+    Private Function ClipMatchesTime(c As VideoClip, t As Double) As Boolean
+        Return GetVideoClipAtTime(t) Is c
+    End Function
+
+    ''' <summary>
+    ''' 再生ヘッド位置の動画クリップに、動画トラックの音量・ミュートとクリップの音量を送る (変わったときだけ。force で必ず送る)
+    ''' </summary>
+    Public Sub SyncVideoVolume(force As Boolean)
+        Dim v As VideoClip = GetVideoClipAtTime(currentPlayheadTime)
+        If v Is Nothing OrElse v.IsStillImage OrElse v.IsSolidColor Then Return
+        Dim track As TrackInfo = projectData.VideoTrack
+        ' 例: クリップ 0.8、マスター 50 で 0.4。ミュート中は 0
+        Dim vol As Double = If(track.IsMuted, 0.0, v.Volume * track.MasterVolume / 100.0)
+        If Not force AndAlso vol = _lastSentVideoVolume Then Return
+        Dim h As IntPtr = GetHandleForClip(v)
+        If h = IntPtr.Zero Then Return
+        MediaEngine.SetVolume(h, vol)
+        _lastSentVideoVolume = vol
+    End Sub
+
+    ''' <summary>
+    ''' 音声フェードの倍率 (0～1)。MediaEngine.GetFadeMultiplier の音声版で、フレーム数は書き出しと同じ 30fps で秒にする
+    ''' </summary>
+    Private Function GetAudioFadeMultiplier(c As TimelineClipBase, t As Double) As Double
+        Dim fadeInFrames As Integer = 0
+        Dim fadeOutFrames As Integer = 0
+        If TypeOf c Is AudioClip Then
+            fadeInFrames = DirectCast(c, AudioClip).AudioFadeInFrames
+            fadeOutFrames = DirectCast(c, AudioClip).AudioFadeOutFrames
+        ElseIf TypeOf c Is VideoClip Then
+            fadeInFrames = DirectCast(c, VideoClip).AudioFadeInFrames
+            fadeOutFrames = DirectCast(c, VideoClip).AudioFadeOutFrames
+        End If
+
+        Dim relTime As Double = t - c.StartTime
+        Dim mult As Double = 1.0
+        If fadeInFrames > 0 AndAlso relTime < fadeInFrames / 30.0 Then mult = Math.Min(mult, relTime / (fadeInFrames / 30.0))
+        If fadeOutFrames > 0 AndAlso c.Duration - relTime < fadeOutFrames / 30.0 Then mult = Math.Min(mult, (c.Duration - relTime) / (fadeOutFrames / 30.0))
+        Return Math.Max(0.0, mult)
+    End Function
+
+    ''' <summary>
+    ''' 読み上げが有効でファイルがあれば、テキストクリップに内部オーディオを持たせ (再生中で範囲内ならミックスにも加える)、そうでなければ外す
+    ''' </summary>
+    Public Sub SyncInternalAudio(tClip As TextClip)
+        If tClip.IsYomiageEnabled AndAlso tClip.HasYomiageFile Then
+            Dim mp3Path As String = GetYomiageFilePath(tClip)
+            Using reader As New AudioFileReader(mp3Path)
+                tClip.InternalAudio = New AudioClip With {.ClipID = tClip.ClipID, .FilePath = mp3Path, .StartTime = tClip.StartTime, .Duration = reader.TotalTime.TotalSeconds, .TrackIndex = tClip.TrackIndex}
+            End Using
+            If isMediaPlaying AndAlso currentPlayheadTime >= tClip.StartTime AndAlso currentPlayheadTime < tClip.StartTime + tClip.InternalAudio.Duration Then AddYomiageToMixer(tClip, mp3Path)
+        Else
+            tClip.InternalAudio = Nothing
+            RemoveAudioFromMixer(tClip.ClipID)
+        End If
     End Sub
 #End Region
 
