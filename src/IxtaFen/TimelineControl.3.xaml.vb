@@ -40,7 +40,8 @@ Partial Public Class TimelineControl
         Dim targetClip As TimelineClipBase = TryCast(rect?.Tag, TimelineClipBase)
 
         If targetClip IsNot Nothing Then
-            Dim targetTrack = projectData.Tracks(targetClip.TrackIndex)
+            ' TrackIndex -1 は動画トラック
+            Dim targetTrack = If(targetClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(targetClip.TrackIndex))
 
             ' =========================================================
             '  再生カーソルの位置表示ロジックを、全トラック共通で統一
@@ -164,7 +165,7 @@ Partial Public Class TimelineControl
                                                     SelectClip(targetC)
                                                 End If
 
-                                                AudioEfWin.ShowDialog()
+                                                ShowFadeDialog(safeClip, True)
                                             End Sub
 
                 ctxMenu.Items.Add(menuFade2)
@@ -178,9 +179,8 @@ Partial Public Class TimelineControl
                                                     System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                     Keyboard.ClearFocus()
 
-                                                    ' VideoEditWindow を起動
-                                                    Dim videoEfWin As New VideoEditWindow(projectData) With {.Owner = Window.GetWindow(Me)}
-                                                    videoEfWin.ShowDialog()
+                                                    ' フェード設定ダイアログを映像モードで起動
+                                                    ShowFadeDialog(safeClip, False)
                                                 End Sub
                 ctxMenu.Items.Add(menuFadeVideo)
 
@@ -195,7 +195,7 @@ Partial Public Class TimelineControl
                                                         Dim targetC = targetClip
                                                         SelectClip(targetC)
                                                     End If
-                                                    AudioEfWin.ShowDialog()
+                                                    ShowFadeDialog(safeClip, True)
                                                 End Sub
                 ctxMenu.Items.Add(menuFadeAudio)
             Else
@@ -203,6 +203,8 @@ Partial Public Class TimelineControl
                                                ' ① IME状態を確実に設定（安全な隔離処理）
                                                System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                Keyboard.ClearFocus()
+
+                                               ShowFadeDialog(targetClip, False)
                                            End Sub
                 ctxMenu.Items.Add(menuFade)
             End If
@@ -521,15 +523,22 @@ Partial Public Class TimelineControl
 
 
     Private Sub TimelineSlider_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
-
+        ' スライダーの値は秒。つかんでいる間だけ再生ヘッドを動かす
+        isPlayheadDragging = True
+        sldVideoSeek_Timeline.Maximum = projectData.Clips.OfType(Of VideoClip)().Select(Function(v) v.StartTime + v.Duration).DefaultIfEmpty(0).Max()
     End Sub
 
     Private Sub TimelineSlider_PreviewMouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
-
+        isPlayheadDragging = False
+        SyncVideoVolume(True)
+        UpdateWakuOnly()
     End Sub
 
     Private Sub TimelineSlider_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
-
+        If Not isPlayheadDragging Then Return
+        currentPlayheadTime = SnapToFrame(e.NewValue)
+        UpdatePlayheadVisualPosition()
+        RenderPreview()
     End Sub
 
     ''' <summary>
@@ -603,6 +612,7 @@ Partial Public Class TimelineControl
         _selectedClips.Remove(targetClip)
 
         ' 6. UIおよび状態の更新
+        btnSaveProject.IsEnabled = True
         DrawAllClips(False)
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
     End Sub
@@ -734,6 +744,7 @@ Partial Public Class TimelineControl
             n.Scale = s.Scale
             n.Rotation = s.Rotation
             n.Opacity = s.Opacity
+            n.CropLeft = s.CropLeft : n.CropTop = s.CropTop : n.CropRight = s.CropRight : n.CropBottom = s.CropBottom
             n.FadeInFrames = s.FadeInFrames
             n.FadeOutFrames = s.FadeOutFrames
             n.AnimInDuration = s.AnimInDuration
@@ -884,6 +895,7 @@ Partial Public Class TimelineControl
         newClip.ClipID = GetNextAvailableClipID()
         projectData.Clips.Add(newClip)
         SelectClip(newClip, False)
+        btnSaveProject.IsEnabled = True
 
         Return True
     End Function
