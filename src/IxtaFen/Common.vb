@@ -239,6 +239,8 @@ Namespace IxtaFen
             End Set
         End Property
         Public Property Type As TrackType
+        ' projectData.Tracks 内の位置 (RebuildTrackUI が更新する)
+        Public Property Index As Integer
         Public Property PresetPath As String = ""
         Public Property TextSourcePath As String = ""
         Public Property TextItems As New List(Of String)

@@ -222,7 +222,7 @@ Namespace IxtaFen
             Next
         End Sub
 
-        Private Sub RenderImageToD2D(ByVal slot As Integer, ByVal clip As ImageClip, ByVal fadeMult As Double)
+        Friend Sub RenderImageToD2D(ByVal slot As Integer, ByVal clip As ImageClip, ByVal fadeMult As Double)
             Dim img As ImageObject = clip.Content
             ' The id comes from the path string, so the same path gives the same id within a run.
             Dim assetId As Integer = img.FilePath.GetHashCode()
@@ -242,7 +242,8 @@ Namespace IxtaFen
                 ' The pointer is valid only during DrawImageFrame.
                 Dim handle As GCHandle = GCHandle.Alloc(pixelBytes, GCHandleType.Pinned)
 
-                Dim asset As MediaAsset = projectData.MediaAssets.FirstOrDefault(Function(a) a.FilePath = img.FilePath)
+                ' The clip shows a thumbnail (FilePath); the asset is keyed by the original file.
+                Dim asset As MediaAsset = projectData.MediaAssets.FirstOrDefault(Function(a) a.FilePath = img.OriginalFilePath)
 
 
                 Dim scaleX As Double = 1.0
@@ -630,6 +631,572 @@ Namespace IxtaFen
                 txtVideoFrameInfo_Timeline.Text = ""
             End If
         End Sub
+
+#Region "トラックUI・タイムライン描画"
+
+        ''' <summary>
+        ''' 表示範囲の時刻をタイムライン上の X 座標に変換する
+        ''' </summary>
+        Private Function TimeToX(t As Double, width As Double) As Double
+            Return (t - currentViewStartTime) / currentViewDuration * width
+        End Function
+
+        ''' <summary>
+        ''' projectData.Tracks からトラックヘッダーとトラック Canvas (Tag = TrackInfo) を作り直し、クリップバーを描き直す
+        ''' </summary>
+        Private Sub RebuildTrackUI()
+            textTrackHeadersPanel.Children.Clear()
+            textTrackContentPanel.Children.Clear()
+
+            ' 動画トラック (EditorWindow は videoTrackHeaderBorder.Tag から TrackInfo を読む)
+            projectData.VideoTrack.Index = -1
+            videoTrackHeaderBorder.Tag = projectData.VideoTrack
+            videoTrackHeaderBorder.Background = GetTrackHeaderBrush(_activeTrackIndex = -1)
+            txtVideoMasterVolume.Text = projectData.VideoTrack.MasterVolume.ToString("F0")
+            ' 波形はクリップバーの上に重ね、クリックはバーへ通す
+            _waveformVisualHost.IsHitTestVisible = False
+            Panel.SetZIndex(_waveformVisualHost, 1)
+
+            For i As Integer = 0 To projectData.Tracks.Count - 1
+                Dim track As TrackInfo = projectData.Tracks(i)
+                track.Index = i
+                track.Height = If(IsTrackEnlarged, 31.25, 25)
+                textTrackHeadersPanel.Children.Add(CreateTrackHeader(track))
+
+                Dim trackCanvas As New Canvas With {
+                    .Tag = track,
+                    .Height = track.Height,
+                    .ClipToBounds = True,
+                    .Background = If(i Mod 2 = 0, Brushes.Transparent, New SolidColorBrush(Color.FromArgb(&H18, &HFF, &HFF, &HFF)))
+                }
+                Dim waveHost As New VisualHost With {.IsHitTestVisible = False}
+                Panel.SetZIndex(waveHost, 1)
+                trackCanvas.Children.Add(waveHost)
+                textTrackContentPanel.Children.Add(trackCanvas)
+            Next
+
+            UpdateTotalHeight()
+            DrawAllClips(False)
+        End Sub
+
+        Private Function GetTrackHeaderBrush(isActive As Boolean) As Brush
+            Return If(isActive, Brushes.SteelBlue, New SolidColorBrush(Color.FromRgb(&H3C, &H3C, &H3C)))
+        End Function
+
+        ''' <summary>
+        ''' トラック 1 本分のヘッダー: 表示・ロック・名前、音声トラックはマスター音量とミュート
+        ''' </summary>
+        Private Function CreateTrackHeader(track As TrackInfo) As Border
+            Dim header As New Border With {
+                .Tag = track,
+                .Height = track.Height,
+                .Background = GetTrackHeaderBrush(track.Index = _activeTrackIndex),
+                .BorderBrush = Brushes.Black,
+                .BorderThickness = New Thickness(0, 0, 0, 1)
+            }
+            Dim row As New DockPanel With {.Margin = New Thickness(2, 0, 2, 0)}
+
+            Dim chkVisible As New CheckBox With {.IsChecked = track.IsVisible, .ToolTip = "表示", .VerticalAlignment = VerticalAlignment.Center}
+            AddHandler chkVisible.Click, Sub(s As Object, ev As RoutedEventArgs)
+                                             track.IsVisible = (chkVisible.IsChecked = True)
+                                             btnSaveProject.IsEnabled = True
+                                             RaiseEvent RenderRequested(Me, EventArgs.Empty)
+                                         End Sub
+            Dim chkLocked As New CheckBox With {.IsChecked = track.IsLocked, .ToolTip = "ロック", .VerticalAlignment = VerticalAlignment.Center}
+            AddHandler chkLocked.Click, Sub(s As Object, ev As RoutedEventArgs)
+                                            track.IsLocked = (chkLocked.IsChecked = True)
+                                            btnSaveProject.IsEnabled = True
+                                        End Sub
+            row.Children.Add(chkVisible)
+            row.Children.Add(chkLocked)
+
+            If track.Type = TrackType.Audio Then
+                ' 動画トラックと同じく ▲▼ で音量 (Shift で 10 刻み)、Ctrl + クリックでミュート切替
+                Dim txtVolume As New TextBlock With {
+                    .Text = track.MasterVolume.ToString("F0"),
+                    .Foreground = If(track.IsMuted, Brushes.Red, Brushes.White),
+                    .VerticalAlignment = VerticalAlignment.Center,
+                    .Margin = New Thickness(4, 0, 4, 0),
+                    .ToolTip = "Ctrl+クリックでミュート"
+                }
+                Dim stepVolume = Sub(sign As Integer)
+                                     Dim stepValue As Double = If(Input.Keyboard.Modifiers.HasFlag(Input.ModifierKeys.Shift), 10, 1)
+                                     track.MasterVolume = Math.Max(0, Math.Min(100, track.MasterVolume + sign * stepValue))
+                                     txtVolume.Text = track.MasterVolume.ToString("F0")
+                                     UpdateLiveAudioVolumes(track)
+                                     btnSaveProject.IsEnabled = True
+                                 End Sub
+                AddHandler txtVolume.MouseLeftButtonDown, Sub(s As Object, ev As Input.MouseButtonEventArgs)
+                                                              If (Input.Keyboard.Modifiers And Input.ModifierKeys.Control) = Input.ModifierKeys.Control Then
+                                                                  track.IsMuted = Not track.IsMuted
+                                                                  txtVolume.Foreground = If(track.IsMuted, Brushes.Red, Brushes.White)
+                                                                  UpdateLiveAudioVolumes(track)
+                                                                  btnSaveProject.IsEnabled = True
+                                                                  ev.Handled = True
+                                                              End If
+                                                          End Sub
+                Dim btnUp As New Button With {.Content = "▲", .Width = 20, .FontSize = 8}
+                AddHandler btnUp.Click, Sub(s As Object, ev As RoutedEventArgs) stepVolume(1)
+                Dim btnDown As New Button With {.Content = "▼", .Width = 20, .FontSize = 8}
+                AddHandler btnDown.Click, Sub(s As Object, ev As RoutedEventArgs) stepVolume(-1)
+                DockPanel.SetDock(btnUp, Dock.Right)
+                DockPanel.SetDock(btnDown, Dock.Right)
+                DockPanel.SetDock(txtVolume, Dock.Right)
+                row.Children.Add(btnUp)
+                row.Children.Add(btnDown)
+                row.Children.Add(txtVolume)
+            End If
+
+            row.Children.Add(New TextBlock With {.Text = track.Name, .Foreground = Brushes.White, .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(4, 0, 0, 0), .TextTrimming = TextTrimming.CharacterEllipsis})
+            header.Child = row
+
+            ' クリックでトラック選択、上下ドラッグで並べ替え
+            AddHandler header.MouseLeftButtonDown, AddressOf TrackHeader_MouseLeftButtonDown
+            AddHandler header.MouseMove, AddressOf TrackHeader_MouseMove
+            AddHandler header.MouseLeftButtonUp, AddressOf TrackHeader_MouseLeftButtonUp
+            Return header
+        End Function
+
+        Private Sub UpdateTotalHeight()
+            currentTotalHeight = projectData.Tracks.Sum(Function(t) t.Height)
+            textTrackHeadersPanel.Height = currentTotalHeight
+            textTrackContentPanel.Height = currentTotalHeight
+        End Sub
+
+        ''' <summary>
+        ''' IsTrackEnlarged に合わせてトラックの高さ (25 / 31.25) を揃え直す
+        ''' </summary>
+        Public Sub RefreshTrackHeights()
+            RebuildTrackUI()
+        End Sub
+
+        Private Sub TimelineHeight_Click(sender As Object, e As RoutedEventArgs) Handles TimelineHeight.Click, btnToggleTimelineHeight.Click
+            ' Q キーと同じ
+            IsTrackEnlarged = Not IsTrackEnlarged
+            RefreshTrackHeights()
+        End Sub
+
+        ''' <summary>
+        ''' 行ごとのクリップ Canvas。キーは TrackIndex (-1 = 動画行)
+        ''' </summary>
+        Private Function GetClipCanvases() As Dictionary(Of Integer, Canvas)
+            Dim canvases As New Dictionary(Of Integer, Canvas) From {{-1, waveformCanvas}}
+            For Each trackCanvas As Canvas In textTrackContentPanel.Children.OfType(Of Canvas)()
+                canvases(CType(trackCanvas.Tag, TrackInfo).Index) = trackCanvas
+            Next
+            Return canvases
+        End Function
+
+        ''' <summary>
+        ''' 全クリップのバー (Rectangle, Tag = クリップ) を表示範囲に合わせて配置し、内容でラベルを付ける
+        ''' </summary>
+        Public Sub UpdateAllTextClipLayouts()
+            Dim width As Double = timelineContentGrid.ActualWidth
+            If width <= 0 OrElse currentViewDuration <= 0 Then Exit Sub
+            Dim canvases As Dictionary(Of Integer, Canvas) = GetClipCanvases()
+
+            ' 既存のバーは使い回す (ドラッグ中のバーのマウスキャプチャを切らないため)。ラベルは作り直す
+            Dim oldBars As New Dictionary(Of TimelineClipBase, Rectangle)
+            For Each cv As Canvas In canvases.Values
+                For Each el As FrameworkElement In cv.Children.OfType(Of FrameworkElement)().ToList()
+                    If TypeOf el.Tag IsNot TimelineClipBase Then Continue For
+                    If TypeOf el Is Rectangle Then
+                        oldBars(CType(el.Tag, TimelineClipBase)) = CType(el, Rectangle)
+                    Else
+                        cv.Children.Remove(el)
+                    End If
+                Next
+            Next
+
+            For Each clip As TimelineClipBase In projectData.Clips
+                Dim cv As Canvas = Nothing
+                If Not canvases.TryGetValue(clip.TrackIndex, cv) Then Continue For
+                Dim bar As Rectangle = Nothing
+                If oldBars.TryGetValue(clip, bar) Then
+                    oldBars.Remove(clip)
+                    If bar.Parent IsNot cv Then
+                        CType(bar.Parent, Canvas).Children.Remove(bar)
+                        cv.Children.Add(bar)
+                    End If
+                Else
+                    bar = New Rectangle With {.Tag = clip}
+                    AddHandler bar.MouseRightButtonDown, AddressOf TextClip_MouseRightButtonDown
+                    AddHandler bar.MouseLeftButtonUp, AddressOf TextClip_MouseLeftButtonUp
+                    cv.Children.Add(bar)
+                End If
+
+                Dim h As Double = If(clip.TrackIndex = -1, waveformTrackGrid.ActualHeight, projectData.Tracks(clip.TrackIndex).Height)
+                Dim x As Double = TimeToX(clip.StartTime, width)
+                Canvas.SetLeft(bar, x)
+                bar.Width = Math.Max(1.0, clip.Duration / currentViewDuration * width)
+                bar.Height = h
+                bar.Fill = GetClipBrush(clip)
+                bar.Stroke = If(clip.IsSelected, Brushes.Yellow, Brushes.Black)
+                bar.StrokeThickness = If(clip.IsSelected, 2.0, 1.0)
+
+                Dim label As New TextBlock With {
+                    .Tag = clip,
+                    .Text = GetClipLabel(clip),
+                    .Foreground = Brushes.White,
+                    .FontSize = 11,
+                    .IsHitTestVisible = False,
+                    .Width = Math.Max(0, bar.Width - 4),
+                    .TextTrimming = TextTrimming.CharacterEllipsis
+                }
+                Canvas.SetLeft(label, x + 2)
+                Canvas.SetTop(label, Math.Max(0, (h - 15) / 2))
+                Panel.SetZIndex(label, 2)
+                cv.Children.Add(label)
+            Next
+
+            ' 消えたクリップのバーを外す
+            For Each bar As Rectangle In oldBars.Values
+                CType(bar.Parent, Canvas).Children.Remove(bar)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' 選択中クリップのバーのラベルを内容に合わせて書き直す
+        ''' </summary>
+        Public Sub UpdateSelectedClipsTimelineText()
+            For Each cv As Canvas In GetClipCanvases().Values
+                For Each label As TextBlock In cv.Children.OfType(Of TextBlock)()
+                    Dim clip As TimelineClipBase = TryCast(label.Tag, TimelineClipBase)
+                    If clip IsNot Nothing AndAlso _selectedClips.Contains(clip) Then label.Text = GetClipLabel(clip)
+                Next
+            Next
+        End Sub
+
+        Private Function GetClipLabel(clip As TimelineClipBase) As String
+            If TypeOf clip Is TextClip Then Return If(CType(clip, TextClip).Content.Text, "").Replace(vbCr, "").Replace(vbLf, " ")
+            If TypeOf clip Is VideoClip Then
+                Dim v As VideoClip = CType(clip, VideoClip)
+                Return If(v.IsSolidColor, "単色", IO.Path.GetFileName(If(String.IsNullOrEmpty(v.OriginalFilePath), v.FilePath, v.OriginalFilePath)))
+            End If
+            If TypeOf clip Is AudioClip Then Return IO.Path.GetFileName(CType(clip, AudioClip).FilePath)
+            If TypeOf clip Is ImageClip Then Return IO.Path.GetFileName(CType(clip, ImageClip).Content.OriginalFilePath)
+            If TypeOf clip Is ShapeClip Then Return CType(clip, ShapeClip).Content.ShapeType.ToString()
+            Return "表"
+        End Function
+
+        Private Function GetClipBrush(clip As TimelineClipBase) As Brush
+            If TypeOf clip Is TextClip Then Return Brushes.DarkOrange
+            If TypeOf clip Is VideoClip Then Return Brushes.SteelBlue
+            If TypeOf clip Is AudioClip Then Return Brushes.SeaGreen
+            If TypeOf clip Is ImageClip Then Return Brushes.MediumPurple
+            If TypeOf clip Is ShapeClip Then Return Brushes.Teal
+            Return Brushes.SlateGray
+        End Function
+
+        ''' <summary>
+        ''' 動画行 (_waveformVisualHost) と音声トラック (各 Canvas の VisualHost) にクリップの WaveformData を描く
+        ''' </summary>
+        Private Sub DrawWaveform()
+            Dim width As Double = timelineContentGrid.ActualWidth
+            If width <= 0 OrElse currentViewDuration <= 0 Then Exit Sub
+            Dim wavePen As New Pen(New SolidColorBrush(Color.FromArgb(&HA0, &HFF, &HFF, &HFF)), 1.0)
+            wavePen.Freeze()
+
+            Dim videoVisual As New DrawingVisual()
+            Using dc As DrawingContext = videoVisual.RenderOpen()
+                For Each v As VideoClip In projectData.Clips.OfType(Of VideoClip)()
+                    DrawClipWaveform(dc, wavePen, v.WaveformData, v.StartTime, v.Duration, v.SourceStartTime, waveformTrackGrid.ActualHeight, width)
+                Next
+            End Using
+            _waveformVisualHost.RenderVisual = videoVisual
+
+            For Each trackCanvas As Canvas In textTrackContentPanel.Children.OfType(Of Canvas)()
+                Dim track As TrackInfo = CType(trackCanvas.Tag, TrackInfo)
+                Dim trackVisual As New DrawingVisual()
+                Using dc As DrawingContext = trackVisual.RenderOpen()
+                    For Each a As AudioClip In projectData.Clips.OfType(Of AudioClip)()
+                        If a.TrackIndex = track.Index Then DrawClipWaveform(dc, wavePen, a.WaveformData, a.StartTime, a.Duration, a.SourceStartTime, track.Height, width)
+                    Next
+                End Using
+                trackCanvas.Children.OfType(Of VisualHost)().First().RenderVisual = trackVisual
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' 1 クリップ分の波形。WaveformData は 1 秒 100 点のピーク値 (MediaEngine.CreateWaveformCacheAsync)
+        ''' </summary>
+        Private Sub DrawClipWaveform(dc As DrawingContext, pen As Pen, data As Short(), startTime As Double, duration As Double, sourceStart As Double, h As Double, width As Double)
+            If data Is Nothing OrElse data.Length = 0 Then Return
+            Dim x0 As Integer = CInt(Math.Min(width, Math.Max(0, Math.Floor(TimeToX(startTime, width)))))
+            Dim x1 As Integer = CInt(Math.Max(0, Math.Min(width, Math.Ceiling(TimeToX(startTime + duration, width)))))
+            Dim geo As New StreamGeometry()
+            Using gc As StreamGeometryContext = geo.Open()
+                For px As Integer = x0 To x1 - 1
+                    ' この 1px に入る波形データの範囲のピーク
+                    Dim i0 As Integer = CInt((currentViewStartTime + px / width * currentViewDuration - startTime + sourceStart) * 100)
+                    Dim i1 As Integer = CInt((currentViewStartTime + (px + 1) / width * currentViewDuration - startTime + sourceStart) * 100)
+                    Dim peak As Integer = 0
+                    For i As Integer = Math.Max(0, i0) To Math.Min(data.Length - 1, Math.Max(i0, i1 - 1))
+                        peak = Math.Max(peak, Math.Abs(CInt(data(i))))
+                    Next
+                    Dim amp As Double = peak / 32767.0 * h / 2
+                    gc.BeginFigure(New Point(px + 0.5, h / 2 - amp), False, False)
+                    gc.LineTo(New Point(px + 0.5, h / 2 + amp), True, False)
+                Next
+            End Using
+            geo.Freeze()
+            dc.DrawGeometry(Nothing, pen, geo)
+        End Sub
+
+        ''' <summary>
+        ''' timeRulerScrollCanvas に表示範囲 (currentViewStartTime ～ +currentViewDuration) の目盛りと時刻を描く
+        ''' </summary>
+        Private Sub DrawTimeRuler()
+            Dim width As Double = timelineContentGrid.ActualWidth
+            If width <= 0 OrElse currentViewDuration <= 0 Then Exit Sub
+            Dim host As VisualHost = timeRulerScrollCanvas.Children.OfType(Of VisualHost)().FirstOrDefault()
+            If host Is Nothing Then
+                host = New VisualHost With {.IsHitTestVisible = False}
+                timeRulerScrollCanvas.Children.Add(host)
+            End If
+
+            ' 主目盛りは 80px 以上空く最小の間隔、その 1/5 ごとに小目盛り
+            Dim steps As Double() = {0.01, 0.02, 0.05, 0.1, 0.2, 0.5, 1, 2, 5, 10, 15, 30, 60, 120, 300, 600, 900, 1800, 3600, 7200, 14400, 43200}
+            Dim majorStep As Double = steps.Where(Function(s) s / currentViewDuration * width >= 80).DefaultIfEmpty(43200).First()
+            Dim minorStep As Double = majorStep / 5
+            Dim h As Double = timeRulerScrollCanvas.ActualHeight
+            Dim tickPen As New Pen(Brushes.Gray, 1.0)
+            tickPen.Freeze()
+
+            Dim dv As New DrawingVisual()
+            Using dc As DrawingContext = dv.RenderOpen()
+                Dim n As Long = CLng(Math.Floor(currentViewStartTime / minorStep))
+                While n * minorStep <= currentViewStartTime + currentViewDuration
+                    Dim t As Double = n * minorStep
+                    Dim x As Double = TimeToX(t, width)
+                    If n Mod 5 = 0 Then
+                        dc.DrawLine(tickPen, New Point(x, 0), New Point(x, h))
+                        Dim ft As New FormattedText(TimeSpan.FromSeconds(t).ToString(If(majorStep < 1, "h\:mm\:ss\.ff", "h\:mm\:ss")), CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Segoe UI"), 10, Brushes.LightGray, 1.0)
+                        dc.DrawText(ft, New Point(x + 2, 0))
+                    Else
+                        dc.DrawLine(tickPen, New Point(x, h * 0.6), New Point(x, h))
+                    End If
+                    n += 1
+                End While
+            End Using
+            host.RenderVisual = dv
+        End Sub
+
+        ''' <summary>
+        ''' 最後に選択したクリップの両端にクリップ開始・終了のインジケーターを置く
+        ''' </summary>
+        Private Sub UpdateClipRangeIndicators()
+            Dim width As Double = timelineContentGrid.ActualWidth
+            Dim lastSelected As TimelineClipBase = _selectedClips.LastOrDefault()
+            If lastSelected Is Nothing OrElse width <= 0 OrElse currentViewDuration <= 0 Then
+                clipStartIndicator.Visibility = Visibility.Hidden
+                clipEndIndicator.Visibility = Visibility.Hidden
+                Exit Sub
+            End If
+            clipStartTransform.X = TimeToX(lastSelected.StartTime, width)
+            clipEndTransform.X = TimeToX(lastSelected.StartTime + lastSelected.Duration, width)
+            clipStartIndicator.Visibility = Visibility.Visible
+            clipEndIndicator.Visibility = Visibility.Visible
+        End Sub
+
+        Private Sub OnSizeChanged(sender As Object, e As SizeChangedEventArgs)
+            DrawAllClips(False)
+        End Sub
+
+        Private Sub OnTrackPanelSizeChanged(sender As Object, e As SizeChangedEventArgs)
+            DrawAllClips(False)
+        End Sub
+
+#End Region
+
+#Region "ルーラー操作 (上段ドラッグでスクロール、下段ドラッグで拡大縮小、クリックでシーク)"
+
+        Private Sub TimeRuler_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles timeRulerZoomCanvas.MouseLeftButtonDown, timeRulerScrollCanvas.MouseLeftButtonDown
+            isRulerDragging = True
+            isRulerZooming = (sender Is timeRulerZoomCanvas)
+            isRulerScrolling = (sender Is timeRulerScrollCanvas)
+            rulerDragStartPoint = e.GetPosition(timelineContentGrid)
+            rulerDragStartDuration = currentViewDuration
+            rulerDragStartStartTime = currentViewStartTime
+            CType(sender, UIElement).CaptureMouse()
+            e.Handled = True
+        End Sub
+
+        Private Sub TimeRuler_MouseMove(sender As Object, e As Input.MouseEventArgs) Handles timeRulerZoomCanvas.MouseMove, timeRulerScrollCanvas.MouseMove
+            If Not isRulerDragging Then Exit Sub
+            Dim width As Double = timelineContentGrid.ActualWidth
+            Dim dx As Double = e.GetPosition(timelineContentGrid).X - rulerDragStartPoint.X
+            ' クリックとドラッグを分ける (わずかな動きでは表示範囲を変えない)
+            If width <= 0 OrElse Math.Abs(dx) < SystemParameters.MinimumHorizontalDragDistance Then Exit Sub
+
+            If isRulerZooming Then
+                ' 右へ 100px で 2 倍に拡大、左で縮小。押した位置の時刻を固定する (ホイールと同じ 0.01 ～ 86400 秒)
+                Dim ratio As Double = rulerDragStartPoint.X / width
+                Dim newDuration As Double = Math.Min(86400, Math.Max(0.01, rulerDragStartDuration * Math.Pow(2, -dx / 100)))
+                currentViewStartTime = Math.Max(0, rulerDragStartStartTime + ratio * rulerDragStartDuration - ratio * newDuration)
+                currentViewDuration = newDuration
+            ElseIf isRulerScrolling Then
+                ' 掴んだ時刻がマウスについてくる
+                currentViewStartTime = Math.Max(0, rulerDragStartStartTime - dx / width * rulerDragStartDuration)
+            End If
+            DrawAllClips(False)
+        End Sub
+
+        Private Sub TimeRuler_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs) Handles timeRulerZoomCanvas.MouseLeftButtonUp, timeRulerScrollCanvas.MouseLeftButtonUp
+            If Not isRulerDragging Then Exit Sub
+            Dim pos As System.Windows.Point = e.GetPosition(timelineContentGrid)
+            Dim width As Double = timelineContentGrid.ActualWidth
+            isRulerDragging = False
+            isRulerZooming = False
+            isRulerScrolling = False
+            CType(sender, UIElement).ReleaseMouseCapture()
+
+            ' 動かさずに離したらその位置へ再生カーソルを移動 (MovePlayheadFrames と同じ更新)
+            If Math.Abs(pos.X - rulerDragStartPoint.X) < SystemParameters.MinimumHorizontalDragDistance AndAlso width > 0 Then
+                currentPlayheadTime = SnapToFrame(Math.Max(0.0, currentViewStartTime + pos.X / width * currentViewDuration))
+                UpdatePlayheadVisualPosition()
+                RaiseEvent RenderRequested(Me, EventArgs.Empty)
+            End If
+            e.Handled = True
+        End Sub
+
+#End Region
+
+#Region "トラックの選択・並べ替え・追加"
+
+        ''' <summary>
+        ''' トラックを選択する (-1 = 動画トラック)。F4/F5 のジャンプはこのトラックのクリップを使う
+        ''' </summary>
+        Private Sub SelectTrack(index As Integer)
+            _activeTrackIndex = index
+            videoTrackHeaderBorder.Background = GetTrackHeaderBrush(index = -1)
+            For Each header As Border In textTrackHeadersPanel.Children.OfType(Of Border)()
+                header.Background = GetTrackHeaderBrush(CType(header.Tag, TrackInfo).Index = index)
+            Next
+            RaiseEvent TrackSelected(If(index = -1, projectData.VideoTrack, projectData.Tracks(index)))
+        End Sub
+
+        Private Sub VideoTrackHeader_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
+            SelectTrack(-1)
+        End Sub
+
+        Private Sub TrackHeader_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
+            Dim header As Border = CType(sender, Border)
+            SelectTrack(CType(header.Tag, TrackInfo).Index)
+            ' ドラッグでの並べ替えに備える
+            _draggedTrackHeader = header
+            _trackDragStartPoint = e.GetPosition(textTrackHeadersPanel)
+            header.CaptureMouse()
+            e.Handled = True
+        End Sub
+
+        Private Sub TrackHeader_MouseMove(sender As Object, e As Input.MouseEventArgs)
+            If _draggedTrackHeader Is Nothing OrElse _isDraggingTrack Then Exit Sub
+            If Math.Abs(e.GetPosition(textTrackHeadersPanel).Y - _trackDragStartPoint.Y) >= SystemParameters.MinimumVerticalDragDistance Then
+                _isDraggingTrack = True
+                _draggedTrackHeader.Opacity = 0.5
+            End If
+        End Sub
+
+        Private Sub TrackHeader_MouseLeftButtonUp(sender As Object, e As Input.MouseButtonEventArgs)
+            If _draggedTrackHeader Is Nothing Then Exit Sub
+            Dim track As TrackInfo = CType(_draggedTrackHeader.Tag, TrackInfo)
+            _draggedTrackHeader.Opacity = 1.0
+            _draggedTrackHeader.ReleaseMouseCapture()
+            _draggedTrackHeader = Nothing
+            If Not _isDraggingTrack Then Exit Sub
+            _isDraggingTrack = False
+
+            ' 離した位置のトラック番号 (上下にはみ出したら先頭・末尾)
+            Dim y As Double = e.GetPosition(textTrackHeadersPanel).Y
+            Dim newIndex As Integer = projectData.Tracks.Count - 1
+            Dim bottom As Double = 0
+            For i As Integer = 0 To projectData.Tracks.Count - 1
+                bottom += projectData.Tracks(i).Height
+                If y < bottom Then newIndex = i : Exit For
+            Next
+            If newIndex = track.Index Then Exit Sub
+
+            ' 並べ替え後も各クリップが自分のトラックに残るよう TrackIndex を付け替える
+            Dim oldOrder As List(Of TrackInfo) = projectData.Tracks.ToList()
+            projectData.Tracks.Move(track.Index, newIndex)
+            For Each clip As TimelineClipBase In projectData.Clips
+                If clip.TrackIndex >= 0 Then clip.TrackIndex = projectData.Tracks.IndexOf(oldOrder(clip.TrackIndex))
+                ' 読み上げ音声 (InternalAudio) はテキストクリップと同じトラックに付いていく
+                Dim tc As TextClip = TryCast(clip, TextClip)
+                If tc IsNot Nothing AndAlso tc.InternalAudio IsNot Nothing Then tc.InternalAudio.TrackIndex = tc.TrackIndex
+            Next
+            If _activeTrackIndex >= 0 Then _activeTrackIndex = projectData.Tracks.IndexOf(oldOrder(_activeTrackIndex))
+
+            RebuildTrackUI()
+            btnSaveProject.IsEnabled = True
+            RaiseEvent RequestLayerRebuild()
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
+        End Sub
+
+        Private Function GetClipsOfActiveTrack() As List(Of TimelineClipBase)
+            Return projectData.Clips.Where(Function(c) c.TrackIndex = _activeTrackIndex).OrderBy(Function(c) c.StartTime).ToList()
+        End Function
+
+        ''' <summary>
+        ''' 再生カーソルをクリップの先頭へ移動する (MovePlayheadFrames と同じ更新)
+        ''' </summary>
+        Private Sub MovePlayheadToClip(c As TimelineClipBase)
+            currentPlayheadTime = SnapToFrame(c.StartTime)
+            UpdatePlayheadVisualPosition()
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>
+        ''' 同じ種類のトラックの連番 (トラック名用)
+        ''' </summary>
+        Private Function GetNextTrackSequenceNumber(t As TrackType) As Integer
+            Return projectData.Tracks.Where(Function(track) track.Type = t).Count() + 1
+        End Function
+
+        ''' <summary>
+        ''' 使われていない TrackID (トラックフォルダ名)
+        ''' </summary>
+        Private Function GetNextAvailableTrackID() As Integer
+            Return projectData.Tracks.Select(Function(t) t.TrackID).DefaultIfEmpty(0).Max() + 1
+        End Function
+
+        Private Sub BtnAddTextTrack_Click(sender As Object, e As RoutedEventArgs) Handles btnAddTextTrack.Click
+            If Not IsIndividualSelectionMode Then
+                InsertNewTrack(TrackType.Text)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' 起動時設定 (PresetNameWindow の「起動時設定として保存」= textpreset\default.dat) を既定にしたテキストトラック
+        ''' </summary>
+        Private Sub MenuAddDefaultTrack_Click(sender As Object, e As RoutedEventArgs) Handles menuAddDefaultTrack.Click
+            If Not IsIndividualSelectionMode Then
+                AddPresetTextTrack(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "textpreset", "default.dat"))
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' 選んだプリセットを既定にしたテキストトラック
+        ''' </summary>
+        Private Sub MenuAddPresetTrack_Click(sender As Object, e As RoutedEventArgs) Handles menuAddPresetTrack.Click
+            If IsIndividualSelectionMode Then Exit Sub
+            Dim presetWindow As New PresetNameWindow(PresetNameWindow.PresetMode.Load) With {.Owner = Window.GetWindow(Me)}
+            If presetWindow.ShowDialog() = True Then
+                AddPresetTextTrack(presetWindow.SelectedPresetPath)
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' 新しいテキストクリップは TrackInfo.DefaultTextSetting から始まる
+        ''' </summary>
+        Private Sub AddPresetTextTrack(presetPath As String)
+            Dim newTrack As TrackInfo = InsertNewTrack(TrackType.Text)
+            newTrack.PresetPath = presetPath
+            newTrack.DefaultTextSetting = LoadTextPreset(presetPath)
+        End Sub
+
+#End Region
     End Class
 
 End Namespace
