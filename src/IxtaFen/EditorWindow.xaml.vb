@@ -155,6 +155,8 @@ Namespace IxtaFen
             ' Audio panel changes do not trigger a full render. They only update live volumes on
             ' the track of the last selected audio clip, and do nothing when none is selected.
             AddHandler _audioSettingsPanel.RenderRequested, Sub(s, ev)
+                                                                ' 音量の変更は UpdateClip を通らないので、ここで未保存状態にする
+                                                                _timelineControl.btnSaveProject.IsEnabled = True
                                                                 Dim lastAudio = _timelineControl.SelectedAudioClips.OfType(Of AudioClip)().LastOrDefault()
                                                                 If lastAudio IsNot Nothing Then
                                                                     Dim t As TrackInfo = _timelineControl.Tracks(lastAudio.TrackIndex)
@@ -2764,13 +2766,14 @@ Namespace IxtaFen
             Catch ex As Exception
             End Try
 
-            ' This removes the Tracks/BU_* folders and every Tracks/<track>/BU folder. Errors are
-            ' swallowed, and one failure skips the remaining deletions.
+            ' This removes the <project>/BU_* folders and every <project>/<track>/BU folder, where
+            ' DeleteClipDirect moves deleted clip files. Errors are swallowed, and one failure skips
+            ' the remaining deletions.
             Try
-                ' track関連のバックアップフォルダ削除処理
-                Dim tracksDir As String = Path.Combine(Me.projectFolderPath, "Tracks")
+                ' track関連のバックアップフォルダ削除処理 (トラックフォルダはプロジェクト直下)
+                Dim tracksDir As String = Me.projectFolderPath
                 If Directory.Exists(tracksDir) Then
-                    ' Tracks直下の BU_ フォルダ削除
+                    ' プロジェクト直下の BU_ フォルダ削除
                     Dim backupDirs As String() = Directory.GetDirectories(tracksDir, "BU_*")
                     For Each bdir In backupDirs
                         Directory.Delete(bdir, True)

@@ -211,8 +211,8 @@ Partial Public Class TimelineControl
 
                 ' ================= (1) トラック情報をプロジェクトに追加 =================
                 If Not isVideoTrack AndAlso Not currentTrack Is Nothing Then
-                    ' The track must be in Tracks before its clips are added through
-                    ' Tracks(trackCounter).
+                    ' The track is added before its clips, whose TrackIndex is its position in
+                    ' Tracks (trackCounter).
                     Me.Dispatcher.Invoke(Sub() projectData.Tracks.Add(currentTrack))
                 End If
                 ' =================================================================================================
@@ -719,7 +719,8 @@ Partial Public Class TimelineControl
                             End If
 
                             ' メインスレッドへのUI登録を同期実行 (子要素の登録順序を保証)
-                            Me.Dispatcher.Invoke(Sub() If isVideoTrack Then projectData.VideoTrack.Clips.Add(c) Else projectData.Tracks(trackCounter).Clips.Add(c))
+                            ' クリップはトラックごとではなく projectData.Clips に集約し、TrackIndex で所属を表す
+                            Me.Dispatcher.Invoke(Sub() projectData.Clips.Add(c))
                         End If
                     End If
                 Next
@@ -732,6 +733,484 @@ Partial Public Class TimelineControl
 
 #End Region
 
+#End Region
+
+#Region "プロジェクトの新規作成・読込・保存"
+    ''' <summary>
+    ''' 新規プロジェクト: 動画トラックのみ (トラック・クリップなし) で開始し、再開時に見つかるよう保存する
+    ''' </summary>
+    Public Async Function InitializeNewProject() As Task
+        timelineFrameRate = 30.0
+        currentViewStartTime = 0
+        currentViewDuration = 60.0
+        currentPlayheadTime = 0
+        RefreshAfterProjectOpened()
+        Await SaveProject(False, btnSaveProject)
+    End Function
+
+    ''' <summary>
+    ''' プロジェクトフォルダの project.hveproj を読み込む。無い場合は新規プロジェクトとして開く
+    ''' </summary>
+    Public Async Function LoadProject() As Task
+        timelineFrameRate = 30.0
+        Dim filePath As String = Path.Combine(projectFolderPath, "project.hveproj")
+        If Not File.Exists(filePath) Then
+            Await InitializeNewProject()
+            Return
+        End If
+
+        ' 読込本体は Dispatcher.Invoke でコレクションに追加するため、UIスレッド外で実行する
+        Try
+            Await Task.Run(Sub() LoadProject(filePath))
+        Catch ex As Exception
+            MessageBox.Show("プロジェクトの読み込みに失敗しました: " & ex.Message)
+        End Try
+
+        ' 読み上げ音声を再生に参加させる
+        For Each tc As TextClip In projectData.Clips.OfType(Of TextClip)().ToList()
+            SyncInternalAudio(tc)
+        Next
+        RefreshAfterProjectOpened()
+        RaiseEvent ProgressFinished()
+    End Function
+
+    ''' <summary>
+    ''' 開いた直後のタイムラインとプレビューの再構築。読み込み直後は未変更として保存ボタンを無効にする
+    ''' </summary>
+    Private Sub RefreshAfterProjectOpened()
+        RebuildTrackUI()
+        UpdateClip(False)
+        btnSaveProject.IsEnabled = False
+    End Sub
+
+    ''' <summary>
+    ''' 読込時の一枚目のフレーム取得先 (UIスレッドで生成・使用する)
+    ''' </summary>
+    Private ReadOnly Property BmpSurface As WriteableBitmap
+        Get
+            If previewBitmap Is Nothing Then previewBitmap = New WriteableBitmap(1920, 1080, 96, 96, PixelFormats.Bgra32, Nothing)
+            Return previewBitmap
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' ファイル上のプロジェクトフォルダ基準の相対パスを絶対パスに戻す
+    ''' </summary>
+    Private Function GetInternalPath(p As String) As String
+        If String.IsNullOrEmpty(p) OrElse Path.IsPathRooted(p) Then Return p
+        Return Path.Combine(projectFolderPath, p)
+    End Function
+
+    ''' <summary>
+    ''' ファイル上の実行ファイルフォルダ基準の相対パスを絶対パスに戻す
+    ''' </summary>
+    Private Function GetAppRelativePath(p As String) As String
+        If String.IsNullOrEmpty(p) OrElse Path.IsPathRooted(p) Then Return p
+        Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, p)
+    End Function
+
+    ''' <summary>
+    ''' 保存用: baseDir 配下のパスは相対パスに、それ以外はそのまま返す (GetInternalPath / GetAppRelativePath の逆)
+    ''' </summary>
+    Private Shared Function ToStoredPath(p As String, baseDir As String) As String
+        If String.IsNullOrEmpty(p) Then Return ""
+        Dim rel As String = Path.GetRelativePath(baseDir, p)
+        Return If(rel.StartsWith("..") OrElse Path.IsPathRooted(rel), p, rel)
+    End Function
+
+    ''' <summary>
+    ''' PresetNameWindow.SaveToFile が書く Key=Value 形式 (.prs / default.dat) を TextObject に読み込む
+    ''' </summary>
+    Friend Function LoadTextPreset(path As String) As TextObject
+        If Not File.Exists(path) Then Return Nothing
+        Dim t As New TextObject()
+        Dim adj As New System.Windows.Point()
+        For Each line As String In File.ReadAllLines(path, System.Text.Encoding.UTF8)
+            Dim kv As String() = line.Split(New Char() {"="c}, 2)
+            If kv.Length <> 2 Then Continue For
+            Dim v As String = kv(1)
+            Select Case kv(0)
+                Case "DefaultFontFamily" : t.DefaultFontFamily = New FontFamily(v)
+                Case "DefaultFontSize" : t.DefaultFontSize = Double.Parse(v)
+                Case "DefaultFontWeight" : t.DefaultFontWeight = Integer.Parse(v)
+                Case "DefaultBrush"
+                    t.DefaultBrush = New SolidColorBrush(DirectCast(ColorConverter.ConvertFromString(v), Color))
+                    t.DefaultBrush.Freeze()
+                Case "DefaultSkewAngle" : t.DefaultSkewAngle = Double.Parse(v)
+                Case "GlobalKerning" : t.GlobalKerning = Double.Parse(v)
+                Case "LineSpacing" : t.LineSpacing = Double.Parse(v)
+                Case "LineHeight" : t.LineHeight = Double.Parse(v)
+                Case "TextAlignment" : t.TextAlignment = DirectCast([Enum].Parse(GetType(System.Windows.TextAlignment), v), System.Windows.TextAlignment)
+                Case "HorizontalAlignment" : t.HorizontalAlignment = DirectCast([Enum].Parse(GetType(System.Windows.HorizontalAlignment), v), System.Windows.HorizontalAlignment)
+                Case "VerticalAlignment" : t.VerticalAlignment = DirectCast([Enum].Parse(GetType(System.Windows.VerticalAlignment), v), System.Windows.VerticalAlignment)
+                Case "AdjustX" : adj.X = Double.Parse(v)
+                Case "AdjustY" : adj.Y = Double.Parse(v)
+                Case "IsLayoutIncludingDecoration" : t.IsLayoutIncludingDecoration = Boolean.Parse(v)
+                Case "IsVertical" : t.IsVertical = Boolean.Parse(v)
+                Case "Palette" : t.PaletteColors = v.Split(New Char() {","c}).ToList()
+                Case "ShadowEnabled" : t.IsShadowEnabled = Boolean.Parse(v)
+                Case "ShadowColor" : t.ShadowColor = DirectCast(ColorConverter.ConvertFromString(v), Color)
+                Case "ShadowSize" : t.ShadowSize = Double.Parse(v)
+                Case "ShadowBlur" : t.ShadowBlur = Double.Parse(v)
+                Case "ShadowAngle" : t.ShadowAngle = Double.Parse(v)
+                Case "Base_IsVisible" : t.BaseSettings.IsVisible = Boolean.Parse(v)
+                Case "Base_GlobalOpacity" : t.BaseSettings.GlobalOpacity = Double.Parse(v)
+                Case "Base_FillColor" : t.BaseSettings.FillColor = DirectCast(ColorConverter.ConvertFromString(v), Color)
+                Case "Base_FillOpacity" : t.BaseSettings.FillOpacity = Double.Parse(v)
+                Case "Base_BorderColor" : t.BaseSettings.BorderColor = DirectCast(ColorConverter.ConvertFromString(v), Color)
+                Case "Base_BorderThickness" : t.BaseSettings.BorderThickness = Double.Parse(v)
+                Case "Base_Shape" : t.BaseSettings.Shape = DirectCast([Enum].Parse(GetType(AppClipboard.TelopBaseShape), v), AppClipboard.TelopBaseShape)
+                Case "Base_ShapeOption" : t.BaseSettings.ShapeOption = Double.Parse(v)
+                Case "Base_PaddingTop" : t.BaseSettings.PaddingTop = Double.Parse(v)
+                Case "Base_PaddingBottom" : t.BaseSettings.PaddingBottom = Double.Parse(v)
+                Case "Base_PaddingLeft" : t.BaseSettings.PaddingLeft = Double.Parse(v)
+                Case "Base_PaddingRight" : t.BaseSettings.PaddingRight = Double.Parse(v)
+                Case Else
+                    ' "Dec1_Type" など: 装飾レイヤー (1〜5)
+                    If kv(0).StartsWith("Dec") AndAlso kv(0).Length > 5 Then
+                        Dim d = t.Decorations(Integer.Parse(kv(0).Substring(3, 1)) - 1)
+                        Select Case kv(0).Substring(5)
+                            Case "Type" : d.Type = DirectCast([Enum].Parse(GetType(DecorationType), v), DecorationType)
+                            Case "Color" : d.Color = DirectCast(ColorConverter.ConvertFromString(v), Color)
+                            Case "Size" : d.Size = Double.Parse(v)
+                        End Select
+                    End If
+            End Select
+        Next
+        t.AdjustPosition = adj
+        Return t
+    End Function
+
+    ''' <summary>
+    ''' テキストクリップの [SLOT_n] ブロックを1つ読み込む。i は [/SLOT_n] の行で止まる
+    ''' </summary>
+    Private Sub LoadTextState(slot As TextObject, lines As String(), ByRef i As Integer, headerLine As String)
+        Dim endTag As String = headerLine.Replace("[", "[/")
+        i += 1
+        While i < lines.Length AndAlso lines(i).Trim() <> endTag
+            Dim lt As String = lines(i).Trim()
+            If lt = "[CONTENT]" Then
+                Dim textLines As New List(Of String)()
+                i += 1
+                While i < lines.Length AndAlso lines(i).Trim() <> "[/CONTENT]"
+                    textLines.Add(lines(i))
+                    i += 1
+                End While
+                slot.Text = String.Join(vbCrLf, textLines)
+            ElseIf lt = "[CHARDATA]" Then
+                ' 複製元スロットの文字を引き継がないよう、読み込む前に空にする
+                slot.Characters.Clear()
+                i += 1
+                While i < lines.Length AndAlso lines(i).Trim() <> "[/CHARDATA]"
+                    Dim p As String() = lines(i).Trim().Split(New Char() {"|"c})
+                    If p.Length >= 9 Then
+                        Dim charBrush As New SolidColorBrush(DirectCast(ColorConverter.ConvertFromString(p(3)), Color))
+                        charBrush.Freeze()
+                        Dim ci As New CharacterInfo With {
+                            .Character = ChrW(Integer.Parse(p(0))), .FontFamily = New FontFamily(p(1)), .FontSize = Double.Parse(p(2)), .Brush = charBrush,
+                            .RotationAngle = Double.Parse(p(4)), .SkewAngle = Double.Parse(p(5)), .Kerning = Double.Parse(p(6)),
+                            .Offset = New System.Windows.Point(Double.Parse(p(7)), Double.Parse(p(8))),
+                            .FontWeight = If(p.Length >= 14, Integer.Parse(p(13)), 400)
+                        }
+                        If p.Length >= 13 Then
+                            ci.CharRotX = Double.Parse(p(9)) : ci.CharRotY = Double.Parse(p(10))
+                            ci.CharPivotOffsetX = Double.Parse(p(11)) : ci.CharPivotOffsetY = Double.Parse(p(12))
+                        End If
+                        slot.Characters.Add(ci)
+                    End If
+                    i += 1
+                End While
+            Else
+                Dim kv As String() = lt.Split(New Char() {"="c}, 2)
+                If kv.Length = 2 Then
+                    Dim v As String() = kv(1).Split(New Char() {"|"c})
+                    Select Case kv(0)
+                        Case "Alignments"
+                            slot.TextAlignment = DirectCast(Integer.Parse(v(0)), System.Windows.TextAlignment) : slot.HorizontalAlignment = DirectCast(Integer.Parse(v(1)), System.Windows.HorizontalAlignment) : slot.VerticalAlignment = DirectCast(Integer.Parse(v(2)), System.Windows.VerticalAlignment)
+                        Case "AdjustPosition" : slot.AdjustPosition = New System.Windows.Point(Double.Parse(v(0)), Double.Parse(v(1)))
+                        Case "Rotation" : slot.Rotation = Double.Parse(kv(1))
+                        Case "DefaultFont"
+                            slot.DefaultFontFamily = New FontFamily(v(0)) : slot.DefaultFontSize = Double.Parse(v(1)) : slot.DefaultSkewAngle = Double.Parse(v(2))
+                            If v.Length >= 4 Then slot.DefaultFontWeight = Integer.Parse(v(3))
+                        Case "DefaultColor"
+                            slot.DefaultBrush = New SolidColorBrush(DirectCast(ColorConverter.ConvertFromString(kv(1)), Color))
+                            slot.DefaultBrush.Freeze()
+                        Case "Palette" : slot.PaletteColors = kv(1).Split(New Char() {","c}).ToList()
+                        Case "LayoutIncludingDecoration" : slot.IsLayoutIncludingDecoration = Boolean.Parse(kv(1))
+                        Case "IsVertical" : slot.IsVertical = Boolean.Parse(kv(1))
+                        Case "GlobalKerning" : slot.GlobalKerning = Double.Parse(kv(1))
+                        Case "LineSpacing" : slot.LineSpacing = Double.Parse(kv(1))
+                        Case "LineHeight" : slot.LineHeight = Double.Parse(kv(1))
+                        Case "Shadow"
+                            slot.IsShadowEnabled = Boolean.Parse(v(0)) : slot.ShadowColor = DirectCast(ColorConverter.ConvertFromString(v(1)), Color)
+                            slot.ShadowSize = Double.Parse(v(2)) : slot.ShadowAngle = Double.Parse(v(3)) : slot.ShadowBlur = Double.Parse(v(4))
+                        Case "Base"
+                            With slot.BaseSettings
+                                .IsVisible = Boolean.Parse(v(0)) : .GlobalOpacity = Double.Parse(v(1)) : .FillColor = DirectCast(ColorConverter.ConvertFromString(v(2)), Color) : .FillOpacity = Double.Parse(v(3)) : .BorderColor = DirectCast(ColorConverter.ConvertFromString(v(4)), Color) : .BorderThickness = Double.Parse(v(5))
+                                .Shape = DirectCast(Integer.Parse(v(6)), AppClipboard.TelopBaseShape) : .ShapeOption = Double.Parse(v(7)) : .PaddingTop = Double.Parse(v(8)) : .PaddingBottom = Double.Parse(v(9)) : .PaddingLeft = Double.Parse(v(10)) : .PaddingRight = Double.Parse(v(11))
+                            End With
+                        Case "Dec1", "Dec2", "Dec3", "Dec4", "Dec5"
+                            With slot.Decorations(Integer.Parse(kv(0).Substring(3)) - 1)
+                                .Type = DirectCast(Integer.Parse(v(0)), DecorationType) : .Color = DirectCast(ColorConverter.ConvertFromString(v(1)), Color) : .Size = Double.Parse(v(2))
+                            End With
+                    End Select
+                End If
+            End If
+            i += 1
+        End While
+    End Sub
+
+    ''' <summary>
+    ''' LoadProject が読む形式でプロジェクトを保存する。保存中はボタンに表示し、終了後に元の表示へ戻す
+    ''' </summary>
+    Public Async Function SaveProject(flag As Boolean, saveButton As Button) As Task
+        ' 保存を始めた時点で未変更扱いにする (保存中の編集は再び有効にする)
+        saveButton.IsEnabled = False
+        Dim originalContent As Object = saveButton.Content
+        saveButton.Content = "保存中..."
+        ' 内容はUIスレッドで組み立て (編集中のコレクションを別スレッドで列挙しない)、書き込みのみ別スレッドで行う
+        Dim files As Dictionary(Of String, String) = BuildProjectFiles()
+        Await Task.Run(Sub() WriteProjectFiles(files))
+        saveButton.Content = originalContent
+    End Function
+
+    ''' <summary>
+    ''' ファイルパスと内容の組をまとめて UTF-8 で書き出す (フォルダが無ければ作る)
+    ''' </summary>
+    Friend Shared Sub WriteProjectFiles(files As Dictionary(Of String, String))
+        For Each kv In files
+            Directory.CreateDirectory(Path.GetDirectoryName(kv.Key))
+            File.WriteAllText(kv.Key, kv.Value, System.Text.Encoding.UTF8)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' project.hveproj、トラックごとの trackdata.hvetrack と &lt;ClipID&gt;.hveclip の内容を組み立てる
+    ''' </summary>
+    Private Function BuildProjectFiles() As Dictionary(Of String, String)
+        Dim files As New Dictionary(Of String, String)()
+        Dim sb As New System.Text.StringBuilder()
+        sb.AppendLine("[PROPERTIES]")
+        sb.AppendLine($"PlayheadTime={currentPlayheadTime}")
+        sb.AppendLine($"ViewStartTime={currentViewStartTime}")
+        sb.AppendLine($"ViewDuration={currentViewDuration}")
+        sb.AppendLine($"IsTrackEnlarged={projectData.IsTrackEnlarged}")
+        sb.AppendLine($"ProjectBackgroundColor={projectData.ProjectBackgroundColor}")
+        sb.AppendLine("[TRACK_ORDER]")
+        sb.AppendLine("Video" & String.Concat(projectData.Tracks.Select(Function(t) "," & t.TrackID)))
+        sb.AppendLine("[MEDIAPOOL]")
+        For Each a As MediaAsset In projectData.MediaAssets
+            sb.AppendLine($"{a.FilePath}|{ToStoredPath(a.ThumbnailPath, projectFolderPath)}|{ToStoredPath(a.ProxyFilePath, projectFolderPath)}|{a.IsProxyReady}|{a.OriginalWidth}|{a.OriginalHeight}|{a.AudioDuration}")
+        Next
+        sb.AppendLine("[/MEDIAPOOL]")
+        files(Path.Combine(projectFolderPath, "project.hveproj")) = sb.ToString()
+
+        ' 動画トラック (Index=-1, フォルダ "Video") と各トラック (フォルダ名 = TrackID)
+        For ti As Integer = -1 To projectData.Tracks.Count - 1
+            Dim t As TrackInfo = If(ti = -1, projectData.VideoTrack, projectData.Tracks(ti))
+            Dim folder As String = Path.Combine(projectFolderPath, If(ti = -1, "Video", t.TrackID.ToString()))
+            Dim trackIndex As Integer = ti
+            Dim clips As List(Of TimelineClipBase) = projectData.Clips.Where(Function(c) c.TrackIndex = trackIndex).ToList()
+            sb.Clear()
+            sb.AppendLine("[TRACK_INFO]")
+            sb.AppendLine($"Index={ti}|Name={t.Name}|{t.Height}|{t.IsVisible}|{t.IsLocked}|{CInt(t.Type)}|{ToStoredPath(t.PresetPath, AppDomain.CurrentDomain.BaseDirectory)}|{t.TextSourcePath}|{t.LastTextSelectedIndex}|{t.MasterVolume}|{t.IsMuted}")
+            sb.AppendLine("[CLIPS]")
+            sb.AppendLine(String.Join(",", clips.Select(Function(c) c.ClipID.ToString())))
+            files(Path.Combine(folder, "trackdata.hvetrack")) = sb.ToString()
+            For Each c As TimelineClipBase In clips
+                files(Path.Combine(folder, c.ClipID & ".hveclip")) = BuildClipFile(c)
+            Next
+        Next
+        Return files
+    End Function
+
+    ''' <summary>
+    ''' 1クリップ分の .hveclip の内容。LoadProject が読むタグをクリップの種類ごとに書く
+    ''' </summary>
+    Private Function BuildClipFile(c As TimelineClipBase) As String
+        Dim typeName As String = If(TypeOf c Is VideoClip, "VIDEO", If(TypeOf c Is TextClip, "TEXT", If(TypeOf c Is ShapeClip, "SHAPE", If(TypeOf c Is TableClip, "TABLE", If(TypeOf c Is ImageClip, "IMAGE", "AUDIO")))))
+        Dim sb As New System.Text.StringBuilder()
+        sb.AppendLine("BEGIN " & typeName)
+        sb.AppendLine($"ClipID={c.ClipID}")
+        sb.AppendLine($"StartTime={c.StartTime}")
+        sb.AppendLine($"Duration={c.Duration}")
+
+        Dim vc As VisualClip = TryCast(c, VisualClip)
+        If vc IsNot Nothing Then
+            sb.AppendLine($"AnimInDuration={vc.AnimInDuration}")
+            sb.AppendLine($"AnimOutDuration={vc.AnimOutDuration}")
+            sb.AppendLine($"AnimInEasing={CInt(vc.AnimInEasing)}")
+            sb.AppendLine($"AnimOutEasing={CInt(vc.AnimOutEasing)}")
+            sb.AppendLine($"Rotation={vc.Rotation}")
+            sb.AppendLine($"Scale={vc.Scale}")
+            sb.AppendLine($"Opacity={vc.Opacity}")
+            sb.AppendLine($"FadeInFrames={vc.FadeInFrames}")
+            sb.AppendLine($"FadeOutFrames={vc.FadeOutFrames}")
+            sb.AppendLine($"Crop={vc.CropLeft}|{vc.CropTop}|{vc.CropRight}|{vc.CropBottom}")
+            sb.AppendLine($"RotX={vc.RotX}")
+            sb.AppendLine($"RotY={vc.RotY}")
+            sb.AppendLine($"DeformScale={vc.DeformScale}")
+            sb.AppendLine($"FocalLength={vc.FocalLength}")
+            sb.AppendLine($"EulerOrder={vc.EulerOrder}")
+            sb.AppendLine($"PivotOffset={vc.PivotOffsetX}|{vc.PivotOffsetY}")
+            sb.AppendLine($"DeformEditMode={vc.DeformEditMode}")
+            sb.AppendLine($"EffectType={vc.EffectType}")
+            sb.AppendLine($"EffectStrength={vc.EffectStrength}")
+            sb.AppendLine($"EffectArea={vc.EffectX}|{vc.EffectY}|{vc.EffectWidth}|{vc.EffectHeight}")
+        End If
+
+        If TypeOf c Is VideoClip Then
+            Dim v = DirectCast(c, VideoClip)
+            sb.AppendLine($"FilePath={ToStoredPath(v.FilePath, projectFolderPath)}")
+            sb.AppendLine($"OriginalFilePath={v.OriginalFilePath}")
+            sb.AppendLine($"Volume={v.Volume}")
+            sb.AppendLine($"AudioFadeInFrames={v.AudioFadeInFrames}")
+            sb.AppendLine($"AudioFadeOutFrames={v.AudioFadeOutFrames}")
+            sb.AppendLine($"SourceStartTime={v.SourceStartTime}")
+            sb.AppendLine($"Size={v.Width}|{v.Height}")
+            sb.AppendLine($"IsStillImage={v.IsStillImage}")
+            sb.AppendLine($"ThumbnailPath={ToStoredPath(v.ThumbnailPath, projectFolderPath)}")
+            sb.AppendLine($"IsSolidColor={v.IsSolidColor}")
+            sb.AppendLine($"SolidColor={v.SolidColor}")
+            sb.AppendLine($"TransInType={CInt(v.TransInType)}")
+            sb.AppendLine($"TransInDuration={v.TransInDuration}")
+            sb.AppendLine($"TransOutType={CInt(v.TransOutType)}")
+            sb.AppendLine($"TransOutDuration={v.TransOutDuration}")
+        ElseIf TypeOf c Is TextClip Then
+            Dim tc = DirectCast(c, TextClip)
+            sb.AppendLine($"IsYomiageEnabled={tc.IsYomiageEnabled}")
+            sb.AppendLine($"HasYomiageFile={tc.HasYomiageFile}")
+            sb.AppendLine($"TtsPitch={tc.TtsPitch}")
+            sb.AppendLine($"TtsTempo={tc.TtsTempo}")
+            sb.AppendLine($"TtsVoiceIndex={tc.TtsVoiceIndex}")
+            For Each slotNum As Integer In tc.AllContents.Keys.OrderBy(Function(k) k)
+                Dim t As TextObject = tc.AllContents(slotNum)
+                sb.AppendLine($"[SLOT_{slotNum}]")
+                sb.AppendLine($"Alignments={CInt(t.TextAlignment)}|{CInt(t.HorizontalAlignment)}|{CInt(t.VerticalAlignment)}")
+                sb.AppendLine($"AdjustPosition={t.AdjustPosition.X}|{t.AdjustPosition.Y}")
+                sb.AppendLine($"Rotation={t.Rotation}")
+                sb.AppendLine($"DefaultFont={t.DefaultFontFamily.Source}|{t.DefaultFontSize}|{t.DefaultSkewAngle}|{t.DefaultFontWeight}")
+                sb.AppendLine($"DefaultColor={DirectCast(t.DefaultBrush, SolidColorBrush).Color}")
+                sb.AppendLine($"Palette={String.Join(",", t.PaletteColors)}")
+                sb.AppendLine($"LayoutIncludingDecoration={t.IsLayoutIncludingDecoration}")
+                sb.AppendLine($"IsVertical={t.IsVertical}")
+                sb.AppendLine($"GlobalKerning={t.GlobalKerning}")
+                sb.AppendLine($"LineSpacing={t.LineSpacing}")
+                sb.AppendLine($"LineHeight={t.LineHeight}")
+                sb.AppendLine($"Shadow={t.IsShadowEnabled}|{t.ShadowColor}|{t.ShadowSize}|{t.ShadowAngle}|{t.ShadowBlur}")
+                With t.BaseSettings
+                    sb.AppendLine($"Base={ .IsVisible}|{ .GlobalOpacity}|{ .FillColor}|{ .FillOpacity}|{ .BorderColor}|{ .BorderThickness}|{CInt(.Shape)}|{ .ShapeOption}|{ .PaddingTop}|{ .PaddingBottom}|{ .PaddingLeft}|{ .PaddingRight}")
+                End With
+                For d As Integer = 0 To 4
+                    sb.AppendLine($"Dec{d + 1}={CInt(t.Decorations(d).Type)}|{t.Decorations(d).Color}|{t.Decorations(d).Size}")
+                Next
+                sb.AppendLine("[CONTENT]")
+                If t.Text <> "" Then sb.AppendLine(t.Text)
+                sb.AppendLine("[/CONTENT]")
+                sb.AppendLine("[CHARDATA]")
+                For Each ch As CharacterInfo In t.Characters
+                    sb.AppendLine($"{AscW(ch.Character)}|{ch.FontFamily.Source}|{ch.FontSize}|{DirectCast(ch.Brush, SolidColorBrush).Color}|{ch.RotationAngle}|{ch.SkewAngle}|{ch.Kerning}|{ch.Offset.X}|{ch.Offset.Y}|{ch.CharRotX}|{ch.CharRotY}|{ch.CharPivotOffsetX}|{ch.CharPivotOffsetY}|{ch.FontWeight}")
+                Next
+                sb.AppendLine("[/CHARDATA]")
+                sb.AppendLine($"[/SLOT_{slotNum}]")
+            Next
+        ElseIf TypeOf c Is ShapeClip Then
+            Dim s = DirectCast(c, ShapeClip).Content
+            sb.AppendLine($"ShapeType={CInt(s.ShapeType)}")
+            sb.AppendLine($"FillColor={s.FillColor}")
+            sb.AppendLine($"FillOpacity={s.FillOpacity}")
+            sb.AppendLine($"BorderColor={s.BorderColor}")
+            sb.AppendLine($"BorderThickness={s.BorderThickness}")
+            sb.AppendLine($"LineJoin={CInt(s.LineJoin)}")
+            sb.AppendLine($"OptionValue1={s.OptionValue1}")
+            sb.AppendLine($"OptionValue2={s.OptionValue2}")
+            sb.AppendLine($"OptionValue3={s.OptionValue3}")
+            sb.AppendLine($"IsSizeSynced={s.IsSizeSynced}")
+            sb.AppendLine($"Size={s.Width}|{s.Height}")
+        ElseIf TypeOf c Is TableClip Then
+            Dim tb = DirectCast(c, TableClip).Content
+            sb.AppendLine($"Border={tb.BorderColor}|{tb.BorderThickness}|{CInt(tb.BorderLineJoin)}")
+            sb.AppendLine($"Columns={String.Join(",", tb.ColumnWidths)}")
+            sb.AppendLine($"Rows={String.Join(",", tb.RowHeights)}")
+            With tb.TitleCell
+                sb.AppendLine($"TitleData={ .Text}|{ .FontFamily.Source}|{ .FontSize}|{ .TextColor}|{ .BackgroundColor}|{CInt(.HorizontalAlignment)}|{CInt(.VerticalAlignment)}|{ .OffsetX}|{ .OffsetY}|{ .FontWeight}")
+            End With
+            sb.AppendLine("[CELLS]")
+            For Each cell As TableCell In tb.Cells
+                sb.AppendLine($"{cell.RowIndex}|{cell.ColIndex}|{cell.Text}|{cell.FontFamily.Source}|{cell.FontSize}|{cell.TextColor}|{cell.BackgroundColor}|{CInt(cell.HorizontalAlignment)}|{CInt(cell.VerticalAlignment)}|{cell.OffsetX}|{cell.OffsetY}|{cell.CellImagePath}|{cell.FontWeight}")
+            Next
+            sb.AppendLine("[/CELLS]")
+        ElseIf TypeOf c Is ImageClip Then
+            Dim im = DirectCast(c, ImageClip).Content
+            sb.AppendLine($"FilePath={ToStoredPath(im.FilePath, projectFolderPath)}")
+            sb.AppendLine($"OriginalFilePath={im.OriginalFilePath}")
+            sb.AppendLine($"Size={im.Width}|{im.Height}")
+        ElseIf TypeOf c Is AudioClip Then
+            Dim ac = DirectCast(c, AudioClip)
+            sb.AppendLine($"FilePath={ac.FilePath}")
+            sb.AppendLine($"Volume={ac.Volume}")
+            sb.AppendLine($"AudioFadeInFrames={ac.AudioFadeInFrames}")
+            sb.AppendLine($"AudioFadeOutFrames={ac.AudioFadeOutFrames}")
+            sb.AppendLine($"SourceStartTime={ac.SourceStartTime}")
+        End If
+
+        ' 位置はスロット読込 (Position をスロットの AdjustPosition にする) の後で戻すため最後に書く
+        If vc IsNot Nothing Then sb.AppendLine($"Position={vc.Position.X}|{vc.Position.Y}")
+        sb.AppendLine("END " & typeName)
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>
+    ''' 保存ボタン: 未保存の変更を保存する
+    ''' </summary>
+    Private Async Sub btnSaveProject_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveProject.Click
+        Await SaveProject(False, btnSaveProject)
+    End Sub
+#End Region
+
+#Region "終了処理"
+    ''' <summary>
+    ''' 終了時: タイマー・音声出力・動画のネイティブハンドルを解放する
+    ''' </summary>
+    Public Sub DisposeAllResources()
+        mediaPlaybackTimer.Stop()
+
+        ' 音声: ミキサー入力とリーダーを破棄してから出力を止める
+        StopAudioPlayback()
+        If _wasapiOut IsNot Nothing Then
+            _wasapiOut.Stop()
+            _wasapiOut.Dispose()
+            _wasapiOut = Nothing
+        End If
+
+        ' 動画ハンドル: 同じハンドルが複数の辞書に入っているため一度ずつ閉じる
+        Dim allHandles As New HashSet(Of IntPtr)(activeClipHandles.Values)
+        For Each hList As List(Of IntPtr) In fileHandlePool.Values
+            allHandles.UnionWith(hList)
+        Next
+        allHandles.UnionWith(pathHandleMap.Values)
+        For Each h As IntPtr In allHandles
+            If h <> IntPtr.Zero Then MediaEngine.CloseMedia(h)
+        Next
+        activeClipHandles.Clear()
+        fileHandlePool.Clear()
+        pathHandleMap.Clear()
+        initializedHandles.Clear()
+
+        If unmanagedBuffer <> IntPtr.Zero Then
+            Marshal.FreeHGlobal(unmanagedBuffer)
+            unmanagedBuffer = IntPtr.Zero
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Background 優先度までの処理を済ませる (ExportWindow / MainWindow の DoEventsWPF と同じ)
+    ''' </summary>
+    Public Sub DoEventsWPF()
+        Dim frame = New DispatcherFrame()
+        System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, Sub(f As DispatcherFrame) f.Continue = False, frame)
+        System.Windows.Threading.Dispatcher.PushFrame(frame)
+    End Sub
 #End Region
 
 End Class

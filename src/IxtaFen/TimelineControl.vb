@@ -159,8 +159,9 @@ Namespace IxtaFen
         ' ビジュアル要素とクリップのマッピング辞書
         Private _visualToClipMap As New Dictionary(Of System.Windows.Media.Visual, VisualClip)
 
-        Private _timelineZoomRateNormal As Double
-        Private _timelineZoomRateShift As Double
+        ' ホイール 1 段あたりの拡大縮小率 (Shift で大きく)
+        Private _timelineZoomRateNormal As Double = 0.2
+        Private _timelineZoomRateShift As Double = 1.0
 
         Private _lastSentVideoVolume As Double
 
@@ -281,59 +282,30 @@ Namespace IxtaFen
         ''' </summary>
         Public Shared Property AppSettings As New GlobalAppSettings
 
-#End Region
-
-#Region "コントロール"
-
         ''' <summary>
-        ''' WithEvents means any Handles clause on these fields is moved to the new object when a
-        ''' field is reassigned, and detached when the field is set to Nothing.
+        ''' 環境設定ダイアログが保存した setting.hvedat の値を AppSettings に読み込む。
+        ''' ファイルがなければ既定値のまま。読み取りは AppConfigWindow.ReadSettingsFile を共用する。
         ''' </summary>
-        Friend WithEvents TimelineRootGrid As Grid
-        Friend WithEvents txtVideoFrameInfo_Timeline As TextBlock
-        Friend WithEvents btnExportVideo As Button
-        Friend WithEvents btnPlayback_Timeline As Button
-        Friend WithEvents btnstartPlayback_Timeline As Button
-        Friend WithEvents btnScreenshot As Button
-        Friend WithEvents btnSaveProject As Button
-        Friend WithEvents btnAddTextTrack As Button
-        Friend WithEvents menuAddDefaultTrack As MenuItem
-        Friend WithEvents menuAddPresetTrack As MenuItem
-        Friend WithEvents btnAddShapeTrack As Button
-        Friend WithEvents btnAddTableTrack As Button
-        Friend WithEvents btnAddImageTrack As Button
-        Friend WithEvents btnAddAudioTrack As Button
-        Friend WithEvents btnAddDogaTrack As Button
-        Friend WithEvents videoTrackHeaderBorder As Border
-        Friend WithEvents txtVideoMasterVolume As TextBlock
-        Friend WithEvents btnVideoVolUp As Button
-        Friend WithEvents btnVideoVolDown As Button
-        Friend WithEvents textTrackHeadersScrollViewer As ScrollViewer
-        Friend WithEvents textTrackHeadersPanel As StackPanel
-        Friend WithEvents timelineContentGrid As Grid
-        Friend WithEvents timeRulerScrollCanvas As Canvas
-        Friend WithEvents timeRulerZoomCanvas As Canvas
-        Friend WithEvents waveformTrackGrid As Grid
-        Friend WithEvents waveformCanvas As Canvas
-        Friend WithEvents textTrackContentScrollViewer As ScrollViewer
-        Friend WithEvents textTrackContentPanel As StackPanel
-        Friend WithEvents mouseCursorIndicator As Canvas
-        Friend WithEvents mouseCursorTransform As TranslateTransform
-        Friend WithEvents mouseCursorLine As Rectangle
-        Friend WithEvents clipStartIndicator As Canvas
-        Friend WithEvents clipStartTransform As TranslateTransform
-        Friend WithEvents clipStartLine As Rectangle
-        Friend WithEvents clipEndIndicator As Canvas
-        Friend WithEvents clipEndTransform As TranslateTransform
-        Friend WithEvents clipEndLine As Rectangle
-        Friend WithEvents playheadContainer As Canvas
-        Friend WithEvents playheadTransform As TranslateTransform
-        Friend WithEvents playheadLine As Rectangle
-        Friend WithEvents playheadHandle As Grid
-        Friend WithEvents txtTimelineTimeDisplay As TextBlock
-        Friend WithEvents sldVideoSeek_Timeline As Slider
-        Friend WithEvents TimelineHeight As Button
-        Friend WithEvents btnToggleTimelineHeight As Button
+        Public Sub LoadAppSettings()
+            AppConfigWindow.ReadSettingsFile(
+                Sub(key As String, value As String)
+                    Select Case key
+                        Case "DefaultClipDuration" : AppSettings.DefaultClipDuration = Double.Parse(value)
+                        Case "AutoSaveInterval" : AppSettings.AutoSaveInterval = Integer.Parse(value)
+                        Case "DefaultTrackEnlarged" : AppSettings.DefaultTrackEnlarged = Boolean.Parse(value)
+                        Case "DefaultExportPath" : AppSettings.DefaultExportPath = value
+                        Case "OpenFolderAfterExport" : AppSettings.OpenFolderAfterExport = Boolean.Parse(value)
+                        Case "BackgroundColor"
+                            ' ダイアログと同じく、不正な色は白にして後続のキーを読み続ける
+                            Try
+                                AppSettings.BackgroundColor = CType(System.Windows.Media.ColorConverter.ConvertFromString(value), System.Windows.Media.Color)
+                            Catch
+                                AppSettings.BackgroundColor = System.Windows.Media.Colors.White
+                            End Try
+                        Case "HighQualityProxy" : AppSettings.Ga42 = Boolean.Parse(value)
+                    End Select
+                End Sub)
+        End Sub
 
 #End Region
 
