@@ -141,7 +141,7 @@ Partial Public Class ExportWindow
     ''' <summary>
     ''' Pushes a nested dispatcher frame that ends once queued work at Background priority has run.
     ''' </summary>
-    Private Sub DoEventsWPF()
+    Friend Shared Sub DoEventsWPF()
         Dim frame = New DispatcherFrame()
         System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, Sub(f As DispatcherFrame) f.Continue = False, frame)
         System.Windows.Threading.Dispatcher.PushFrame(frame)
@@ -873,8 +873,12 @@ Partial Public Class ExportWindow
     ' --- 全ての音声トラックを一つに束ねて最終的な一本の音声ファイルを生成する ---
     Private Async Function MixAudioTracksAsync(baseAudioPath As String, outputAudioPath As String) As Task
         Dim audioClips = _projectData.Clips.OfType(Of AudioClip)().ToList()
-        ' テキストクリップの読み上げ音声（InternalAudio）も他の音声クリップと同じく加える
-        audioClips.AddRange(_projectData.Clips.OfType(Of TextClip)().Where(Function(t) t.InternalAudio IsNot Nothing AndAlso Not audioClips.Contains(t.InternalAudio)).Select(Function(t) t.InternalAudio))
+        ' テキストクリップの読み上げ音声（InternalAudio）も他の音声クリップと同じく加える。
+        ' トラックの並べ替え・挿入の後でも、いまテキストクリップがあるトラックで混ぜる
+        For Each t In _projectData.Clips.OfType(Of TextClip)().Where(Function(x) x.InternalAudio IsNot Nothing)
+            t.InternalAudio.TrackIndex = t.TrackIndex
+            If Not audioClips.Contains(t.InternalAudio) Then audioClips.Add(t.InternalAudio)
+        Next
 
         ' オーディオクリップが存在しない場合は、音声をコピーして終了
         If audioClips.Count = 0 Then

@@ -1122,9 +1122,6 @@ Namespace IxtaFen
             projectData.Tracks.Move(track.Index, newIndex)
             For Each clip As TimelineClipBase In projectData.Clips
                 If clip.TrackIndex >= 0 Then clip.TrackIndex = projectData.Tracks.IndexOf(oldOrder(clip.TrackIndex))
-                ' 読み上げ音声 (InternalAudio) はテキストクリップと同じトラックに付いていく
-                Dim tc As TextClip = TryCast(clip, TextClip)
-                If tc IsNot Nothing AndAlso tc.InternalAudio IsNot Nothing Then tc.InternalAudio.TrackIndex = tc.TrackIndex
             Next
             If _activeTrackIndex >= 0 Then _activeTrackIndex = projectData.Tracks.IndexOf(oldOrder(_activeTrackIndex))
 

@@ -428,6 +428,7 @@ Partial Public Class TimelineControl
 
         ' 指定インデックスにトラックを挿入
         projectData.Tracks.Insert(insertIndex, newTrack)
+        btnSaveProject.IsEnabled = True
 
         ' 3. トラックに紐づくすべてのクリップUI、ラベル、座標、セパレーターを一気に再構築
         RebuildTrackUI()

@@ -1204,12 +1204,10 @@ Partial Public Class TimelineControl
     End Sub
 
     ''' <summary>
-    ''' Background 優先度までの処理を済ませる (ExportWindow / MainWindow の DoEventsWPF と同じ)
+    ''' Background 優先度までの処理を済ませる (ExportWindow.DoEventsWPF を共用)
     ''' </summary>
     Public Sub DoEventsWPF()
-        Dim frame = New DispatcherFrame()
-        System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Background, Sub(f As DispatcherFrame) f.Continue = False, frame)
-        System.Windows.Threading.Dispatcher.PushFrame(frame)
+        ExportWindow.DoEventsWPF()
     End Sub
 #End Region
 

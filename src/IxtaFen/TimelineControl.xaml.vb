@@ -514,8 +514,9 @@ Partial Public Class TimelineControl
             Else
                 Dim track = If(aClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(aClip.TrackIndex))
                 ' Gain is clip volume times track master as a fraction. For example, 0.8 with a
-                ' master of 50 gives 0.4. TrackIndex -1 selects the video track.
-                volumeProvider.Volume = CSng(aClip.Volume * (track.MasterVolume / 100.0F))
+                ' master of 50 gives 0.4, and a muted track gives 0 (as UpdateLiveAudioVolumes does).
+                ' TrackIndex -1 selects the video track.
+                volumeProvider.Volume = CSng(aClip.Volume * (track.MasterVolume / 100.0F) * If(track.IsMuted, 0, 1))
             End If
 
             _mixer.AddMixerInput(volumeProvider)
