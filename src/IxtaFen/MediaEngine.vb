@@ -132,12 +132,13 @@ Public Class MediaEngine
     End Function
 
     ''' <summary>
-    ''' SeekTo の時刻のフレームを buffer (1 行 stride バイト、動画の高さ分) に取り出す
+    ''' SeekTo の時刻のフレームを buffer (1 行 stride バイト、動画の高さ分) に取り出す。
+    ''' プレイヤーの面は 1080p 固定なので、それより高い動画でも 1080 行分を超えて書かない
     ''' </summary>
     Public Shared Sub FetchPlayerFrame(handle As IntPtr, buffer As IntPtr, stride As Integer)
         Dim w As Integer, h As Integer, bpp As Integer, fps As Double, frames As Long, sec As Double
         If GetVideoInfo(handle, w, h, bpp, fps, frames) <> 0 Then Return
-        GetFrameAt(handle, CLng(_seekSeconds * fps), buffer, stride * h, sec)
+        GetFrameAt(handle, CLng(_seekSeconds * fps), buffer, stride * Math.Min(h, 1080), sec)
     End Sub
 
 
