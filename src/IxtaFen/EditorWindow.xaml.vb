@@ -737,6 +737,9 @@ Namespace IxtaFen
 
                                 ' 選択を分割後の右側クリップに再度切り替える
                                 _timelineControl.SelectClip(newClip, False)
+                                ' 分割は済んでいるので、下の C の分割を重ねない
+                                e.Handled = True
+                                Return
                             End If
                         End If
 
@@ -2707,7 +2710,7 @@ Namespace IxtaFen
         ''' <summary>
         ''' This is an Async Sub, so WPF reads e.Cancel when the handler first awaits. Every path
         ''' that awaits sets Cancel before doing so. The Yes path saves, then calls Close again;
-        ''' that second call returns at the first line and the window closes.
+        ''' that second call finds the project unchanged and goes through the cleanup below.
         ''' </summary>
         Private Async Sub EditorWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs)
 
@@ -2716,16 +2719,14 @@ Namespace IxtaFen
             If _isFinalSaving Then Return
             ' 確認中に自動保存が走らないようタイマーを止める
             StopAutoSaveTimer()
-            ' 保存ボタンが無効（未変更）なら、ダイアログなしでウィンドウを隠す
+            ' 保存ボタンが無効（未変更）なら、ダイアログなしでウィンドウを隠して後片付けへ進む
+            ' (隠すだけで閉じないと、最後のウィンドウが残りアプリが終了しない)
+            Dim result As MessageBoxResult = MessageBoxResult.No
             If Not _timelineControl.btnSaveProject.IsEnabled Then
-                ' An unchanged project hides the window instead of closing it. The cleanup below
-                ' is not reached on this path.
-                e.Cancel = True
                 Me.Hide()
-                Return
+            Else
+                result = MessageBox.Show("終了前にプロジェクトを保存しますか？", "保存確認", MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
             End If
-
-            Dim result = MessageBox.Show("終了前にプロジェクトを保存しますか？", "保存確認", MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
 
             Select Case result
                 Case MessageBoxResult.Cancel
@@ -2734,15 +2735,14 @@ Namespace IxtaFen
                     RestartAutoSaveTimer()
                     Return
                 Case MessageBoxResult.No
-                    ' Only the No answer continues into the cleanup and DisposeAllResources below.
+                    ' No (or an unchanged project) continues into the cleanup and DisposeAllResources below.
                     _isFinalSaving = True ' 保存せずに終了処理へ
                 Case MessageBoxResult.Yes
                     e.Cancel = True
                     Await _timelineControl.SaveProject(False, _timelineControl.btnSaveProject)
                     ' プロジェクト保存後にサムネイルを生成
                     SaveProjectThumbnail()
-                    _isFinalSaving = True
-                    ' 保存完了後にウィンドウを閉じる
+                    ' 保存完了後にウィンドウを閉じる (保存済みなので、再度の Closing で後片付けをして閉じる)
                     Me.Close()
                     Return
             End Select

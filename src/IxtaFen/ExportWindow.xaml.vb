@@ -651,6 +651,8 @@ Partial Public Class ExportWindow
         Catch ex As Exception
             ' WriteAllText overwrites the previous fatal log each time.
             File.WriteAllText(System.IO.Path.Combine(_projectFolderPath, "Export_FATAL_Error.log"), $"[FATAL] {DateTime.Now}{vbCrLf}{ex.Message}{vbCrLf}{ex.StackTrace}")
+            ' 映像の工程以降で失敗すると描画エンジンは作り直されているので、失敗時もプレビューをつなぎ直す
+            _timelineControl.ResetD2DConnection()
             MessageBox.Show($"書き出し中にエラーが発生しました: {ex.Message}")
         Finally
             ' waku is always set back to 0 here, whatever it held before the export.
@@ -1279,8 +1281,9 @@ Partial Public Class ExportWindow
                            End Try
                        End Sub)
 
-        ' The cache is emptied after export, and the preview's D2D is set up again.
-        _originalHandles.Clear()
+        ' The cache is emptied after export (its handles closed). The Finally above has already
+        ' rebuilt the engine at the preview's size; the caller re-attaches the preview.
+        CloseAllOriginalHandles()
         _timelineControl.InitializeD2D()
         If _stopRequested Then Throw New OperationCanceledException()
         sw.Stop()

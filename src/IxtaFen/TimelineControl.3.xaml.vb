@@ -480,6 +480,8 @@ Partial Public Class TimelineControl
     Private Sub BtnExportVideo_Click(sender As Object, e As RoutedEventArgs)
         ' 個別編集モード中は書き出しメニュー自体を無効化する
         If Me.IsIndividualSelectionMode Then Return
+        ' 再生中なら止める (再生のタイマーが書き出し中の描画エンジンに描かないように)
+        If isMediaPlaying Then btnPlayback_Click(Nothing, Nothing)
         ' Because ShowDialog is modal, ExportStarted and ExportFinished bracket the whole export
         ' dialog.
         RaiseEvent ExportStarted()

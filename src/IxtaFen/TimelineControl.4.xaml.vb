@@ -254,6 +254,8 @@ Partial Public Class TimelineControl
         Dim fe As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
         Dim clip As TimelineClipBase = TryCast(fe?.Tag, TimelineClipBase)
         If clip Is Nothing Then Return
+        ' 設定パネルの入力欄からフォーカスを外す（EditorWindow のショートカットキーを効かせる。プレビューのクリックと同じ）
+        Input.Keyboard.Focus(Me)
 
         ' Shift は追加選択。選択済みのクリップを掴んだ場合は複数選択のまま（まとめて移動）
         Dim isShift As Boolean = (Input.Keyboard.Modifiers And Input.ModifierKeys.Shift) = Input.ModifierKeys.Shift
@@ -309,6 +311,7 @@ Partial Public Class TimelineControl
                 DirectCast(newClip, ShapeClip).Content.CenterPosition = newClip.Position ' 中心座標をシンクロ
             Case TrackType.Table
                 newClip = New TableClip() With {.Position = New Point(960, 540)}
+                DirectCast(newClip, TableClip).Content.Position = newClip.Position ' 表の描画位置も同じ座標に
             Case Else
                 Return
         End Select

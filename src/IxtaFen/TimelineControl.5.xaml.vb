@@ -369,6 +369,8 @@ Partial Public Class TimelineControl
                         ' UI 更新と再描画をリクエスト
                         UpdatePlayheadVisualPosition()
                         DrawAllClips(False)
+                        ' 音声は UpdateClip を通らないので、ここで未保存状態にする
+                        btnSaveProject.IsEnabled = True
                     End If
 
                 End If

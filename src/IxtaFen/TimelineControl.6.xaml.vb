@@ -344,7 +344,7 @@ Partial Public Class TimelineControl
                                         ' integer enum values.
                                         If cellParts.Length >= 11 Then
                                             Dim cell As New TableCell With {
-                        .RowIndex = Integer.Parse(cellParts(0)), .ColIndex = Integer.Parse(cellParts(1)), .Text = cellParts(2),
+                        .RowIndex = Integer.Parse(cellParts(0)), .ColIndex = Integer.Parse(cellParts(1)), .Text = cellParts(2).Replace("\n", vbCrLf),
                         .FontFamily = New FontFamily(cellParts(3)), .FontSize = Double.Parse(cellParts(4)),
                         .TextColor = CType(ColorConverter.ConvertFromString(cellParts(5)), Media.Color),
                         .BackgroundColor = CType(ColorConverter.ConvertFromString(cellParts(6)), Media.Color),
@@ -598,7 +598,7 @@ Partial Public Class TimelineControl
                                                             ' ★修正: 要素数を18 (0-17) から 9 (0-8) のチェックに変更
                                                             If td.Length >= 9 Then
                                                                 With DirectCast(vc, TableClip).Content.TitleCell
-                                                                    .Text = td(0) : .FontFamily = New FontFamily(td(1)) : .FontSize = Double.Parse(td(2))
+                                                                    .Text = td(0).Replace("\n", vbCrLf) : .FontFamily = New FontFamily(td(1)) : .FontSize = Double.Parse(td(2))
                                                                     .TextColor = DirectCast(ColorConverter.ConvertFromString(td(3)), Media.Color)
                                                                     .BackgroundColor = DirectCast(ColorConverter.ConvertFromString(td(4)), Media.Color)
                                                                     ' ★StringAlignment から System.Windows.TextAlignment へ
@@ -779,6 +779,8 @@ Partial Public Class TimelineControl
     ''' </summary>
     Private Sub RefreshAfterProjectOpened()
         RebuildTrackUI()
+        ' プレビューの選択枠レイヤーを載せる (InsertNewTrack と同じ)
+        RaiseEvent RequestLayerRebuild()
         UpdateClip(False)
         btnSaveProject.IsEnabled = False
     End Sub
@@ -1132,12 +1134,13 @@ Partial Public Class TimelineControl
             sb.AppendLine($"Border={tb.BorderColor}|{tb.BorderThickness}|{CInt(tb.BorderLineJoin)}")
             sb.AppendLine($"Columns={String.Join(",", tb.ColumnWidths)}")
             sb.AppendLine($"Rows={String.Join(",", tb.RowHeights)}")
+            ' セルの文字は複数行になりうるので、改行は 1 行に収まる "\n" で書く (読込で戻す)
             With tb.TitleCell
-                sb.AppendLine($"TitleData={ .Text}|{ .FontFamily.Source}|{ .FontSize}|{ .TextColor}|{ .BackgroundColor}|{CInt(.HorizontalAlignment)}|{CInt(.VerticalAlignment)}|{ .OffsetX}|{ .OffsetY}|{ .FontWeight}")
+                sb.AppendLine($"TitleData={ .Text.Replace(vbCr, "").Replace(vbLf, "\n")}|{ .FontFamily.Source}|{ .FontSize}|{ .TextColor}|{ .BackgroundColor}|{CInt(.HorizontalAlignment)}|{CInt(.VerticalAlignment)}|{ .OffsetX}|{ .OffsetY}|{ .FontWeight}")
             End With
             sb.AppendLine("[CELLS]")
             For Each cell As TableCell In tb.Cells
-                sb.AppendLine($"{cell.RowIndex}|{cell.ColIndex}|{cell.Text}|{cell.FontFamily.Source}|{cell.FontSize}|{cell.TextColor}|{cell.BackgroundColor}|{CInt(cell.HorizontalAlignment)}|{CInt(cell.VerticalAlignment)}|{cell.OffsetX}|{cell.OffsetY}|{cell.CellImagePath}|{cell.FontWeight}")
+                sb.AppendLine($"{cell.RowIndex}|{cell.ColIndex}|{cell.Text.Replace(vbCr, "").Replace(vbLf, "\n")}|{cell.FontFamily.Source}|{cell.FontSize}|{cell.TextColor}|{cell.BackgroundColor}|{CInt(cell.HorizontalAlignment)}|{CInt(cell.VerticalAlignment)}|{cell.OffsetX}|{cell.OffsetY}|{cell.CellImagePath}|{cell.FontWeight}")
             Next
             sb.AppendLine("[/CELLS]")
         ElseIf TypeOf c Is ImageClip Then

@@ -49,6 +49,7 @@ Partial Public Class TimelineControl
                                             projectData.VideoTrack.MasterVolume = Math.Min(100, projectData.VideoTrack.MasterVolume + stepValue)
                                             txtVideoMasterVolume.Text = projectData.VideoTrack.MasterVolume.ToString("F0")
                                             SyncVideoVolume(False)
+                                            btnSaveProject.IsEnabled = True
                                         End Sub
 
         AddHandler btnVideoVolDown.Click, Sub(s As Object, ev As RoutedEventArgs)
@@ -56,6 +57,7 @@ Partial Public Class TimelineControl
                                               projectData.VideoTrack.MasterVolume = Math.Max(0, projectData.VideoTrack.MasterVolume - stepValue)
                                               txtVideoMasterVolume.Text = projectData.VideoTrack.MasterVolume.ToString("F0")
                                               SyncVideoVolume(False)
+                                              btnSaveProject.IsEnabled = True
                                           End Sub
 
         _textRenderer.SetTimelineControl(Me)
@@ -81,9 +83,13 @@ Partial Public Class TimelineControl
                                                                      videoTrack.IsMuted = Not videoTrack.IsMuted
                                                                      txtVideoMasterVolume.Foreground = If(videoTrack.IsMuted, Brushes.Red, Brushes.White)
                                                                      SyncVideoVolume(True)
+                                                                     btnSaveProject.IsEnabled = True
                                                                      ev.Handled = True
                                                                  End If
                                                              End Sub
+
+        ' メディアプールへの取り込みも保存対象 ([MEDIAPOOL]) なので未保存状態にする (読込後は RefreshAfterProjectOpened が戻す)
+        AddHandler projectData.MediaAssets.CollectionChanged, Sub() btnSaveProject.IsEnabled = True
 
         InitAudioEngine()
     End Sub
@@ -182,8 +188,8 @@ Partial Public Class TimelineControl
                         End If
                         MediaEngine.PrepareSlot(0)
                     End If
-                    ' フレームはスロットに入っているので、バッファは渡さずスロットを描く
-                    MediaEngine.DrawImageFrame(0, IntPtr.Zero, cID, 1, _cachedVideoW, _cachedVideoH, v.Width, v.Height, v.Position.X, v.Position.Y, v.Rotation, v.Scale, CSng(v.Opacity * fade), _cachedVideoBpp, v.CropLeft, v.CropTop, Math.Max(1.0F, CSng(_cachedVideoW - v.CropLeft - v.CropRight)), Math.Max(1.0F, CSng(_cachedVideoH - v.CropTop - v.CropBottom)))
+                    ' フレームは受け取りバッファ (EnsureBuffer で確保済みなら) に、なければスロットに入っているので、同じ所から描く
+                    MediaEngine.DrawImageFrame(0, unmanagedBuffer, cID, 1, _cachedVideoW, _cachedVideoH, v.Width, v.Height, v.Position.X, v.Position.Y, v.Rotation, v.Scale, CSng(v.Opacity * fade), _cachedVideoBpp, v.CropLeft, v.CropTop, Math.Max(1.0F, CSng(_cachedVideoW - v.CropLeft - v.CropRight)), Math.Max(1.0F, CSng(_cachedVideoH - v.CropTop - v.CropBottom)))
                 End If
             End If
         End If
