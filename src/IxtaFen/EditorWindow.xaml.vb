@@ -469,6 +469,10 @@ Namespace IxtaFen
         ''' single extra render covers all of them.
         ''' </summary>
         Private Sub OnRenderRequested(sender As Object, e As EventArgs)
+            ' パネルやプレビュー操作からの要求は編集なので未保存にする
+            ' (タイムライン自身の要求は再生位置の移動などで、編集はその場で未保存にしている)
+            If sender IsNot Nothing AndAlso sender IsNot _timelineControl Then _timelineControl.btnSaveProject.IsEnabled = True
+
             ' 既に処理中なら、フラグを立てて終了
             If _isProcessingRenderRequest Then
                 _needsSubsequentRender = True
@@ -1664,6 +1668,7 @@ Namespace IxtaFen
 
             textObj.NeedsLayout = True
             settingsPanel.UpdateUI()
+            _timelineControl.btnSaveProject.IsEnabled = True
             _timelineControl.UpdateClip(False)
             _timelineControl.UpdateSelectedClipsTimelineText()
         End Sub

@@ -283,6 +283,7 @@ Partial Public Class TimelineControl
                 _isResizingClip = False
                 _resizeMode = 0
                 _resizeStartStates.Clear()
+                btnSaveProject.IsEnabled = True
             ElseIf _isDraggingClip Then
                 ' The anchor's start must be recorded before the packing loop below rewrites every
                 ' video StartTime.
@@ -344,6 +345,7 @@ Partial Public Class TimelineControl
                 Next
                 _moveAnchorVideoClip = Nothing
                 _isDraggingClip = False
+                btnSaveProject.IsEnabled = True
             Else
                 ' 通常のクリック操作（シーク）
                 Dim clickPos As Point = e.GetPosition(Me.timelineContentGrid)

@@ -483,6 +483,7 @@ Partial Public Class TimelineControl
         End If
 
         SelectClipRange(pasted)
+        btnSaveProject.IsEnabled = True
         UpdateClip(False)
     End Sub
 
@@ -527,6 +528,7 @@ Partial Public Class TimelineControl
             DeleteClipDirect(c)
         Next
         SelectClip(first, False)
+        btnSaveProject.IsEnabled = True
         UpdateClip(False)
     End Sub
 
@@ -541,6 +543,7 @@ Partial Public Class TimelineControl
             img.StartTime = 0
             img.Duration = totalLength
         Next
+        btnSaveProject.IsEnabled = True
         DrawAllClips(False)
         UpdateClip(False)
     End Sub
@@ -576,6 +579,7 @@ Partial Public Class TimelineControl
                 DirectCast(c, VisualClip).FadeInFrames = fadeWin.FadeInResult : DirectCast(c, VisualClip).FadeOutFrames = fadeWin.FadeOutResult
             End If
         Next
+        btnSaveProject.IsEnabled = True
         UpdateClip(False)
     End Sub
 #End Region

@@ -166,11 +166,10 @@ Partial Public Class TimelineControl
 
                         ' Set after the repack, so the playhead lands on the clip's final start.
                         Me.currentPlayheadTime = Newclip.StartTime
-                        ' フレーム送り・スナップの基準は動画の fps (取れなければ 30)
-                        Me.timelineFrameRate = If(newFps > 0, newFps, 30.0)
                         EnsureBuffer(newHandle)
                         SelectClip(Newclip, False)
                         UpdatePlayheadVisualPosition()
+                        btnSaveProject.IsEnabled = True
                         DrawAllClips(False)
                         RaiseEvent RenderRequested(Me, EventArgs.Empty)
                     End If
@@ -237,6 +236,7 @@ Partial Public Class TimelineControl
 
                     ' UI 更新と再描画をリクエスト
                     UpdatePlayheadVisualPosition()
+                    btnSaveProject.IsEnabled = True
                     DrawAllClips(False)
                     RaiseEvent RenderRequested(Me, EventArgs.Empty)
 
@@ -292,6 +292,7 @@ Partial Public Class TimelineControl
                             SelectClip(newImageClip, False)
 
                             UpdatePlayheadVisualPosition()
+                            btnSaveProject.IsEnabled = True
                             DrawAllClips(False)
                             RaiseEvent RenderRequested(Me, EventArgs.Empty)
                         End If

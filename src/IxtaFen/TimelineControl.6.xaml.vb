@@ -740,7 +740,6 @@ Partial Public Class TimelineControl
     ''' 新規プロジェクト: 動画トラックのみ (トラック・クリップなし) で開始し、再開時に見つかるよう保存する
     ''' </summary>
     Public Async Function InitializeNewProject() As Task
-        timelineFrameRate = 30.0
         currentViewStartTime = 0
         currentViewDuration = 60.0
         currentPlayheadTime = 0
@@ -752,7 +751,6 @@ Partial Public Class TimelineControl
     ''' プロジェクトフォルダの project.hveproj を読み込む。無い場合は新規プロジェクトとして開く
     ''' </summary>
     Public Async Function LoadProject() As Task
-        timelineFrameRate = 30.0
         Dim filePath As String = Path.Combine(projectFolderPath, "project.hveproj")
         If Not File.Exists(filePath) Then
             Await InitializeNewProject()
@@ -972,7 +970,13 @@ Partial Public Class TimelineControl
         saveButton.Content = "保存中..."
         ' 内容はUIスレッドで組み立て (編集中のコレクションを別スレッドで列挙しない)、書き込みのみ別スレッドで行う
         Dim files As Dictionary(Of String, String) = BuildProjectFiles()
-        Await Task.Run(Sub() WriteProjectFiles(files))
+        Try
+            Await Task.Run(Sub() WriteProjectFiles(files))
+        Catch ex As Exception
+            ' 書き込めなかった変更は未保存のまま残す
+            saveButton.IsEnabled = True
+            MessageBox.Show("プロジェクトの保存に失敗しました: " & ex.Message)
+        End Try
         saveButton.Content = originalContent
     End Function
 

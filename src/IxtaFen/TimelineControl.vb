@@ -63,7 +63,8 @@ Namespace IxtaFen
         Private mediaPlaybackTimer As New DispatcherTimer
         Public isMediaPlaying As Boolean
 
-        Private timelineFrameRate As Double
+        ' フレーム送り・スナップの基準 (書き出しと同じ 30 fps)
+        Private timelineFrameRate As Double = 30.0
         Private playbackTimeOffset As Double
 
         'ウェーブフォームのドラッグ用変数

@@ -225,7 +225,6 @@ Partial Public Class TimelineControl
     ''' 編集の最後に呼ぶ。未保存の印を付け、プレビューと選択枠を描き直す
     ''' </summary>
     Public Sub UpdateClip(isDragging As Boolean)
-        btnSaveProject.IsEnabled = True
         RenderPreview()
         UpdateWakuOnly()
     End Sub

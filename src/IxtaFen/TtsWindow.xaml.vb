@@ -342,6 +342,7 @@ Public Class TtsWindow
 
         ' 2. UIとプレビューの更新
         LabelStatus.Text = If(isChecked, "全クリップの再生設定をオンにしました", "全クリップの再生設定をオフにしました")
+        ew._timelineControl.btnSaveProject.IsEnabled = True
         ew._timelineControl.RefreshPreview()
     End Sub
 
@@ -405,6 +406,7 @@ Public Class TtsWindow
 
         ' 5. UI更新とプレビューの再描画
         LabelStatus.Text = $"{updatedCount} 個の音声ファイルを一括生成しました。"
+        ew._timelineControl.btnSaveProject.IsEnabled = True
         ew._timelineControl.RefreshPreview()
     End Sub
 
