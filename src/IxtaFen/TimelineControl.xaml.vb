@@ -222,7 +222,7 @@ Partial Public Class TimelineControl
     End Sub
 
     ''' <summary>
-    ''' 編集の最後に呼ぶ。未保存の印を付け、プレビューと選択枠を描き直す
+    ''' 編集やシークの後に呼ぶ。プレビューと選択枠を描き直す (未保存の印は編集した側が付ける)
     ''' </summary>
     Public Sub UpdateClip(isDragging As Boolean)
         RenderPreview()
