@@ -63,6 +63,8 @@ Partial Public Class DecorationPanel
 
     ' 再描画イベント発火
     Private Sub FireRender()
+        ' 枠の太さは配置の基準枠に入るので、配置を計算し直させる
+        _textObject.NeedsLayout = True
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
     End Sub
 

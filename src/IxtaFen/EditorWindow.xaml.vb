@@ -165,7 +165,6 @@ Namespace IxtaFen
                                                             End Sub
             AddHandler _bokaMozaPanel.RenderRequested, AddressOf OnRenderRequested
             AddHandler _deform3DPanel.RenderRequested, AddressOf OnRenderRequested
-            AddHandler _deform3DPanel.RenderRequested, AddressOf OnRenderRequested
             ' ウィンドウ全体に対するキーハンドラ (KeyDownのみでOK)
             AddHandler Me.PreviewKeyDown, AddressOf Window_PreviewKeyDown
             TimelineAreaBorder.Child = _timelineControl

@@ -76,7 +76,6 @@ Public Class SettingsPanel
             ' イベントの登録
             AddHandler BtnSelectFont.Click, AddressOf BtnSelectFont_Click
             AddHandler TxtInput.TextChanged, AddressOf TxtInput_TextChanged
-            AddHandler TxtInput.SelectionChanged, AddressOf TxtInput_SelectionChanged
             AddHandler RectFontColor.MouseLeftButtonDown, AddressOf SelectColor_Click
             AddHandler RectPalette1.MouseLeftButtonDown, AddressOf Palette_Click
             AddHandler RectPalette2.MouseLeftButtonDown, AddressOf Palette_Click

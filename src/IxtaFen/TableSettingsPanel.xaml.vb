@@ -62,14 +62,14 @@ Public Class TableSettingsPanel
             ' switch so newly added project assets appear.
             If _tableImagePool Is Nothing Then
                 _tableImagePool = New MediaPoolControl()
+                ' 作ったときに一度だけ登録する (切り替えのたびに登録すると選択が重複して届く)
+                AddHandler _tableImagePool.AssetSelectedForTable, AddressOf OnAssetSelectedForTable
             End If
 
             ' 常にアセットの最新状態を同期し、表示を再構築する
             _tableImagePool.Initialize(_mediaEngine, _projectFolderPath)
             _tableImagePool.SetProjectAssets(_projectAssets)
             _tableImagePool.RebuildUI()
-
-            AddHandler _tableImagePool.AssetSelectedForTable, AddressOf OnAssetSelectedForTable
 
             If Me.PoolContainer.Child Is Nothing Then
                 Me.PoolContainer.Child = _tableImagePool
