@@ -418,7 +418,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     ''' <summary>
-    ''' Wired from the X label in the XAML. A Ctrl+click sets 960, the SldX maximum, and the slider
+    ''' Wired from the X label in the XAML. A Ctrl+click sets 960, the canvas centre, and the slider
     ''' handler then updates the clip and renders.
     ''' </summary>
     Private Sub X_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
@@ -429,7 +429,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     ''' <summary>
-    ''' Ctrl+click sets 540, the SldY maximum.
+    ''' Ctrl+click sets 540, the canvas centre.
     ''' </summary>
     Private Sub Y_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
