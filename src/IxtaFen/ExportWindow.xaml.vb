@@ -811,9 +811,9 @@ Partial Public Class ExportWindow
 
             ' Stills and solids contribute silence of their own length so later parts keep their
             ' timeline position.
+            Dim silenceArgs = String.Format(ci, "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}""", vClip.Duration.ToString("F3", ci), partPath)
             If vClip.IsStillImage OrElse vClip.IsSolidColor Then
-                Dim tempFixquan = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
-                afOut = String.Format(ci, tempFixquan, vClip.Duration.ToString("F3", ci), partPath)
+                afOut = silenceArgs
             Else
 
                 Dim src = If(String.IsNullOrEmpty(vClip.OriginalFilePath), vClip.FilePath, vClip.OriginalFilePath)
@@ -841,6 +841,8 @@ Partial Public Class ExportWindow
                                     String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
             End If
             Await RunFFmpegWithLoggingAsync(afOut)
+            ' 音声ストリームのない動画からは ffmpeg が何も書き出さない（partsDir は毎回空にしている）ので、静止画と同じく長さ分の無音にする
+            If Not File.Exists(partPath) Then Await RunFFmpegWithLoggingAsync(silenceArgs)
 
             partFiles.Add(partPath)
 
@@ -879,6 +881,7 @@ Partial Public Class ExportWindow
         ' トラックの並べ替え・挿入の後でも、いまテキストクリップがあるトラックで混ぜる
         For Each t In _projectData.Clips.OfType(Of TextClip)().Where(Function(x) x.InternalAudio IsNot Nothing)
             t.InternalAudio.TrackIndex = t.TrackIndex
+            t.InternalAudio.StartTime = t.StartTime
             If Not audioClips.Contains(t.InternalAudio) Then audioClips.Add(t.InternalAudio)
         Next
 
@@ -901,13 +904,22 @@ Partial Public Class ExportWindow
 
         For Each track In sortedTracks
             Dim tIdx As Integer = track.Key
-            Dim trackMergedFile = Path.Combine(tempDir, $"track_merged_{tIdx}.flac")
-            Dim sortedClips = track.OrderBy(Function(a) a.StartTime).ToList()
+            ' 前のクリップの終わりより前に始まるクリップ（次のテキストまでより長い読み上げなど）は別の列に置き、
+            ' 再生と同じくどのクリップも自分の StartTime から鳴らす（列ごとに一本化して amix で重ねる）
+            Dim lanes As New List(Of List(Of AudioClip))
+            For Each a In track.OrderBy(Function(c) c.StartTime)
+                Dim lane = lanes.FirstOrDefault(Function(l) l.Last().StartTime + l.Last().Duration <= a.StartTime + 0.001)
+                If lane Is Nothing Then lane = New List(Of AudioClip) : lanes.Add(lane)
+                lane.Add(a)
+            Next
 
             ' 各オーディオトラックを担当する関数を呼び出し
             UpdateStatusUI(curTr - 1, trackCount, $"(1/3) 音声トラック [{tIdx}] 一本化中...")
-            Await ConsolidateAudioTrackAsync(trackMergedFile, sortedClips, tempDir)
-            trackMergedFiles.Add(trackMergedFile)
+            For Each sortedClips In lanes
+                Dim trackMergedFile = Path.Combine(tempDir, $"track_merged_{tIdx}_{lanes.IndexOf(sortedClips)}.flac")
+                Await ConsolidateAudioTrackAsync(trackMergedFile, sortedClips, tempDir)
+                trackMergedFiles.Add(trackMergedFile)
+            Next
             curTr += 1
         Next
 
