@@ -1061,7 +1061,8 @@ Partial Public Class ExportWindow
         Dim videoClips As VideoClip() = _projectData.Clips.OfType(Of VideoClip).OrderBy(Function(c) c.StartTime).ToArray()
         If videoClips.Length = 0 Then Return
 
-        Dim visualClips As VisualClip() = _projectData.Clips.OfType(Of VisualClip).Where(Function(c) Not TypeOf c Is VideoClip).OrderBy(Function(c) c.TrackIndex).ToArray()
+        ' 非表示のトラックのクリップは書き出さない
+        Dim visualClips As VisualClip() = _projectData.Clips.OfType(Of VisualClip).Where(Function(c) Not TypeOf c Is VideoClip AndAlso _projectData.Tracks(c.TrackIndex).IsVisible).OrderBy(Function(c) c.TrackIndex).ToArray()
 
         Dim lastVClip = videoClips.Last()
         ' The length comes from the clip with the latest StartTime. For example, an end at 12.5 s

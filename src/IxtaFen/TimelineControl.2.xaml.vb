@@ -705,6 +705,8 @@ Namespace IxtaFen
             Dim chkLocked As New CheckBox With {.IsChecked = track.IsLocked, .ToolTip = "ロック", .VerticalAlignment = VerticalAlignment.Center}
             AddHandler chkLocked.Click, Sub(s As Object, ev As RoutedEventArgs)
                                             track.IsLocked = (chkLocked.IsChecked = True)
+                                            ' ロックしたら選択を外す（選択中のクリップも動かせないように）
+                                            If track.IsLocked Then SelectClip(Nothing)
                                             btnSaveProject.IsEnabled = True
                                         End Sub
             row.Children.Add(chkVisible)

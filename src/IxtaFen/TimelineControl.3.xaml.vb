@@ -39,7 +39,8 @@ Partial Public Class TimelineControl
         Dim rect As Rectangle = TryCast(sender, Rectangle)
         Dim targetClip As TimelineClipBase = TryCast(rect?.Tag, TimelineClipBase)
 
-        If targetClip IsNot Nothing Then
+        ' ロックされたトラックのクリップにはメニューを出さない（選択も分割もさせない）
+        If targetClip IsNot Nothing AndAlso Not GetClipTrack(targetClip).IsLocked Then
             ' TrackIndex -1 は動画トラック
             Dim targetTrack = If(targetClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(targetClip.TrackIndex))
 
@@ -118,7 +119,7 @@ Partial Public Class TimelineControl
             Dim safeTime As Double = SnapToFrame(currentViewStartTime + (localPt.X / totalWidth) * currentViewDuration)
 
             Dim menuSplitHere As New MenuItem() With {.Header = "この位置で分割"}
-            ' safeTime only decides whether this item is enabled.
+            ' The item is enabled only when PerformSplit at safeTime would succeed.
             menuSplitHere.IsEnabled = (safeTime > targetClip.StartTime + 0.001 AndAlso safeTime < targetClip.StartTime + targetClip.Duration - 0.001)
 
             AddHandler menuSplitHere.Click, Sub(s, args)
@@ -126,8 +127,10 @@ Partial Public Class TimelineControl
                                                 System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                 Keyboard.ClearFocus()
 
-                                                SelectClipAtPlayhead(False)
-                                                SplitClipAtPlayhead()
+                                                ' 右クリックしたクリップを右クリックした位置で分割する
+                                                If PerformSplit(targetClip, safeTime) Then
+                                                    DrawAllClips(False)
+                                                End If
                                             End Sub
             ctxMenu.Items.Add(menuSplitHere)
 
@@ -252,9 +255,9 @@ Partial Public Class TimelineControl
                                                      System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                      Keyboard.ClearFocus()
 
-                                                     ' -1 is passed for the all-tracks item, in place of
-                                                     ' a track index.
-                                                     SelectClipsAfterTime(-1, selStartTime)
+                                                     ' Nothing is passed for the all-tracks item, in place
+                                                     ' of a track index (-1 is the video track).
+                                                     SelectClipsAfterTime(Nothing, selStartTime)
                                                  End Sub
             ctxMenu.Items.Add(menuSelectAllAfter)
 
@@ -846,17 +849,19 @@ Partial Public Class TimelineControl
     End Sub
 
     ''' <summary>
-    ''' クリップを再生カーソル位置で実際に分割する処理を行う
+    ''' クリップを再生カーソル位置（splitTime を渡せばその時刻）で実際に分割する処理を行う
     ''' </summary>
     ''' <param name="item"></param>
-    Private Function PerformSplit(item As TimelineClipBase) As Boolean
+    Private Function PerformSplit(item As TimelineClipBase, Optional splitTime As Double? = Nothing) As Boolean
         ' This uses the same 0.001 second margin as the menu items, so a split never makes a clip
         ' of about zero length at either edge.
-        If item Is Nothing Then Return False
+        ' ロックされたトラックのクリップは分割しない（Alt+C など選択を通らない分割も含む）
+        If item Is Nothing OrElse GetClipTrack(item).IsLocked Then Return False
+        Dim t As Double = If(splitTime, currentPlayheadTime)
 
-        ' 再生位置がクリップ内部（0.001秒の許容誤差より内側）にあるかチェック
-        If currentPlayheadTime <= item.StartTime + 0.001 OrElse
-           currentPlayheadTime >= item.StartTime + item.Duration - 0.001 Then
+        ' 分割位置がクリップ内部（0.001秒の許容誤差より内側）にあるかチェック
+        If t <= item.StartTime + 0.001 OrElse
+           t >= item.StartTime + item.Duration - 0.001 Then
             Return False ' 境界線上またはクリップの外側なら分割不可
         End If
 
@@ -867,7 +872,7 @@ Partial Public Class TimelineControl
         If newClip Is Nothing Then Return False
 
         ' 1. 分割位置までの長さを計算し、前半部分の長さを切り詰める
-        Dim splitOffset = currentPlayheadTime - item.StartTime
+        Dim splitOffset = t - item.StartTime
 
         ' 先に分割前の長さを保管してから切り詰める
         Dim fullDuration = item.Duration
@@ -877,7 +882,7 @@ Partial Public Class TimelineControl
         item.Duration = SnapToFrame(splitOffset)
 
         ' 2. 後半部分の複製クリップの情報をセット
-        newClip.StartTime = SnapToFrame(currentPlayheadTime)
+        newClip.StartTime = SnapToFrame(t)
         newClip.Duration = SnapToFrame(fullDuration - splitOffset)
 
         ' 3. メディア読み取り開始位置（SourceStartTime）をオフセット加算

@@ -98,6 +98,8 @@ Partial Public Class TimelineControl
     ''' クリップを選択する。Nothing で選択解除、addToSelection = True で追加選択
     ''' </summary>
     Public Sub SelectClip(clip As TimelineClipBase, Optional addToSelection As Boolean = False)
+        ' ロックされたトラックのクリップは選択しない（選択を元に動く移動・伸縮・分割・削除も届かない）
+        If clip IsNot Nothing AndAlso GetClipTrack(clip).IsLocked Then Return
         If Not addToSelection Then
             For Each c As TimelineClipBase In _selectedClips
                 c.IsSelected = False
@@ -114,6 +116,13 @@ Partial Public Class TimelineControl
         DrawAllClips(False)
         UpdateWakuOnly()
     End Sub
+
+    ''' <summary>
+    ''' クリップのトラック（TrackIndex -1 は動画トラック）
+    ''' </summary>
+    Private Function GetClipTrack(c As TimelineClipBase) As TrackInfo
+        Return If(c.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(c.TrackIndex))
+    End Function
 
     ''' <summary>
     ''' 最後に選択したクリップ
@@ -140,6 +149,7 @@ Partial Public Class TimelineControl
     ''' 複数のクリップをまとめて選択し直す（パネルには最後のクリップを表示）
     ''' </summary>
     Private Sub SelectClipRange(targets As List(Of TimelineClipBase))
+        targets = targets.Where(Function(c) Not GetClipTrack(c).IsLocked).ToList()
         If targets.Count = 0 Then Return
         For Each c As TimelineClipBase In _selectedClips
             c.IsSelected = False
@@ -166,10 +176,10 @@ Partial Public Class TimelineControl
     End Sub
 
     ''' <summary>
-    ''' 指定時刻から後ろのクリップを全選択する（trackIndex = -1 は全トラック）
+    ''' 指定時刻から後ろのクリップを全選択する（trackIndex = Nothing は全トラック、-1 は動画トラック）
     ''' </summary>
-    Public Sub SelectClipsAfterTime(trackIndex As Integer, startTime As Double)
-        SelectClipRange(projectData.Clips.Where(Function(c) (trackIndex = -1 OrElse c.TrackIndex = trackIndex) AndAlso
+    Public Sub SelectClipsAfterTime(trackIndex As Integer?, startTime As Double)
+        SelectClipRange(projectData.Clips.Where(Function(c) (Not trackIndex.HasValue OrElse c.TrackIndex = trackIndex.Value) AndAlso
                                                     c.StartTime >= startTime - 0.001).OrderBy(Function(c) c.StartTime).ToList())
     End Sub
 
@@ -183,6 +193,8 @@ Partial Public Class TimelineControl
         For Each vc As VisualClip In projectData.Clips.OfType(Of VisualClip)().OrderBy(Function(c) If(c.TrackIndex < 0, Integer.MaxValue, c.TrackIndex))
             If currentPlayheadTime < vc.StartTime OrElse currentPlayheadTime >= vc.StartTime + vc.Duration Then Continue For
             If isAltOnly AndAlso Not (TypeOf vc Is VideoClip OrElse TypeOf vc Is ImageClip) Then Continue For
+            ' 非表示のトラック（描かれない）とロックされたトラックのクリップは掴めない
+            If Not GetClipTrack(vc).IsVisible OrElse GetClipTrack(vc).IsLocked Then Continue For
             Dim cx As Double, cy As Double, hw As Double, hh As Double
             GetClipMetrics(vc, cx, cy, hw, hh)
             ' 枠と同じく、テキストは表示中の状態の回転を使う
@@ -260,6 +272,8 @@ Partial Public Class TimelineControl
         ' Shift は追加選択。選択済みのクリップを掴んだ場合は複数選択のまま（まとめて移動）
         Dim isShift As Boolean = (Input.Keyboard.Modifiers And Input.ModifierKeys.Shift) = Input.ModifierKeys.Shift
         SelectClip(clip, isShift OrElse clip.IsSelected)
+        ' ロックされたトラックのクリップは選択されないので、移動・伸縮もしない
+        If Not clip.IsSelected Then Return
         ' 選択で再描画されたあとのバーを捕まえる
         Dim rect As Rectangle = FindClipBar(Me, clip)
         If rect Is Nothing Then Return
@@ -295,7 +309,7 @@ Partial Public Class TimelineControl
         ' ドラッグ中（バーの外で離した）の確定は Me.MouseLeftButtonUp が行う
         If _draggedClip IsNot Nothing Then Return
         Dim track As TrackInfo = TryCast(TryCast(e.OriginalSource, Canvas)?.Tag, TrackInfo)
-        If track Is Nothing Then Return
+        If track Is Nothing OrElse track.IsLocked Then Return
         Dim width As Double = timelineContentGrid.ActualWidth
         If width <= 0 Then Return
 
@@ -347,8 +361,8 @@ Partial Public Class TimelineControl
         Dim minLength As Double = If(timelineFrameRate > 0, 1.0 / timelineFrameRate, 0.01)
 
         If _isDraggingClip Then
-            ' 掴んだクリップの移動量（0秒より前には出さない）を選択クリップ全体に適用
-            Dim shift As Double = SnapToFrame(Math.Max(0.0, _dragStartClipStartTime + delta)) - _dragStartClipStartTime
+            ' 掴んだクリップの移動量を選択クリップ全体に適用（一番前のクリップが0秒に着いたら止める）
+            Dim shift As Double = Math.Max(-_resizeStartStates.Values.Min(Function(s) s.StartTime), SnapToFrame(_dragStartClipStartTime + delta) - _dragStartClipStartTime)
             For Each kv As KeyValuePair(Of TimelineClipBase, ResizeState) In _resizeStartStates
                 kv.Key.StartTime = kv.Value.StartTime + shift
             Next
@@ -523,7 +537,7 @@ Partial Public Class TimelineControl
         Dim others As List(Of TextClip) = textClips.Where(Function(c) c IsNot first AndAlso c.TrackIndex = first.TrackIndex).ToList()
         If others.Count = 0 Then Return
 
-        first.Duration = SnapToFrame(others.Max(Function(c) c.StartTime + c.Duration) - first.StartTime)
+        first.Duration = SnapToFrame(Math.Max(first.StartTime + first.Duration, others.Max(Function(c) c.StartTime + c.Duration)) - first.StartTime)
         For Each c As TextClip In others
             DeleteClipDirect(c)
         Next

@@ -195,7 +195,7 @@ Partial Public Class TimelineControl
         End If
 
         ' 次にシェイプ・画像・テキスト・表を、トラック番号の大きい順に重ねる
-        For Each vc As VisualClip In projectData.Clips.OfType(Of VisualClip)().Where(Function(x) Not TypeOf x Is VideoClip).OrderBy(Function(x) x.TrackIndex).Reverse()
+        For Each vc As VisualClip In projectData.Clips.OfType(Of VisualClip)().Where(Function(x) Not TypeOf x Is VideoClip AndAlso GetClipTrack(x).IsVisible).OrderBy(Function(x) x.TrackIndex).Reverse()
             If t < vc.StartTime - 0.0001 OrElse t >= vc.StartTime + vc.Duration - 0.0001 Then Continue For
             Dim fade As Double = MediaEngine.GetFadeMultiplier(vc, t, 30.0)
             If TypeOf vc Is ShapeClip Then
