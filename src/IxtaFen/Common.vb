@@ -244,6 +244,17 @@ Namespace IxtaFen
         Public Property PresetPath As String = ""
         Public Property TextSourcePath As String = ""
         Public Property TextItems As New List(Of String)
+        ''' <summary>
+        ''' TextSourcePath のテキストを TextItems に読み込む (プロジェクト読込とテキストトラックのヘッダーメニューが共用)。
+        ''' Line endings are normalised to LF first, so CRLF and CR files split the same way. Items
+        ''' are separated by blank lines. "A\r\n\r\nB" gives ["A","B"]. Empty pieces are removed
+        ''' before trimming, so a piece holding only spaces survives as an empty item.
+        ''' </summary>
+        Public Sub LoadTextItems()
+            If String.IsNullOrEmpty(TextSourcePath) OrElse Not IO.File.Exists(TextSourcePath) Then Exit Sub
+            Dim rawText As String = IO.File.ReadAllText(TextSourcePath).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
+            TextItems = rawText.Split(New String() {vbLf & vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).ToList()
+        End Sub
         Public Property LastTextSelectedIndex As Integer = -1
         Private _Name As String
         Public Property Name As String

@@ -747,6 +747,33 @@ Namespace IxtaFen
                 row.Children.Add(txtVolume)
             End If
 
+            If track.Type = TrackType.Text Then
+                ' 右クリックメニュー: 一括テキスト (EditorWindow の lstBatchText) の読込と、このトラックの一括読み上げ
+                Dim menuTextSource As New MenuItem With {.Header = "一括テキストファイルを読み込む"}
+                AddHandler menuTextSource.Click, Sub(s As Object, ev As RoutedEventArgs)
+                                                     Dim ofd As New Microsoft.Win32.OpenFileDialog With {.Filter = "テキストファイル (*.txt)|*.txt"}
+                                                     If ofd.ShowDialog() <> True Then Exit Sub
+                                                     track.TextSourcePath = ofd.FileName
+                                                     track.LoadTextItems()
+                                                     track.LastTextSelectedIndex = 0
+                                                     btnSaveProject.IsEnabled = True
+                                                     ' TrackSelected → EditorWindow.UpdateBatchTextList がリストをすぐ表示する
+                                                     SelectTrack(track.Index)
+                                                 End Sub
+                Dim menuBulkYomiage As New MenuItem With {.Header = "一括読み上げ"}
+                AddHandler menuBulkYomiage.Click, Sub(s As Object, ev As RoutedEventArgs)
+                                                      ' 一括生成はトラックフォルダへ {ClipID}Yomiage.mp3 を書き、SyncInternalAudio で再生に加える (Owner は EditorWindow)
+                                                      Dim wnd As New TtsWindow(Nothing, IO.Path.Combine(projectFolderPath, track.TrackID.ToString()), -1, True) With {
+                                                          .Owner = Window.GetWindow(Me),
+                                                          .TargetTrack = track
+                                                      }
+                                                      wnd.ShowDialog()
+                                                  End Sub
+                header.ContextMenu = New ContextMenu()
+                header.ContextMenu.Items.Add(menuTextSource)
+                header.ContextMenu.Items.Add(menuBulkYomiage)
+            End If
+
             row.Children.Add(New TextBlock With {.Text = track.Name, .Foreground = Brushes.White, .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(4, 0, 0, 0), .TextTrimming = TextTrimming.CharacterEllipsis})
             header.Child = row
 

@@ -164,15 +164,7 @@ Partial Public Class TimelineControl
                                 ' ==========================================================
                                 ' ★追加: テキストデータの復元処理
                                 ' ==========================================================
-                                If Not String.IsNullOrEmpty(currentTrack.TextSourcePath) AndAlso File.Exists(currentTrack.TextSourcePath) Then
-                                    ' Line endings are normalised to LF first, so CRLF and CR
-                                    ' files split the same way. Items are separated by blank
-                                    ' lines. "A\r\n\r\nB" gives ["A","B"]. Empty pieces are
-                                    ' removed before trimming, so a piece holding only spaces
-                                    ' survives as an empty item.
-                                    Dim rawText As String = File.ReadAllText(currentTrack.TextSourcePath).Replace(vbCrLf, vbLf).Replace(vbCr, vbLf)
-                                    currentTrack.TextItems = rawText.Split(New String() {vbLf & vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Trim()).ToList()
-                                End If
+                                currentTrack.LoadTextItems()
                             End If
 
                             ' parts.Length >= 10以降で設定
