@@ -301,6 +301,8 @@ Namespace IxtaFen
                         If vc IsNot Nothing Then
                             Dim cx As Double, cy As Double, hw As Double, hh As Double
                             Call GetClipMetrics(vc, cx, cy, hw, hh)
+                            ' 描いた枠 (1920x1080 のプレビュー座標) をヒットテスト・ドラッグ用に残す
+                            vc.HitX = cx - hw : vc.HitY = cy - hh : vc.HitWidth = hw * 2.0 : vc.HitHeight = hh * 2.0
                             Dim rot As Double = vc.Rotation
                             Dim tObj As TextObject = Nothing
                             ' ConcentratedLines frames are always drawn unrotated.
@@ -617,6 +619,8 @@ Namespace IxtaFen
             If videoClips.Any() Then
                 totalDuration = videoClips.Max(Function(v) v.StartTime + v.Duration)
             End If
+            ' シークスライダーはつかまれていない間、再生ヘッドと全長に合わせる
+            If Not isPlayheadDragging Then sldVideoSeek_Timeline.Maximum = totalDuration : sldVideoSeek_Timeline.Value = currentPlayheadTime
             Dim currentTimeFormatted As TimeSpan = TimeSpan.FromSeconds(currentPlayheadTime)
             Dim totalDurationFormatted As TimeSpan = TimeSpan.FromSeconds(totalDuration)
             ' The hh specifier shows only the hours component, so lengths of 24 hours or more drop

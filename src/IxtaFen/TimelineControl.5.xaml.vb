@@ -444,6 +444,8 @@ Partial Public Class TimelineControl
 
             Dim isProjectDirty As Boolean
             Dim videoHandle As IntPtr = IntPtr.Zero
+            Dim previewHandle As IntPtr = IntPtr.Zero
+            Dim usesOriginal As Boolean = False
             Dim finalWidth As Integer = 1920
             Dim finalHeight As Integer = 1080
             ' 4 bytes per pixel: 1920 × 1080 × 4 = 8,294,400 bytes.
@@ -466,6 +468,12 @@ Partial Public Class TimelineControl
                 If openResult = 0 Then
                     ' ★★修正済み: 静的メソッドに修正
                     MediaEngine.InitializePlayback(videoHandle)
+                    ' 動画レイヤーはこのハンドル (オリジナル素材) から描く。プレビュー用のハンドルは描いた後に戻す
+                    usesOriginal = True
+                    activeClipHandles.TryGetValue(capturedVideoClip, previewHandle)
+                    activeClipHandles(capturedVideoClip) = videoHandle
+                    EnsureBuffer(videoHandle)
+                    _lastVideoClipID = 0 ' 大きさを読み直し、シークから描かせる
                 End If
             End If
 
@@ -475,6 +483,12 @@ Partial Public Class TimelineControl
                                                 ' 合成したメインバッファ (1920x1080 BGRA) を受け取る
                                                 MediaEngine.GetFramePixels(unmanagedBuffer, bufferSize)
                                             End Sub, DispatcherPriority.Send) ' レンダリング完了をUIスレッドで確保
+
+            ' 再生用の状態を戻す (次の描画はプロキシのハンドルで、大きさを読み直してシークから)
+            If usesOriginal Then
+                If previewHandle <> IntPtr.Zero Then activeClipHandles(capturedVideoClip) = previewHandle Else activeClipHandles.Remove(capturedVideoClip)
+                _lastVideoClipID = 0
+            End If
 
             ' 合成結果 (BGRA) を PNG で保存
             Dim frameBmp = System.Windows.Media.Imaging.BitmapSource.Create(finalWidth, finalHeight, 96.0, 96.0, System.Windows.Media.PixelFormats.Bgra32, Nothing, unmanagedBuffer, bufferSize, finalWidth * 4)

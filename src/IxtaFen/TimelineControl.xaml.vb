@@ -189,7 +189,11 @@ Partial Public Class TimelineControl
                         MediaEngine.PrepareSlot(0)
                     End If
                     ' フレームは受け取りバッファ (EnsureBuffer で確保済みなら) に、なければスロットに入っているので、同じ所から描く
-                    MediaEngine.DrawImageFrame(0, unmanagedBuffer, cID, 1, _cachedVideoW, _cachedVideoH, v.Width, v.Height, v.Position.X, v.Position.Y, v.Rotation, v.Scale, CSng(v.Opacity * fade), _cachedVideoBpp, v.CropLeft, v.CropTop, Math.Max(1.0F, CSng(_cachedVideoW - v.CropLeft - v.CropRight)), Math.Max(1.0F, CSng(_cachedVideoH - v.CropTop - v.CropBottom)))
+                    ' クロップは元素材の画素なので、画像 (RenderImageToD2D) と同じく受け取ったフレーム (プロキシなら縮小) の画素に直す
+                    Dim asset As MediaAsset = GetMediaAsset(v)
+                    Dim sx As Double = If(asset IsNot Nothing AndAlso asset.OriginalWidth > 0, _cachedVideoW / asset.OriginalWidth, 1.0)
+                    Dim sy As Double = If(asset IsNot Nothing AndAlso asset.OriginalHeight > 0, _cachedVideoH / asset.OriginalHeight, 1.0)
+                    MediaEngine.DrawImageFrame(0, unmanagedBuffer, cID, 1, _cachedVideoW, _cachedVideoH, v.Width, v.Height, v.Position.X, v.Position.Y, v.Rotation, v.Scale, CSng(v.Opacity * fade), _cachedVideoBpp, CSng(v.CropLeft * sx), CSng(v.CropTop * sy), Math.Max(1.0F, CSng(_cachedVideoW - (v.CropLeft + v.CropRight) * sx)), Math.Max(1.0F, CSng(_cachedVideoH - (v.CropTop + v.CropBottom) * sy)))
                 End If
             End If
         End If
@@ -354,6 +358,7 @@ Partial Public Class TimelineControl
         If Not isPlayheadDragging Then Exit Sub
         isPlayheadDragging = False
         playheadHandle.ReleaseMouseCapture()
+        UpdatePlayheadVisualPosition()
         SyncVideoVolume(True)
         UpdateWakuOnly()
         e.Handled = True
@@ -429,6 +434,7 @@ Partial Public Class TimelineControl
         _lastRenderedSnappedTime = -1 ' 次の描画を強制実施させるためリセット
 
         playbackBaseTime = currentPlayheadTime
+        _lastTickPlayheadTime = currentPlayheadTime
         ' The base time and the stopwatch restart are set together, so elapsed time is measured
         ' from this playhead position.
         playbackStopwatch.Restart()
@@ -449,6 +455,8 @@ Partial Public Class TimelineControl
 
         Dim h As IntPtr = GetHandleForClip(clipToDraw)
         If h = IntPtr.Zero Then MessageBox.Show("動画再生の準備ができていません。一度シークしてください。") : Exit Sub
+        ' 再生を始めるたびに動画トラックの音量・ミュートを送る (ルーラーやキーで移動した後も)
+        SyncVideoVolume(True)
 
         ' Only a result of 0 counts as started. On any other code, audio, timer and isMediaPlaying
         ' are left untouched, so the control stays stopped.
@@ -519,9 +527,9 @@ Partial Public Class TimelineControl
             Else
                 Dim track = If(aClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(aClip.TrackIndex))
                 ' Gain is clip volume times track master as a fraction. For example, 0.8 with a
-                ' master of 50 gives 0.4, and a muted track gives 0 (as UpdateLiveAudioVolumes does).
-                ' TrackIndex -1 selects the video track.
-                volumeProvider.Volume = CSng(aClip.Volume * (track.MasterVolume / 100.0F) * If(track.IsMuted, 0, 1))
+                ' master of 50 gives 0.4, and a muted track gives 0 (as UpdateLiveAudioVolumes does,
+                ' with the audio fade at the playhead). TrackIndex -1 selects the video track.
+                volumeProvider.Volume = CSng(aClip.Volume * (track.MasterVolume / 100.0F) * GetAudioFadeMultiplier(aClip, currentPlayheadTime) * If(track.IsMuted, 0, 1))
             End If
 
             _mixer.AddMixerInput(volumeProvider)
@@ -676,7 +684,16 @@ Partial Public Class TimelineControl
     Private Sub MediaPlaybackTimer_Tick(sender As Object, e As EventArgs)
         Dim prevTime As Double = currentPlayheadTime
         Dim prevClip As VideoClip = GetVideoClipAtTime(prevTime)
+        ' 再生中のシーク (ルーラー、スライダー、キー、クリップのクリック) なら、その時刻から時計と音声ミックスをやり直す
+        If currentPlayheadTime <> _lastTickPlayheadTime Then
+            prevClip = GetVideoClipAtTime(_lastTickPlayheadTime)
+            playbackBaseTime = currentPlayheadTime
+            playbackStopwatch.Restart()
+            StartAudioPlayback()
+            _lastVideoUpdateTime = -1
+        End If
         currentPlayheadTime = playbackBaseTime + playbackStopwatch.Elapsed.TotalSeconds
+        _lastTickPlayheadTime = currentPlayheadTime
 
         ' 最後の動画クリップの終わりで止める
         Dim videoClips = projectData.Clips.OfType(Of VideoClip)()
@@ -704,6 +721,15 @@ Partial Public Class TimelineControl
         For Each tc As TextClip In projectData.Clips.OfType(Of TextClip)()
             If tc.InternalAudio IsNot Nothing AndAlso tc.InternalAudio.StartTime > prevTime AndAlso tc.InternalAudio.StartTime <= currentPlayheadTime Then AddYomiageToMixer(tc, tc.InternalAudio.FilePath)
         Next
+
+        ' 音声フェードは 1 フレームごとに (_lastVideoUpdateTime で間引いて) 各入力と動画の音量に掛け直す
+        If currentPlayheadTime - _lastVideoUpdateTime >= 1.0 / timelineFrameRate Then
+            _lastVideoUpdateTime = currentPlayheadTime
+            UpdateLiveAudioVolumes(projectData.VideoTrack)
+            For Each track As TrackInfo In projectData.Tracks
+                UpdateLiveAudioVolumes(track)
+            Next
+        End If
 
         FastUpdateIndicators()
 
@@ -775,14 +801,14 @@ Partial Public Class TimelineControl
     End Function
 
     ''' <summary>
-    ''' 再生ヘッド位置の動画クリップに、動画トラックの音量・ミュートとクリップの音量を送る (変わったときだけ。force で必ず送る)
+    ''' 再生ヘッド位置の動画クリップに、動画トラックの音量・ミュートとクリップの音量・音声フェードを送る (変わったときだけ。force で必ず送る)
     ''' </summary>
     Public Sub SyncVideoVolume(force As Boolean)
         Dim v As VideoClip = GetVideoClipAtTime(currentPlayheadTime)
         If v Is Nothing OrElse v.IsStillImage OrElse v.IsSolidColor Then Return
         Dim track As TrackInfo = projectData.VideoTrack
-        ' 例: クリップ 0.8、マスター 50 で 0.4。ミュート中は 0
-        Dim vol As Double = If(track.IsMuted, 0.0, v.Volume * track.MasterVolume / 100.0)
+        ' 例: クリップ 0.8、マスター 50 で 0.4、フェードの途中で半分なら 0.2。ミュート中は 0
+        Dim vol As Double = If(track.IsMuted, 0.0, v.Volume * track.MasterVolume / 100.0 * GetAudioFadeMultiplier(v, currentPlayheadTime))
         If Not force AndAlso vol = _lastSentVideoVolume Then Return
         Dim h As IntPtr = GetHandleForClip(v)
         If h = IntPtr.Zero Then Return
@@ -847,6 +873,8 @@ Partial Public Class TimelineControl
         ' Total length is the latest end of any video clip, or 0 when there are none. Audio and
         ' text clips do not extend it.
         If videoClips.Any Then totalDuration = videoClips.Max(Function(v) v.StartTime + v.Duration)
+        ' シークスライダーはつかまれていない間、再生ヘッドと全長に合わせる
+        If Not isPlayheadDragging Then sldVideoSeek_Timeline.Maximum = totalDuration : sldVideoSeek_Timeline.Value = currentPlayheadTime
 
         Dim currentTs = TimeSpan.FromSeconds(currentPlayheadTime)
         Dim totalTs = TimeSpan.FromSeconds(totalDuration)
@@ -858,6 +886,7 @@ Partial Public Class TimelineControl
 
     Private ReadOnly playbackStopwatch As New Stopwatch()
     Private playbackBaseTime As Double = 0.0 ' Stopwatchの開始時刻
+    Private _lastTickPlayheadTime As Double ' 再生タイマーが最後に置いた時刻 (違っていればシークされた)
     Private _rnd As New Random()
 
     Private _lastRenderedSnappedTime As Double = -1
