@@ -686,7 +686,10 @@ Partial Public Class TimelineControl
         Dim prevClip As VideoClip = GetVideoClipAtTime(prevTime)
         ' 再生中のシーク (ルーラー、スライダー、キー、クリップのクリック) なら、その時刻から時計と音声ミックスをやり直す
         If currentPlayheadTime <> _lastTickPlayheadTime Then
-            prevClip = GetVideoClipAtTime(_lastTickPlayheadTime)
+            ' 再生していたデコーダーを止め、移動先のクリップは下の切り替えで再生する (終端より先なら止まるだけ)
+            Dim playingClip As VideoClip = GetVideoClipAtTime(_lastTickPlayheadTime)
+            If playingClip IsNot Nothing AndAlso Not playingClip.IsStillImage AndAlso Not playingClip.IsSolidColor Then MediaEngine.Pause(GetHandleForClip(playingClip))
+            prevClip = Nothing
             playbackBaseTime = currentPlayheadTime
             playbackStopwatch.Restart()
             StartAudioPlayback()
