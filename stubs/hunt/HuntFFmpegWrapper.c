@@ -15,8 +15,7 @@
 #include <windows.h>
 #define EXPORT __declspec(dllexport)
 #define WAVECALL __stdcall
-#define popen _popen
-#define pclose _pclose
+#include "winpipe.h"
 #else
 #define EXPORT __attribute__((visibility("default")))
 #define WAVECALL
@@ -42,22 +41,12 @@ typedef struct {
 static struct { void *p; int w, h; Media *owner; int64_t frame; } slots[MAXSLOT];
 
 /* Starts "<name> <args>" with a pipe to its standard output. On Windows the program beside
- * IxtaFen.exe comes first (cmd searches the current directory before PATH). */
+ * IxtaFen.exe comes first (CreateProcess searches that folder before PATH, see winpipe.h). */
 static FILE *run(const char *name, const char *args)
 {
     char cmd[8192];
-#ifdef _WIN32
-    char dir[MAX_PATH];
-    DWORD k = GetModuleFileNameA(NULL, dir, MAX_PATH);
-    char *s = strrchr(dir, '\\');
-    if (k && s) *s = 0; else strcpy(dir, ".");
-    /* cmd /c drops the outer pair of quotes */
-    snprintf(cmd, sizeof cmd, "\"cd /d \"%s\" && %s %s\"", dir, name, args);
-    return popen(cmd, "rb");
-#else
     snprintf(cmd, sizeof cmd, "%s %s", name, args);
     return popen(cmd, "r");
-#endif
 }
 
 /* ffprobe's "key=value" lines, with a newline in front so that every key follows one. */

@@ -17,8 +17,7 @@
 #ifdef _WIN32
 #include <windows.h>
 #define EXPORT __declspec(dllexport)
-#define popen _popen
-#define pclose _pclose
+#include "winpipe.h"
 #else
 #define EXPORT __attribute__((visibility("default")))
 #endif
@@ -214,24 +213,12 @@ EXPORT int32_t GetFramePixels(void *pDestBuffer, int32_t bufferSize)
 }
 
 /* Starts the command line with a pipe to its standard input (raw BGRA frames of the canvas).
- * On Windows, cmd runs it in IxtaFen.exe's folder, so an ffmpeg.exe there comes before PATH. */
+ * On Windows an ffmpeg.exe in IxtaFen.exe's folder comes before PATH (see winpipe.h). */
 EXPORT int32_t StartEncoder(const char *command, int32_t w, int32_t h, int32_t mode)
 {
     (void)w; (void)h; (void)mode;
     if (encoder) { pclose(encoder); encoder = NULL; }
-#ifdef _WIN32
-    {
-        char cmd[8192], dir[MAX_PATH];
-        DWORD k = GetModuleFileNameA(NULL, dir, MAX_PATH);
-        char *s = strrchr(dir, '\\');
-        if (k && s) *s = 0; else strcpy(dir, ".");
-        /* cmd /c drops the outer pair of quotes */
-        snprintf(cmd, sizeof cmd, "\"cd /d \"%s\" && %s\"", dir, command);
-        encoder = popen(cmd, "wb");
-    }
-#else
     encoder = popen(command, "w");
-#endif
     return encoder ? 0 : -1;
 }
 
