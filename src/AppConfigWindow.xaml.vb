@@ -56,6 +56,8 @@ Public Class AppConfigWindow
         TxtDefaultExportPath.Text = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
         ChkOpenFolderAfterExport.IsChecked = True
         ChkGa42.IsChecked = False
+        ' 背景色の既定はエディタの既定 (GlobalAppSettings) と同じ色 (XAML の白ではなく)
+        RectBgColor.Fill = New SolidColorBrush(New IxtaFen.GlobalAppSettings().BackgroundColor)
 
         ' With no file yet, the defaults above stand until the first save.
         ReadSettingsFile(Sub(key, value)
@@ -96,7 +98,7 @@ Public Class AppConfigWindow
     End Sub
 
     ''' <summary>
-    ''' setting.hvedat の各行を key と value に分けて apply に渡す。ファイルがなければ何もしない。
+    ''' setting.hvedat の各行を最初の "=" で key と value に分けて apply に渡す (値は "=" を含んでよい)。ファイルがなければ何もしない。
     ''' このダイアログと TimelineControl.LoadAppSettings の両方が使う。
     ''' </summary>
     Public Shared Sub ReadSettingsFile(apply As Action(Of String, String))
@@ -110,7 +112,7 @@ Public Class AppConfigWindow
             Dim lines = File.ReadAllLines(_configPath, Encoding.UTF8)
 
             For Each line In lines
-                Dim parts = line.Split("="c)
+                Dim parts = line.Split(New Char() {"="c}, 2)
                 ' Lines without "=" are skipped.
                 If parts.Length < 2 Then Continue For
 

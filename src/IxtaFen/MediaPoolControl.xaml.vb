@@ -253,6 +253,7 @@ Partial Public Class MediaPoolControl
         addedVideoPaths.Clear()
 
         If _projectAssets IsNot Nothing Then
+            Dim pendingProxies As New List(Of MediaAsset)()
             For Each asset In _projectAssets
                 Dim ext = IO.Path.GetExtension(asset.FilePath).ToLower()
                 If SupportedVideoExtensions.Contains(ext) Then
@@ -261,6 +262,7 @@ Partial Public Class MediaPoolControl
                         asset.ThumbnailImage = LoadThumbnail(asset.ThumbnailPath)
                     End If
                     AddVideoItem(asset)
+                    If Not asset.IsProxyReady Then pendingProxies.Add(asset)
                 ElseIf SupportedImageExtensions.Contains(ext) Then
                     If asset.ThumbnailImage Is Nothing AndAlso Not String.IsNullOrEmpty(asset.ThumbnailPath) Then
                         asset.ThumbnailImage = LoadThumbnail(asset.ThumbnailPath)
@@ -273,6 +275,12 @@ Partial Public Class MediaPoolControl
                 ' later drop of that path is treated as a duplicate.
                 addedVideoPaths.Add(asset.FilePath)
             Next
+            ' 保存時に作成途中だったプロキシを、ドロップ時と同じく 1 本ずつ作り直す (ファイルが既にあれば即完了扱い)
+            Dim proxyJob = Task.Run(Async Function()
+                                        For Each asset In pendingProxies
+                                            Await _mediaEngine.CreateProxyFileAsync(asset, projectFolderPath)
+                                        Next
+                                    End Function)
         End If
     End Sub
     ' ▼▼▼ [追加] 音声素材を一覧に追加する（画像と全く同じUIロジック） ▼▼▼

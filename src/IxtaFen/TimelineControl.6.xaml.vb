@@ -148,7 +148,7 @@ Partial Public Class TimelineControl
                             If Integer.Parse(parts(0).Split(New Char() {"="c})(1)) <> -1 Then
                                 currentTrack = New TrackInfo With {
                                             .TrackID = Integer.Parse(folderName),
-                                            .Name = parts(1).Split(New Char() {"="c})(1),
+                                            .Name = UnescapeField(parts(1).Split(New Char() {"="c}, 2)(1)),
                                             .Height = Double.Parse(parts(2)),
                                             .IsVisible = Boolean.Parse(parts(3)),
                                             .IsLocked = Boolean.Parse(parts(4)),
@@ -344,7 +344,7 @@ Partial Public Class TimelineControl
                                         ' integer enum values.
                                         If cellParts.Length >= 11 Then
                                             Dim cell As New TableCell With {
-                        .RowIndex = Integer.Parse(cellParts(0)), .ColIndex = Integer.Parse(cellParts(1)), .Text = cellParts(2).Replace("\n", vbCrLf),
+                        .RowIndex = Integer.Parse(cellParts(0)), .ColIndex = Integer.Parse(cellParts(1)), .Text = UnescapeField(cellParts(2)),
                         .FontFamily = New FontFamily(cellParts(3)), .FontSize = Double.Parse(cellParts(4)),
                         .TextColor = CType(ColorConverter.ConvertFromString(cellParts(5)), Media.Color),
                         .BackgroundColor = CType(ColorConverter.ConvertFromString(cellParts(6)), Media.Color),
@@ -598,7 +598,7 @@ Partial Public Class TimelineControl
                                                             ' ★修正: 要素数を18 (0-17) から 9 (0-8) のチェックに変更
                                                             If td.Length >= 9 Then
                                                                 With DirectCast(vc, TableClip).Content.TitleCell
-                                                                    .Text = td(0).Replace("\n", vbCrLf) : .FontFamily = New FontFamily(td(1)) : .FontSize = Double.Parse(td(2))
+                                                                    .Text = UnescapeField(td(0)) : .FontFamily = New FontFamily(td(1)) : .FontSize = Double.Parse(td(2))
                                                                     .TextColor = DirectCast(ColorConverter.ConvertFromString(td(3)), Media.Color)
                                                                     .BackgroundColor = DirectCast(ColorConverter.ConvertFromString(td(4)), Media.Color)
                                                                     ' ★StringAlignment から System.Windows.TextAlignment へ
@@ -1019,7 +1019,7 @@ Partial Public Class TimelineControl
             Dim clips As List(Of TimelineClipBase) = projectData.Clips.Where(Function(c) c.TrackIndex = trackIndex).ToList()
             sb.Clear()
             sb.AppendLine("[TRACK_INFO]")
-            sb.AppendLine($"Index={ti}|Name={t.Name}|{t.Height}|{t.IsVisible}|{t.IsLocked}|{CInt(t.Type)}|{ToStoredPath(t.PresetPath, AppDomain.CurrentDomain.BaseDirectory)}|{t.TextSourcePath}|{t.LastTextSelectedIndex}|{t.MasterVolume}|{t.IsMuted}")
+            sb.AppendLine($"Index={ti}|Name={EscapeField(t.Name)}|{t.Height}|{t.IsVisible}|{t.IsLocked}|{CInt(t.Type)}|{ToStoredPath(t.PresetPath, AppDomain.CurrentDomain.BaseDirectory)}|{t.TextSourcePath}|{t.LastTextSelectedIndex}|{t.MasterVolume}|{t.IsMuted}")
             sb.AppendLine("[CLIPS]")
             sb.AppendLine(String.Join(",", clips.Select(Function(c) c.ClipID.ToString())))
             files(Path.Combine(folder, "trackdata.hvetrack")) = sb.ToString()
@@ -1138,13 +1138,13 @@ Partial Public Class TimelineControl
             sb.AppendLine($"Border={tb.BorderColor}|{tb.BorderThickness}|{CInt(tb.BorderLineJoin)}")
             sb.AppendLine($"Columns={String.Join(",", tb.ColumnWidths)}")
             sb.AppendLine($"Rows={String.Join(",", tb.RowHeights)}")
-            ' セルの文字は複数行になりうるので、改行は 1 行に収まる "\n" で書く (読込で戻す)
+            ' セルの文字は改行や "|" を含みうるので、EscapeField で 1 欄に収めて書く (読込で UnescapeField が戻す)
             With tb.TitleCell
-                sb.AppendLine($"TitleData={ .Text.Replace(vbCr, "").Replace(vbLf, "\n")}|{ .FontFamily.Source}|{ .FontSize}|{ .TextColor}|{ .BackgroundColor}|{CInt(.HorizontalAlignment)}|{CInt(.VerticalAlignment)}|{ .OffsetX}|{ .OffsetY}|{ .FontWeight}")
+                sb.AppendLine($"TitleData={EscapeField(.Text)}|{ .FontFamily.Source}|{ .FontSize}|{ .TextColor}|{ .BackgroundColor}|{CInt(.HorizontalAlignment)}|{CInt(.VerticalAlignment)}|{ .OffsetX}|{ .OffsetY}|{ .FontWeight}")
             End With
             sb.AppendLine("[CELLS]")
             For Each cell As TableCell In tb.Cells
-                sb.AppendLine($"{cell.RowIndex}|{cell.ColIndex}|{cell.Text.Replace(vbCr, "").Replace(vbLf, "\n")}|{cell.FontFamily.Source}|{cell.FontSize}|{cell.TextColor}|{cell.BackgroundColor}|{CInt(cell.HorizontalAlignment)}|{CInt(cell.VerticalAlignment)}|{cell.OffsetX}|{cell.OffsetY}|{cell.CellImagePath}|{cell.FontWeight}")
+                sb.AppendLine($"{cell.RowIndex}|{cell.ColIndex}|{EscapeField(cell.Text)}|{cell.FontFamily.Source}|{cell.FontSize}|{cell.TextColor}|{cell.BackgroundColor}|{CInt(cell.HorizontalAlignment)}|{CInt(cell.VerticalAlignment)}|{cell.OffsetX}|{cell.OffsetY}|{cell.CellImagePath}|{cell.FontWeight}")
             Next
             sb.AppendLine("[/CELLS]")
         ElseIf TypeOf c Is ImageClip Then
@@ -1219,4 +1219,21 @@ Partial Public Class TimelineControl
 #End Region
 
 End Class
+
+''' <summary>
+''' "|" 区切りの 1 行に書く自由入力の文字列 (表のタイトル・セル、トラック名) を 1 欄に収める。
+''' "\" は "\\"、改行は "\n"、"|" は "\p" と書き、UnescapeField がそれを元の文字列に戻す
+''' </summary>
+Public Module ProjectFieldText
+    Public Function EscapeField(s As String) As String
+        Return s.Replace("\", "\\").Replace(vbCr, "").Replace(vbLf, "\n").Replace("|", "\p")
+    End Function
+
+    ''' <summary>
+    ''' 左から順に戻すので "\\n" は "\n" の文字のまま。他の "\" はそのまま残す (以前の保存形式もこれで読める)
+    ''' </summary>
+    Public Function UnescapeField(s As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(s, "\\[\\np]", Function(m) If(m.Value = "\n", vbCrLf, If(m.Value = "\p", "|", "\")))
+    End Function
+End Module
 End Namespace
