@@ -99,7 +99,6 @@ Public Class AppConfigWindow
 
     ''' <summary>
     ''' setting.hvedat の各行を最初の "=" で key と value に分けて apply に渡す (値は "=" を含んでよい)。ファイルがなければ何もしない。
-    ''' このダイアログと TimelineControl.LoadAppSettings の両方が使う。
     ''' </summary>
     Public Shared Sub ReadSettingsFile(apply As Action(Of String, String))
         If Not File.Exists(_configPath) Then
