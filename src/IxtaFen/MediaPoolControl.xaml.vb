@@ -276,11 +276,11 @@ Partial Public Class MediaPoolControl
                 addedVideoPaths.Add(asset.FilePath)
             Next
             ' 保存時に作成途中だったプロキシを、ドロップ時と同じく 1 本ずつ作り直す (ファイルが既にあれば即完了扱い)
-            Dim proxyJob = Task.Run(Async Function()
-                                        For Each asset In pendingProxies
-                                            Await _mediaEngine.CreateProxyFileAsync(asset, projectFolderPath)
-                                        Next
-                                    End Function)
+            Task.Run(Async Function()
+                         For Each asset In pendingProxies
+                             Await _mediaEngine.CreateProxyFileAsync(asset, projectFolderPath)
+                         Next
+                     End Function)
         End If
     End Sub
     ' ▼▼▼ [追加] 音声素材を一覧に追加する（画像と全く同じUIロジック） ▼▼▼

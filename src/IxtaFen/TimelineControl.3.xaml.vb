@@ -41,8 +41,7 @@ Partial Public Class TimelineControl
 
         ' ロックされたトラックのクリップにはメニューを出さない（選択も分割もさせない）
         If targetClip IsNot Nothing AndAlso Not GetClipTrack(targetClip).IsLocked Then
-            ' TrackIndex -1 は動画トラック
-            Dim targetTrack = If(targetClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(targetClip.TrackIndex))
+            Dim targetTrack = GetClipTrack(targetClip)
 
             ' =========================================================
             '  再生カーソルの位置表示ロジックを、全トラック共通で統一

@@ -525,7 +525,7 @@ Partial Public Class TimelineControl
             If hasText Then
                 volumeProvider.Volume = 1.0F
             Else
-                Dim track = If(aClip.TrackIndex = -1, projectData.VideoTrack, projectData.Tracks(aClip.TrackIndex))
+                Dim track = GetClipTrack(aClip)
                 ' Gain is clip volume times track master as a fraction. For example, 0.8 with a
                 ' master of 50 gives 0.4, and a muted track gives 0 (as UpdateLiveAudioVolumes does,
                 ' with the audio fade at the playhead). TrackIndex -1 selects the video track.
