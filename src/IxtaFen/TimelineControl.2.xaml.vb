@@ -317,7 +317,7 @@ Namespace IxtaFen
 
                             If TypeOf vc Is TextClip Then
                                 Dim tc As TextClip = CType(vc, TextClip)
-                                If mainForm._currentEditIndex = 0 OrElse mainForm._currentEditIndex = 299 Then   ' 登場時または退場時の場合
+                                If (mainForm._currentEditIndex = 0 OrElse mainForm._currentEditIndex = 299) AndAlso tc.AllContents.ContainsKey(mainForm._currentEditIndex) Then   ' 登場時または退場時の場合 (その枠がないクリップは再生ヘッドの状態)
                                     tObj = tc.AllContents(mainForm._currentEditIndex)
                                 Else
                                     tObj = tc.GetInterpolatedState(currentPlayheadTime).Item1
@@ -582,6 +582,8 @@ Namespace IxtaFen
             Try
                 DrawAllClipsInternal()
             Catch ex As Exception
+                Dim mainWin = TryCast(Window.GetWindow(Me), EditorWindow)
+                If mainWin IsNot Nothing Then mainWin.txtStatusMessage.Text = $"タイムラインの描画に失敗しました: {ex.Message}"
             Finally
                 Me.Dispatcher.BeginInvoke(Sub()
                                               _isProcessingTimelineDraw = False

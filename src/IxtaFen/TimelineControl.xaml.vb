@@ -367,6 +367,15 @@ Partial Public Class TimelineControl
 #Region "再生関連"
     Private Sub btnPlayback_Click(sender As Object, e As RoutedEventArgs)
 
+        ' Alt を押しながらの再生開始は、先に選択クリップの先頭へ移ってから再生するクリップを決める
+        If Not isMediaPlaying AndAlso (Keyboard.Modifiers And ModifierKeys.Alt) = ModifierKeys.Alt Then
+            Dim clip = _selectedClips.LastOrDefault
+            If clip IsNot Nothing Then
+                currentPlayheadTime = clip.StartTime
+                UpdateClip(False)
+            End If
+        End If
+
         ' --- 1. プレビューに描画すべきクリップを特定 (動画がない場合でも続行) ---
         Dim clipToDraw As VideoClip = Nothing
         For Each clip As TimelineClipBase In projectData.Clips
@@ -420,14 +429,6 @@ Partial Public Class TimelineControl
         End If
 
         ' --- 3. 再生開始（共通のアンカー初期化） ---
-
-        If (Keyboard.Modifiers And ModifierKeys.Alt) = ModifierKeys.Alt Then
-            Dim clip = _selectedClips.LastOrDefault
-            If clip IsNot Nothing Then
-                currentPlayheadTime = clip.StartTime
-                UpdateClip(False)
-            End If
-        End If
 
         ' TimelineのTotalmsをリセット（クロックをゼロに戻す）
         playbackTimeOffset = currentPlayheadTime - currentViewStartTime
@@ -491,6 +492,8 @@ Partial Public Class TimelineControl
     End Sub
 
     Private Sub AddAudioClipToMixer(aClip As AudioClip)
+        Dim reader As AudioFileReader = Nothing
+        Dim volumeProvider As VolumeSampleProvider = Nothing
         Try
             ' Skipping a known ClipID prevents a second mixer input for the same clip, and
             ' prevents Dictionary.Add from throwing.
@@ -499,7 +502,7 @@ Partial Public Class TimelineControl
             ' そのクリップの背後にテキストクリップがあるか（音量を 1.0 に上書きすべきか）を判定
             Dim hasText = projectData.Clips.OfType(Of TextClip).Any(Function(tc) tc.StartTime < aClip.StartTime AndAlso (tc.StartTime + tc.Duration) > (aClip.StartTime + aClip.Duration))
 
-            Dim reader As New AudioFileReader(aClip.FilePath)
+            reader = New AudioFileReader(aClip.FilePath)
             Dim relativeTime = (currentPlayheadTime - aClip.StartTime) + aClip.SourceStartTime
             ' A relative time of zero or less leaves the reader at the file start.
             If relativeTime > 0 Then reader.CurrentTime = TimeSpan.FromSeconds(relativeTime)
@@ -517,13 +520,13 @@ Partial Public Class TimelineControl
 
             ' Inputs must match the mixer's sample rate, so every source is resampled to it.
             Dim resampled = New WdlResamplingSampleProvider(sourceProvider, _mixer.WaveFormat.SampleRate)
-            Dim volumeProvider = New VolumeSampleProvider(resampled)
+            volumeProvider = New VolumeSampleProvider(resampled)
 
             ' VolumeProviderの音量：
-            ' 1. 背後にテキストクリップがある場合は 1.0 に固定
+            ' 1. 背後にテキストクリップがある場合は 1.0 に固定 (ミュート中のトラックは 0)
             ' 2. それ以外は音量設定とトラックのマスター音量を掛ける
             If hasText Then
-                volumeProvider.Volume = 1.0F
+                volumeProvider.Volume = If(GetClipTrack(aClip).IsMuted, 0.0F, 1.0F)
             Else
                 Dim track = GetClipTrack(aClip)
                 ' Gain is clip volume times track master as a fraction. For example, 0.8 with a
@@ -535,11 +538,16 @@ Partial Public Class TimelineControl
             _mixer.AddMixerInput(volumeProvider)
 
             ' The three dictionaries share ClipID keys and are filled only after AddMixerInput
-            ' succeeds. Any exception earlier leaves the clip unregistered and silent.
+            ' succeeds. Any exception earlier leaves the clip unregistered and silent, and is
+            ' reported below.
             _activeAudioReaders.Add(aClip.ClipID, reader)
             _activeAudioProviders.Add(aClip.ClipID, volumeProvider)
             _activeAudioTrackMap.Add(aClip.ClipID, aClip.TrackIndex)
         Catch ex As Exception
+            ' NAudio の AddMixerInput は形式の合わない入力も加えてから例外を出すので、外してからリーダーを閉じる
+            If volumeProvider IsNot Nothing Then _mixer.RemoveMixerInput(volumeProvider)
+            If reader IsNot Nothing Then reader.Dispose()
+            MessageBox.Show($"音声の再生に失敗しました: {aClip.FilePath}{Environment.NewLine}{ex.Message}")
         End Try
     End Sub
 
@@ -605,6 +613,8 @@ Partial Public Class TimelineControl
     ''' よみあげMP3をミキサーに追加する
     ''' </summary>
     Private Sub AddYomiageToMixer(tClip As TextClip, mp3Path As String)
+        Dim reader As AudioFileReader = Nothing
+        Dim volumeProvider As VolumeSampleProvider = Nothing
         Try
             ' すでに追加済みならスキップ
             If _activeAudioReaders.ContainsKey(tClip.ClipID) Then Return
@@ -612,14 +622,17 @@ Partial Public Class TimelineControl
             Dim txtTrack = If(tClip.TrackIndex <> -1, projectData.Tracks(tClip.TrackIndex), projectData.VideoTrack)
             ' よみあげはマスター・ミュート等は一旦無視（初期値通り 1.0f）
 
-            Dim reader As New AudioFileReader(mp3Path)
+            reader = New AudioFileReader(mp3Path)
 
             ' 再生位置の解決
             Dim relativeTime = (currentPlayheadTime - tClip.StartTime) + 0.0
             If relativeTime > 0 Then reader.CurrentTime = TimeSpan.FromSeconds(relativeTime)
 
-            Dim resampled = New WdlResamplingSampleProvider(reader, _mixer.WaveFormat.SampleRate)
-            Dim volumeProvider = New VolumeSampleProvider(resampled)
+            ' モノラルは AddAudioClipToMixer と同じく 2ch にしてからミキサーの周波数に合わせる
+            Dim sourceProvider As ISampleProvider = reader
+            If reader.WaveFormat.Channels = 1 Then sourceProvider = New MonoToStereoSampleProvider(reader)
+            Dim resampled = New WdlResamplingSampleProvider(sourceProvider, _mixer.WaveFormat.SampleRate)
+            volumeProvider = New VolumeSampleProvider(resampled)
 
 
             volumeProvider.Volume = 1.0F ' よみあげの初期値
@@ -631,6 +644,9 @@ Partial Public Class TimelineControl
             ' gain.
             _activeAudioProviders.Add(tClip.ClipID, volumeProvider)
         Catch ex As Exception
+            If volumeProvider IsNot Nothing Then _mixer.RemoveMixerInput(volumeProvider)
+            If reader IsNot Nothing Then reader.Dispose()
+            MessageBox.Show($"読み上げ音声の再生に失敗しました: {mp3Path}{Environment.NewLine}{ex.Message}")
         End Try
     End Sub
 
