@@ -525,13 +525,14 @@ Namespace IxtaFen
                 End If
 
             Catch ex As Exception
+                txtStatusMessage.Text = $"プレビュー更新エラー: {ex.Message}"
             Finally
                 ' 描画完了後、Idle優先度でフラグをリセットし、
                 ' 待機中の描画要求があればさらに実行
                 Me.Dispatcher.BeginInvoke(New Action(Sub()
                                                          ' The reset runs from Finally, so a render that
                                                          ' throws still unblocks later requests. The
-                                                         ' exception itself is discarded.
+                                                         ' exception is shown in txtStatusMessage.
                                                          _isProcessingRenderRequest = False
                                                          If _needsSubsequentRender Then
                                                              OnRenderRequested(Nothing, EventArgs.Empty)
@@ -919,6 +920,7 @@ Namespace IxtaFen
             ElseIf TypeOf (vClip) Is ShapeClip Then
                 ' 図形オブジェクトのスケール
                 Dim scontent = DirectCast(vClip, ShapeClip).Content
+                scontent.CenterPosition = vClip.Position ' 中心座標をシンクロ
                 scontent.Width *= scaleFactor
                 scontent.Height *= scaleFactor
                 scontent.BorderThickness *= scaleFactor
@@ -938,6 +940,7 @@ Namespace IxtaFen
             ElseIf TypeOf (vClip) Is TableClip Then
                 '表のスケール
                 Dim tcontent = DirectCast(vClip, TableClip).Content
+                tcontent.Position = vClip.Position ' 表の描画位置も同じ座標に
                 tcontent.BorderThickness *= scaleFactor
                 For i As Integer = 0 To tcontent.ColumnWidths.Count - 1
                     tcontent.ColumnWidths(i) *= scaleFactor
@@ -1459,8 +1462,11 @@ Namespace IxtaFen
                             ' clip.
                             _timelineControl.currentPlayheadTime = vClip.StartTime + vClip.Duration - (1.0 / 30)
                         End If
-                        ' The slot must exist before AllContents is indexed with 0 or 299.
-                        tClip.EnsureSlot(_currentEditIndex)
+                        ' The slot must exist before AllContents is indexed with 0 or 299. Preview
+                        ' drags and the wheel index it on every selected text clip.
+                        For Each selText As TextClip In _timelineControl.SelectedVisualClips.OfType(Of TextClip)()
+                            selText.EnsureSlot(_currentEditIndex)
+                        Next
                         _timelineControl.UpdateClip(False)
                         ' 個別選択を全て解除
                         settingsPanel.chkIndividualSelection.IsChecked = False
@@ -1763,9 +1769,9 @@ Namespace IxtaFen
                         Dim absoluteX As Single = charInfo.ExportAbsPosX + charInfo.ExportAbsCenterX
                         Dim absoluteY As Single = charInfo.ExportAbsPosY + charInfo.ExportAbsCenterY
                         ' The box is FontSize × Scale on each side, centred on the character's
-                        ' centre. The half-size uses Scale.X on both axes.
+                        ' centre.
                         Dim hitHalf As Double = charInfo.FontSize / 2.0 * charInfo.Scale.X
-                        Dim hitRect As New Rect(absoluteX - hitHalf, absoluteY - hitHalf, charInfo.FontSize * charInfo.Scale.X, charInfo.FontSize * charInfo.Scale.Y)
+                        Dim hitRect As New Rect(absoluteX - hitHalf, absoluteY - charInfo.FontSize / 2.0 * charInfo.Scale.Y, charInfo.FontSize * charInfo.Scale.X, charInfo.FontSize * charInfo.Scale.Y)
 
                         If hitRect.Contains(New Point(unrotX, unrotY)) Then
                             hitCharIdx = i
@@ -2039,7 +2045,7 @@ Namespace IxtaFen
                         ' 初期情報保存
                         _previewDragInitialPositions(vc) = objPos
                         _previewDragInitialRotations(vc) = vc.Rotation
-                        _previewDragInitialAdjustPositions(vc) = If(TypeOf vc Is TextClip, DirectCast(vc, TextClip).Content.AdjustPosition, vc.Position)
+                        _previewDragInitialAdjustPositions(vc) = If(TypeOf vc Is TextClip, DirectCast(vc, TextClip).AllContents(_currentEditIndex).AdjustPosition, vc.Position)
 
                         sumX += objPos.X
                         sumY += objPos.Y
@@ -2543,7 +2549,7 @@ Namespace IxtaFen
                                         vClip.Position = newPos
 
                                         If TypeOf vClip Is TextClip Then
-                                            DirectCast(vClip, TextClip).Content.AdjustPosition = newPos
+                                            DirectCast(vClip, TextClip).AllContents(_currentEditIndex).AdjustPosition = newPos
                                         ElseIf TypeOf vClip Is ShapeClip Then
                                             DirectCast(vClip, ShapeClip).Content.CenterPosition = newPos
                                         ElseIf TypeOf vClip Is TableClip Then

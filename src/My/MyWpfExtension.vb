@@ -75,7 +75,7 @@ Namespace My
 
             ''' <summary>
             ''' Returns an existing instance unchanged. Otherwise records T as under construction
-            ''' and builds it with its parameterless constructor; a T already recorded throws, so a
+            ''' while its parameterless constructor runs; a T already recorded throws, so a
             ''' window whose constructor reads its own My.Windows property fails instead of
             ''' recursing.
             ''' </summary>
@@ -90,7 +90,11 @@ Namespace My
                         s_WindowBeingCreated = New Global.System.Collections.Hashtable
                     End If
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If
