@@ -41,6 +41,17 @@ Partial Public Class AnimationBehaviorSettingsPanel
         AddHandler CmbInEasing.SelectionChanged, AddressOf OnEasingChanged
         AddHandler CmbOutEasing.SelectionChanged, AddressOf OnEasingChanged
     End Sub
+    ' 記述子の監視は共有の表に _rs とこのパネルを掴んだまま残るので、画面から外れたら外し、戻ったら付け直す
+    Private Sub Panel_LoadedUnloaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded, Me.Unloaded
+        Dim startValDesc = DependencyPropertyDescriptor.FromProperty(AnimRangeSlider.StartValueProperty, GetType(AnimRangeSlider))
+        Dim endValDesc = DependencyPropertyDescriptor.FromProperty(AnimRangeSlider.EndValueProperty, GetType(AnimRangeSlider))
+        startValDesc.RemoveValueChanged(_rs, AddressOf OnSliderValueChanged)
+        endValDesc.RemoveValueChanged(_rs, AddressOf OnSliderValueChanged)
+        If e.RoutedEvent Is LoadedEvent Then
+            startValDesc.AddValueChanged(_rs, AddressOf OnSliderValueChanged)
+            endValDesc.AddValueChanged(_rs, AddressOf OnSliderValueChanged)
+        End If
+    End Sub
     ''' <summary>
     ''' Each combo item's Tag names its AnimEasing member (the XAML order does not matter). Both
     ''' easings are rewritten whichever combo changed.

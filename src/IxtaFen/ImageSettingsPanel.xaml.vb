@@ -54,6 +54,20 @@ Namespace IxtaFen
             endProp.AddValueChanged(RsY, AddressOf Rs_ValueChanged)
         End Sub
 
+        ' 記述子の監視は共有の表に RsX/RsY とこのパネルを掴んだまま残るので、画面から外れたら外し、戻ったら付け直す
+        Private Sub UserControl_LoadedUnloaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded, Me.Unloaded
+            Dim startProp = DependencyPropertyDescriptor.FromProperty(RangeSlider.StartProperty, GetType(RangeSlider))
+            Dim endProp = DependencyPropertyDescriptor.FromProperty(RangeSlider.EndProperty, GetType(RangeSlider))
+            For Each rs In {RsX, RsY}
+                startProp.RemoveValueChanged(rs, AddressOf Rs_ValueChanged)
+                endProp.RemoveValueChanged(rs, AddressOf Rs_ValueChanged)
+                If e.RoutedEvent Is LoadedEvent Then
+                    startProp.AddValueChanged(rs, AddressOf Rs_ValueChanged)
+                    endProp.AddValueChanged(rs, AddressOf Rs_ValueChanged)
+                End If
+            Next
+        End Sub
+
         Private Sub UserControl_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
             ' Anything that is not a VisualClip sets the target to Nothing. UpdateUI then returns
             ' early and the controls keep showing the last clip's values.
@@ -103,15 +117,17 @@ Namespace IxtaFen
                     SldVolume.Value = vidClip.Volume * 100.0
                 End If
 
+                ' 一致するアセットがなければクリップ自身のサイズを基準にする（ギズモのクロップ上限と同じ）
+                _baseWidth = currentOriginalWidth
+                _baseHeight = currentOriginalHeight
                 ' アセットをパス起因で検索し、サムネイルを表示する
                 If Me.Assets IsNot Nothing AndAlso Not String.IsNullOrEmpty(targetPath) Then
                     Dim matchAsset = Me.Assets.FirstOrDefault(Function(a) a.FilePath = targetPath)
                     If matchAsset IsNot Nothing Then
                         txtOriginalSize.Text = $"{matchAsset.OriginalWidth} x {matchAsset.OriginalHeight}"
                         imgPreview.Source = matchAsset.ThumbnailImage
-                        ' The base size changes only when a matching asset is found. Otherwise the
-                        ' base size from the previously shown clip (1.0 at first) stays in use for
-                        ' crop ranges, aspect ratio and resets.
+                        ' A matching asset's original size replaces the clip's own size as the base
+                        ' for crop ranges, aspect ratio and resets.
                         _baseWidth = matchAsset.OriginalWidth
                         _baseHeight = matchAsset.OriginalHeight
                     End If

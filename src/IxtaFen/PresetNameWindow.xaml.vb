@@ -74,8 +74,7 @@ Partial Public Class PresetNameWindow
     Private Sub BtnSaveDefault_Click(sender As Object, e As RoutedEventArgs)
         ' Only *.prs files are listed, so the startup default never shows up among the named
         ' presets.
-        SaveToFile(Path.Combine(_presetDir, "default.dat"))
-        Me.DialogResult = True
+        If SaveToFile(Path.Combine(_presetDir, "default.dat")) Then Me.DialogResult = True
     End Sub
 
     ''' <summary> 個別プリセットとして保存または読込用のパスを返す </summary>
@@ -90,8 +89,7 @@ Partial Public Class PresetNameWindow
         Dim presetPath = Path.Combine(_presetDir, name & ".prs")
 
         If _mode = PresetMode.Save Then
-            SaveToFile(presetPath)
-            Me.DialogResult = True
+            If SaveToFile(presetPath) Then Me.DialogResult = True
         Else
             ' 実在チェック
             If File.Exists(presetPath) Then
@@ -104,8 +102,8 @@ Partial Public Class PresetNameWindow
         End If
     End Sub
 
-    ''' <summary> 実際の書き込み処理 </summary>
-    Private Sub SaveToFile(path As String)
+    ''' <summary> 実際の書き込み処理（失敗したら False を返し、ウィンドウは開いたまま） </summary>
+    Private Function SaveToFile(path As String) As Boolean
         Try
             ' One UTF-8 "Key=Value" line per setting, replacing the whole file. Numbers are
             ' concatenated in the current culture's format, so a reader must parse them with the
@@ -161,9 +159,11 @@ Partial Public Class PresetNameWindow
                 sw.WriteLine("Base_PaddingLeft=" & b.PaddingLeft)
                 sw.WriteLine("Base_PaddingRight=" & b.PaddingRight)
             End Using
+            Return True
         Catch ex As Exception
             MessageBox.Show("保存に失敗しました: " & ex.Message)
+            Return False
         End Try
-    End Sub
+    End Function
 End Class
 End Namespace

@@ -166,8 +166,9 @@ Public Class SettingsPanel
 
         Try
             '行間と下部空白の適用
-            Double.TryParse(TxtLineHeight.Text, textObj.LineSpacing)
-            Double.TryParse(TxtGlobalKerning.Text, textObj.GlobalKerning)
+            Dim lineSpacing As Double, kerning As Double
+            If Double.TryParse(TxtLineHeight.Text, lineSpacing) Then textObj.LineSpacing = lineSpacing
+            If Double.TryParse(TxtGlobalKerning.Text, kerning) Then textObj.GlobalKerning = kerning
 
             ' 位置調整の適用
             Dim adjX As Double, adjY As Double
@@ -962,8 +963,8 @@ Public Class SettingsPanel
             ' 日本語入力中（IME処理中）の Key 競合を回避するロジック
             If pressedKey = Key.ImeProcessed Then
                 Try
-                    ' IME制御を経由して物理キーコードを取り出す
-                    pressedKey = KeyInterop.KeyFromVirtualKey(KeyInterop.VirtualKeyFromKey(e.Key))
+                    ' IME が処理したキーの元の物理キーコードを取り出す
+                    pressedKey = e.ImeProcessedKey
                 Catch ex As Exception
                 End Try
             End If
@@ -1102,6 +1103,10 @@ Public Class SettingsPanel
         Next
 
         UpdateTextModel(textObj)
+        ' テキストボックスからも同じ範囲を消す（TextChanged でモデルを二重に削らないよう外しておく）
+        RemoveHandler TxtInput.TextChanged, AddressOf TxtInput_TextChanged
+        txtBox.SelectedText = ""
+        AddHandler TxtInput.TextChanged, AddressOf TxtInput_TextChanged
 
         ' カーソル位置を調整
         txtBox.SelectionStart = startIdx
@@ -1264,7 +1269,8 @@ Public Class SettingsPanel
                     Dim lastChar = textObj.Characters(lastIdx)
                     TxtFontName.Text = lastChar.FontFamily.Source
                     TxtFontName.FontFamily = lastChar.FontFamily
-                    SldRotation.Value = lastChar.RotationAngle
+                    ' 相対モードのスライダーは選択時の角度からの差分（選択直後は 0）
+                    SldRotation.Value = lastChar.RotationAngle - initialRotationAngles.Last()
                     SldAdjustX.Value = lastChar.Offset.X
                     SldAdjustY.Value = lastChar.Offset.Y
                     TxtFontSize.Text = lastChar.FontSize.ToString("F0")

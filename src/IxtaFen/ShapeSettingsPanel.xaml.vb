@@ -207,8 +207,8 @@ Public Class ShapeSettingsPanel
     End Sub
 
     ''' <summary>
-    ''' Resets labels and ranges to defaults, then adjusts them per type. Types with no Case, such
-    ''' as the triangle and the circle, keep the 0 to 500 defaults.
+    ''' Resets labels and ranges to defaults and hides both option rows, then adjusts them per type.
+    ''' Types with no Case, such as the triangle and the circle, show no option row.
     ''' </summary>
     Private Sub UpdateOptionVisibility()
         If Me._shapeObject Is Nothing Then Return
@@ -222,6 +222,8 @@ Public Class ShapeSettingsPanel
         Me.rblOption3.Visibility = Visibility.Collapsed
         Me.SldOption3.Visibility = Visibility.Collapsed
         Me.TxtOption3.Visibility = Visibility.Collapsed
+        Me.GridOption1.Visibility = Visibility.Collapsed
+        Me.GridOption2.Visibility = Visibility.Collapsed
 
         ' 基本パラメータの設定
         Me.LblOption1.Text = "オプション1"
@@ -291,9 +293,11 @@ Public Class ShapeSettingsPanel
                 Me.rblLineJoin.Visibility = Visibility.Collapsed
                 Me.CmbLineJoin.Visibility = Visibility.Collapsed
 
+                Me.GridOption1.Visibility = Visibility.Visible
                 Me.LblOption1.Text = "中心 X"
                 Me.SldOption1.Minimum = -1000
                 Me.SldOption1.Maximum = 1000
+                Me.GridOption2.Visibility = Visibility.Visible
                 Me.LblOption2.Text = "中心 Y"
                 Me.SldOption2.Minimum = -1000
                 Me.SldOption2.Maximum = 1000
@@ -327,32 +331,33 @@ Public Class ShapeSettingsPanel
         Dim rect = DirectCast(sender, System.Windows.Shapes.Rectangle)
         Dim isFill = rect.Name = "RectColor1"
 
-        Dim cd As New System.Windows.Forms.ColorDialog()
+        Using cd As New System.Windows.Forms.ColorDialog()
 
-        ' 現在の色をダイアログにセット
-        Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
-        If currentBrush IsNot Nothing Then
-            ' Copies the current swatch color so the dialog opens on it.
-            cd.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
-        End If
-
-        ' ShowDialog blocks until the dialog closes, and nothing changes unless it returns OK.
-        If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Dim newColor = Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
-            Dim newBrush = New SolidColorBrush(newColor)
-            ' Freeze makes the brush immutable.
-            newBrush.Freeze()
-
-            rect.Fill = newBrush
-
-            If isFill Then
-                Me._shapeObject.FillColor = newColor
-            Else
-                Me._shapeObject.BorderColor = newColor
+            ' 現在の色をダイアログにセット
+            Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
+            If currentBrush IsNot Nothing Then
+                ' Copies the current swatch color so the dialog opens on it.
+                cd.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
             End If
 
-            FireRender()
-        End If
+            ' ShowDialog blocks until the dialog closes, and nothing changes unless it returns OK.
+            If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                Dim newColor = Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
+                Dim newBrush = New SolidColorBrush(newColor)
+                ' Freeze makes the brush immutable.
+                newBrush.Freeze()
+
+                rect.Fill = newBrush
+
+                If isFill Then
+                    Me._shapeObject.FillColor = newColor
+                Else
+                    Me._shapeObject.BorderColor = newColor
+                End If
+
+                FireRender()
+            End If
+        End Using
     End Sub
 
     Private Sub CmbLineJoin_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CmbLineJoin.SelectionChanged

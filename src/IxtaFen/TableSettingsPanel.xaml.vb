@@ -161,13 +161,13 @@ Public Class TableSettingsPanel
             Case PenLineJoin.Bevel : CmbTableBorderJoin.SelectedIndex = 2
         End Select
 
+        ' Must run before the selection boxes, the size sliders and GetActiveTarget read the
+        ' selection, because deleting the last row or column can leave the selection one past the end.
+        ValidateSelection()
+
         ' セル選択の更新
         TxtSelX.Text = _tableObject.SelectedCol.ToString()
         TxtSelY.Text = _tableObject.SelectedRow.ToString()
-
-        ' Must run before the size sliders and GetActiveTarget read the selection, because
-        ' deleting the last row or column can leave the selection one past the end.
-        ValidateSelection()
 
         ' サイズ設定の更新
         If _tableObject.ColumnWidths.Count > _tableObject.SelectedCol Then SldColWidth.Value = _tableObject.ColumnWidths(_tableObject.SelectedCol)

@@ -20,9 +20,9 @@ Public Class TimeInputDialog
         _maxSeconds = maxSeconds
         _textBoxes = New TextBox() {txtH1, txtH2, txtM1, txtM2, txtS1, txtS2, txtF1, txtF2, txtF3}
 
-        ' Hours is the part within one day, so whole days of the initial value are dropped.
+        ' TotalHours keeps whole days in the hours, as the maximum-length message does (25:00:00.000).
         Dim t As TimeSpan = TimeSpan.FromSeconds(initialSeconds)
-        Dim hStr As String = t.Hours.ToString("D2")
+        Dim hStr As String = CInt(Math.Floor(t.TotalHours)).ToString("D2")
         Dim mStr As String = t.Minutes.ToString("D2")
         Dim sStr As String = t.Seconds.ToString("D2")
         Dim fStr As String = t.Milliseconds.ToString("D3")
