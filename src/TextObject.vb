@@ -98,6 +98,12 @@ Public Class TextObject
         clonedObj.VerticalAlignment = Me.VerticalAlignment
         clonedObj.AdjustPosition = Me.AdjustPosition
         clonedObj.Rotation = Me.Rotation
+        clonedObj.CropLeft = Me.CropLeft
+        clonedObj.CropTop = Me.CropTop
+        clonedObj.CropRight = Me.CropRight
+        clonedObj.CropBottom = Me.CropBottom
+        clonedObj.ExportGlobalPivotX = Me.ExportGlobalPivotX
+        clonedObj.ExportGlobalPivotY = Me.ExportGlobalPivotY
 
         ' ★追加: 縦書きフラグをコピー
         clonedObj.IsVertical = Me.IsVertical

@@ -840,8 +840,11 @@ Partial Public Class ExportWindow
                 afOut = String.Concat(String.Format(ci, tempFixquan, vClip.SourceStartTime.ToString("F3", ci), vClip.Duration.ToString("F3", ci), src),
                                     String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
             End If
-            Await RunFFmpegWithLoggingAsync(afOut)
-            ' 音声ストリームのない動画からは ffmpeg が何も書き出さない（partsDir は毎回空にしている）ので、静止画と同じく長さ分の無音にする
+            ' 音声ストリームのない動画からは ffmpeg が何も書き出さずに失敗する（partsDir は毎回空にしている）ので、その失敗だけは静止画と同じく長さ分の無音にする
+            Try
+                Await RunFFmpegWithLoggingAsync(afOut)
+            Catch ex As Exception When ex.InnerException IsNot Nothing AndAlso ex.InnerException.Message.Contains("does not contain any stream")
+            End Try
             If Not File.Exists(partPath) Then Await RunFFmpegWithLoggingAsync(silenceArgs)
 
             partFiles.Add(partPath)
@@ -1041,14 +1044,16 @@ Partial Public Class ExportWindow
     ' FFmpegを実行し、終了まで待機する
     Private Async Function RunFFmpegWithLoggingAsync(args As String, Optional workingDir As String = "") As Task
 
-        ' stderr is redirected and drained by BeginErrorReadLine. No handler is attached, so the
-        ' lines are discarded.
+        ' stderr is redirected and drained by BeginErrorReadLine. The lines are kept in errText and
+        ' go with the exception when FFmpeg fails.
         Dim psi = New ProcessStartInfo("ffmpeg.exe", args) With {.UseShellExecute = False, .RedirectStandardError = True, .CreateNoWindow = True}
+        Dim errText As New StringBuilder()
 
         If Not String.IsNullOrEmpty(workingDir) Then psi.WorkingDirectory = workingDir
 
         Using proc As New Process()
             proc.StartInfo = psi
+            AddHandler proc.ErrorDataReceived, Sub(s, ev) errText.AppendLine(ev.Data)
             proc.Start()
             _ffmpegProcess = proc
             proc.BeginErrorReadLine()
@@ -1056,6 +1061,8 @@ Partial Public Class ExportWindow
             ' runs.
             Await Task.Run(Sub() proc.WaitForExit())
             _ffmpegProcess = Nothing
+            ' 中止以外で失敗したら（元ファイルがない・読めない等）、最終結合と同じく例外にして呼び出し元の Catch でエラーとして知らせる
+            If Not _stopRequested AndAlso proc.ExitCode <> 0 Then Throw New Exception($"FFmpeg failed with code {proc.ExitCode}.", New Exception(errText.ToString()))
         End Using
         ' 中止ボタンが押されていたら以降の工程へ進まない
         If _stopRequested Then Throw New OperationCanceledException()
@@ -1171,8 +1178,8 @@ Partial Public Class ExportWindow
                                Dim dVramPtr As IntPtr = MediaEngine.GetVramPtr(0)
                                MediaEngine.SetGlobalVideoTargetPointer(0, dVramPtr, maxW, maxH)
 
-                               ' UI作成分をクリアし、バックグラウンド作成をトリガー
-                               _originalHandles.Clear()
+                               ' UI作成分（失敗した前回の書き出しの残りも）を閉じてクリアし、バックグラウンド作成をトリガー
+                               CloseAllOriginalHandles()
                                If MediaEngine.StartEncoder(vCmd, _targetW, _targetH, hRotation) <> 0 Then Throw New Exception("エンコーダ起動失敗")
 
                                ' Sized from the largest source, not from the output.
@@ -1280,6 +1287,8 @@ Partial Public Class ExportWindow
                                    If tF Mod 30 = 0 Then UpdateStatusUI(tF, totalExportFrames, "映像書き出し中...")
                                Next
                            Finally
+                               ' スレッドプールのスレッドなので優先度を戻す
+                               Thread.CurrentThread.Priority = ThreadPriority.Normal
                                MediaEngine.StopEncoder()
                                MediaEngine.ReleaseRenderEngine()
                                MediaEngine.InitRenderEngine()

@@ -372,7 +372,11 @@ Namespace IxtaFen
                         End Select
 
                         ' Perspektif projeksiyon (0,0,0 orijinine göre)
-                        Dim persFactor As Double = focalLen / (focalLen + cz)
+                        ' A corner turned to focalLen or more toward the viewer (a 3840-wide clip
+                        ' past about 51 degrees of RotY at 1500) would give a zero or negative
+                        ' denominator, so it is held at 1: the corner is pushed far out instead of
+                        ' being mirrored through the centre or made infinite.
+                        Dim persFactor As Double = focalLen / Math.Max(1.0, focalLen + cz)
                         array(k) = New System.Windows.Point(canvasCenterX + cx * persFactor, canvasCenterY + cy * persFactor)
                     Next
                 Else

@@ -69,6 +69,7 @@ Namespace IxtaFen
                 .OptionValue1 = Me.OptionValue1,
                 .OptionValue2 = Me.OptionValue2,
                 .OptionValue3 = Me.OptionValue3,
+                .CenterPosition = Me.CenterPosition,
                 .IsSizeSynced = Me.IsSizeSynced,
                 .Width = Me.Width,
                 .Height = Me.Height

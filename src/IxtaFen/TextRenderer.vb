@@ -132,9 +132,9 @@ Public Class TextRenderer
             ' キャッシュがなければ再計算
             If lineInfos Is Nothing Then
                 ' Without cached lines the layout is rebuilt, and the recursive call renders with
-                ' textObject's own style.
+                ' the same style source.
                 textObject.NeedsLayout = True
-                Render(textObject, canvasWidth, canvasHeight, Nothing)
+                Render(textObject, canvasWidth, canvasHeight, styleSource)
                 Return
             End If
 
@@ -159,12 +159,13 @@ Public Class TextRenderer
         ' With no decoration layers, maxOutlineSize is 0 and the bounds are not inflated.
         Dim maxOutlineSize As Double = If(totalDecorationOffsets.Count > 0, totalDecorationOffsets.Last(), 0)
         finalBounds = textBounds
-        finalBounds.Inflate(maxOutlineSize, maxOutlineSize)
+        ' 空・空白だけのテキストでは textBounds は Rect.Empty のままで、Inflate も下の New Rect も例外になる
+        If Not finalBounds.IsEmpty Then finalBounds.Inflate(maxOutlineSize, maxOutlineSize)
 
         ' テロップの当てはめ基準の矩形（文字と装飾のみ）
         Dim baseBounds2 As Rect = finalBounds
 
-        If targetForStyle.BaseSettings.IsVisible Then
+        If targetForStyle.BaseSettings.IsVisible AndAlso Not finalBounds.IsEmpty Then
             Dim bs = targetForStyle.BaseSettings
             Dim borderThickness As Double = bs.BorderThickness
 
