@@ -853,49 +853,51 @@ Public Class MediaEngine
                                        ffmpegArgs = $"-y -i ""{asset.FilePath}"" {quality} {audioArgs} -vf ""scale={proxyW}:{proxyH}"" ""{asset.ProxyFilePath}"""
                                End Select
 
-                               Dim progressProc As New Process() With {
-                                   .StartInfo = New ProcessStartInfo With {
-                                       .FileName = ffmpegExePath,
-                                       .Arguments = ffmpegArgs,
-                                       .CreateNoWindow = True,
-                                       .UseShellExecute = False,
-                                       .RedirectStandardError = True
+                               ' 終了後 (失敗時も) プロセスのハンドルを解放する
+                               Using progressProc As New Process() With {
+                                       .StartInfo = New ProcessStartInfo With {
+                                           .FileName = ffmpegExePath,
+                                           .Arguments = ffmpegArgs,
+                                           .CreateNoWindow = True,
+                                           .UseShellExecute = False,
+                                           .RedirectStandardError = True
+                                       }
                                    }
-                               }
 
-                               AddHandler progressProc.ErrorDataReceived, Sub(s, e)
-                                                                              ' FFmpeg writes its "frame=" status lines to stderr.
-                                                                              ' This handler runs on a thread-pool thread, so
-                                                                              ' ProxyProgress changes off the UI thread.
-                                                                              If String.IsNullOrEmpty(e.Data) OrElse totalFrames <= 0 Then Return
-                                                                              ' 取得した totalFrames を使用して進捗を計算
-                                                                              If e.Data.Contains("frame=") Then
-                                                                                  Try
-                                                                                      Dim m = System.Text.RegularExpressions.Regex.Match(e.Data, "frame=\s*(\d+)")
-                                                                                      If m.Success Then
-                                                                                          Dim currentFrame As Long = Long.Parse(m.Groups(1).Value)
-                                                                                          ' 99%までを上限とし、完了時に100%にする
-                                                                                          asset.ProxyProgress = Math.Min(CDbl(currentFrame) / totalFrames, 0.99)
-                                                                                      End If
-                                                                                  Catch
-                                                                                  End Try
-                                                                              End If
-                                                                          End Sub
+                                   AddHandler progressProc.ErrorDataReceived, Sub(s, e)
+                                                                                  ' FFmpeg writes its "frame=" status lines to stderr.
+                                                                                  ' This handler runs on a thread-pool thread, so
+                                                                                  ' ProxyProgress changes off the UI thread.
+                                                                                  If String.IsNullOrEmpty(e.Data) OrElse totalFrames <= 0 Then Return
+                                                                                  ' 取得した totalFrames を使用して進捗を計算
+                                                                                  If e.Data.Contains("frame=") Then
+                                                                                      Try
+                                                                                          Dim m = System.Text.RegularExpressions.Regex.Match(e.Data, "frame=\s*(\d+)")
+                                                                                          If m.Success Then
+                                                                                              Dim currentFrame As Long = Long.Parse(m.Groups(1).Value)
+                                                                                              ' 99%までを上限とし、完了時に100%にする
+                                                                                              asset.ProxyProgress = Math.Min(CDbl(currentFrame) / totalFrames, 0.99)
+                                                                                          End If
+                                                                                      Catch
+                                                                                      End Try
+                                                                                  End If
+                                                                              End Sub
 
-                               progressProc.Start()
-                               ' Start reading stderr before WaitForExit. If nothing drains the
-                               ' redirected pipe, FFmpeg blocks once the pipe fills and
-                               ' WaitForExit never returns.
-                               progressProc.BeginErrorReadLine()
-                               progressProc.WaitForExit()
-                               If progressProc.ExitCode = 0 Then
-                                   asset.ProxyProgress = 1.0
-                                   asset.IsProxyReady = True
-                               Else
-                                   ' A non-zero exit is thrown so the Catch block runs the shared
-                                   ' cleanup and deletes the partial output.
-                                   Throw New Exception($"FFmpeg ExitCode: {progressProc.ExitCode}")
-                               End If
+                                   progressProc.Start()
+                                   ' Start reading stderr before WaitForExit. If nothing drains the
+                                   ' redirected pipe, FFmpeg blocks once the pipe fills and
+                                   ' WaitForExit never returns.
+                                   progressProc.BeginErrorReadLine()
+                                   progressProc.WaitForExit()
+                                   If progressProc.ExitCode = 0 Then
+                                       asset.ProxyProgress = 1.0
+                                       asset.IsProxyReady = True
+                                   Else
+                                       ' A non-zero exit is thrown so the Catch block runs the shared
+                                       ' cleanup and deletes the partial output.
+                                       Throw New Exception($"FFmpeg ExitCode: {progressProc.ExitCode}")
+                                   End If
+                               End Using
 
                            Catch ex As Exception
                                ' プロキシ動画作成に失敗した場合はリセットし、中途半端なファイルを削除

@@ -443,6 +443,9 @@ Partial Public Class MediaPoolControl
                                        ' The item is already in the pool at this point, so its
                                        ' overlay shows progress while the proxy is built.
                                        Await _mediaEngine.CreateProxyFileAsync(asset, projectFolderPath)
+                                   Else
+                                       ' プールに入らなかった動画は、もう一度ドロップできるよう記録から外す
+                                       Await Dispatcher.InvokeAsync(Sub() addedVideoPaths.Remove(file))
                                    End If
                                End Function)
             ElseIf SupportedImageExtensions.Contains(ext) Then
@@ -473,6 +476,9 @@ Partial Public Class MediaPoolControl
                 }
                     If _projectAssets IsNot Nothing Then _projectAssets.Add(asset)
                     AddImageItem(asset)
+                Else
+                    ' プールに入らなかった画像は、もう一度ドロップできるよう記録から外す
+                    addedVideoPaths.Remove(file)
                 End If
             ElseIf SupportedAudioExtensions.Contains(ext) Then
                 addedVideoPaths.Add(file)
@@ -518,7 +524,9 @@ Partial Public Class MediaPoolControl
                                                                     End Sub)
                                    Catch ex As Exception
                                        ' On any failure in this block, no asset or item is created
-                                       ' for the file.
+                                       ' for the file, and its path leaves the added list, so a
+                                       ' later drop tries again.
+                                       Application.Current.Dispatcher.Invoke(Sub() addedVideoPaths.Remove(file))
                                        Application.Current.Dispatcher.Invoke(Sub() MessageBox.Show("Audio registration error: " & ex.Message))
                                    End Try
                                End Function)

@@ -79,6 +79,7 @@ Partial Public Class TimelineControl
                 Dim uniqueHash As String = $"{System.IO.Path.GetFileNameWithoutExtension(droppedAsset.FilePath)}_{MediaEngine.GetStableHashCode(droppedAsset.FilePath)}"
                 Dim waveformCacheFile As String = System.IO.Path.Combine(WaveformFolder, uniqueHash & ".waveform")
 
+                Dim newHandle As IntPtr = IntPtr.Zero
                 ' All failures here end in a message box, and the Finally always ends the progress
                 ' display, including when no handle was opened.
                 Try
@@ -90,7 +91,6 @@ Partial Public Class TimelineControl
                     Dim newFps As Double = 30.0
                     Dim newTotalFrames As Long = 0
                     Dim newWidth As Integer = 0
-                    Dim newHandle As IntPtr = IntPtr.Zero
                     ' Playback uses the proxy when it exists and falls back to the original file
                     ' otherwise.
                     Dim targetPath As String = If(droppedAsset.IsProxyReady AndAlso IO.File.Exists(droppedAsset.ProxyFilePath),
@@ -175,6 +175,8 @@ Partial Public Class TimelineControl
                     End If
 
                 Catch ex As Exception
+                    ' クリップに渡る前に失敗したときは、開いたハンドルを閉じる
+                    If newHandle <> IntPtr.Zero AndAlso Not Me.activeClipHandles.ContainsValue(newHandle) Then MediaEngine.CloseMedia(newHandle)
                     MessageBox.Show($"動画追加エラー: {ex.Message}")
                 Finally
                     RaiseEvent ProgressFinished()
@@ -454,58 +456,61 @@ Partial Public Class TimelineControl
             ' ★アンマネージドメモリ（直接C++/Win32等とやり取りされるメモリ）を確保
             Dim unmanagedBuffer As IntPtr = Marshal.AllocHGlobal(bufferSize)
 
-            ' オプションA (1): 映像フレーム抽出 (動画クリップの最上位のみ)
-            If capturedVideoClip IsNot Nothing AndAlso Not capturedVideoClip.IsStillImage AndAlso Not capturedVideoClip.IsSolidColor Then
-                ' The capture prefers the original file over the proxy for full quality. It uses
-                ' FilePath only when no original path is stored.
-                Dim filePath As String = If(String.IsNullOrEmpty(capturedVideoClip.OriginalFilePath),
-                                           capturedVideoClip.FilePath,
-                                           capturedVideoClip.OriginalFilePath)
-                ' ★★修正済み: 静的メソッドに修正
-                Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, CInt(isProjectDirty), 1, 0)
-                ' A nonzero result skips playback setup, but the handle is still closed below
-                ' whenever it is nonzero.
-                If openResult = 0 Then
+            Try
+                ' オプションA (1): 映像フレーム抽出 (動画クリップの最上位のみ)
+                If capturedVideoClip IsNot Nothing AndAlso Not capturedVideoClip.IsStillImage AndAlso Not capturedVideoClip.IsSolidColor Then
+                    ' The capture prefers the original file over the proxy for full quality. It uses
+                    ' FilePath only when no original path is stored.
+                    Dim filePath As String = If(String.IsNullOrEmpty(capturedVideoClip.OriginalFilePath),
+                                               capturedVideoClip.FilePath,
+                                               capturedVideoClip.OriginalFilePath)
                     ' ★★修正済み: 静的メソッドに修正
-                    MediaEngine.InitializePlayback(videoHandle)
-                    ' 動画レイヤーはこのハンドル (オリジナル素材) から描く。プレビュー用のハンドルは描いた後に戻す
-                    usesOriginal = True
-                    activeClipHandles.TryGetValue(capturedVideoClip, previewHandle)
-                    activeClipHandles(capturedVideoClip) = videoHandle
-                    EnsureBuffer(videoHandle)
-                    _lastVideoClipID = 0 ' 大きさを読み直し、シークから描かせる
+                    Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, CInt(isProjectDirty), 1, 0)
+                    ' A nonzero result skips playback setup, but the handle is still closed below
+                    ' whenever it is nonzero.
+                    If openResult = 0 Then
+                        ' ★★修正済み: 静的メソッドに修正
+                        MediaEngine.InitializePlayback(videoHandle)
+                        ' 動画レイヤーはこのハンドル (オリジナル素材) から描く。プレビュー用のハンドルは描いた後に戻す
+                        usesOriginal = True
+                        activeClipHandles.TryGetValue(capturedVideoClip, previewHandle)
+                        activeClipHandles(capturedVideoClip) = videoHandle
+                        EnsureBuffer(videoHandle)
+                        _lastVideoClipID = 0 ' 大きさを読み直し、シークから描かせる
+                    End If
                 End If
-            End If
 
-            ' 全レイヤーを合成してフル解像度でレンダリング
-            Await Me.Dispatcher.InvokeAsync(Sub()
-                                                RenderPreview()
-                                                ' 合成したメインバッファ (1920x1080 BGRA) を受け取る
-                                                MediaEngine.GetFramePixels(unmanagedBuffer, bufferSize)
-                                            End Sub, DispatcherPriority.Send) ' レンダリング完了をUIスレッドで確保
+                ' 全レイヤーを合成してフル解像度でレンダリング
+                Await Me.Dispatcher.InvokeAsync(Sub()
+                                                    RenderPreview()
+                                                    ' 合成したメインバッファ (1920x1080 BGRA) を受け取る
+                                                    MediaEngine.GetFramePixels(unmanagedBuffer, bufferSize)
+                                                End Sub, DispatcherPriority.Send) ' レンダリング完了をUIスレッドで確保
 
-            ' 再生用の状態を戻す (次の描画はプロキシのハンドルで、大きさを読み直してシークから)
-            If usesOriginal Then
-                If previewHandle <> IntPtr.Zero Then activeClipHandles(capturedVideoClip) = previewHandle Else activeClipHandles.Remove(capturedVideoClip)
-                _lastVideoClipID = 0
-            End If
+                ' 合成結果 (BGRA) を PNG で保存
+                Dim frameBmp = System.Windows.Media.Imaging.BitmapSource.Create(finalWidth, finalHeight, 96.0, 96.0, System.Windows.Media.PixelFormats.Bgra32, Nothing, unmanagedBuffer, bufferSize, finalWidth * 4)
+                Dim encoder As New System.Windows.Media.Imaging.PngBitmapEncoder()
+                encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(frameBmp))
+                Using fs As New FileStream(saveFilePath, FileMode.Create)
+                    encoder.Save(fs)
+                End Using
+            Finally
+                ' 失敗しても、再生用の状態を戻し、開いたハンドルとネイティブメモリを解放する
+                ' 再生用の状態を戻す (次の描画はプロキシのハンドルで、大きさを読み直してシークから)
+                If usesOriginal Then
+                    If previewHandle <> IntPtr.Zero Then activeClipHandles(capturedVideoClip) = previewHandle Else activeClipHandles.Remove(capturedVideoClip)
+                    _lastVideoClipID = 0
+                End If
 
-            ' 合成結果 (BGRA) を PNG で保存
-            Dim frameBmp = System.Windows.Media.Imaging.BitmapSource.Create(finalWidth, finalHeight, 96.0, 96.0, System.Windows.Media.PixelFormats.Bgra32, Nothing, unmanagedBuffer, bufferSize, finalWidth * 4)
-            Dim encoder As New System.Windows.Media.Imaging.PngBitmapEncoder()
-            encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(frameBmp))
-            Using fs As New FileStream(saveFilePath, FileMode.Create)
-                encoder.Save(fs)
-            End Using
+                ' ファイルハンドルの解放
+                If videoHandle <> IntPtr.Zero Then
+                    ' ★★修正済み: 静的メソッドに修正
+                    MediaEngine.CloseMedia(videoHandle)
+                End If
 
-            ' ファイルハンドルの解放
-            If videoHandle <> IntPtr.Zero Then
-                ' ★★修正済み: 静的メソッドに修正
-                MediaEngine.CloseMedia(videoHandle)
-            End If
-
-            ' ネイティブメモリの解放
-            Marshal.FreeHGlobal(unmanagedBuffer)
+                ' ネイティブメモリの解放
+                Marshal.FreeHGlobal(unmanagedBuffer)
+            End Try
 
             UpdateClip(False)
 

@@ -278,14 +278,13 @@ Partial Public Class TimelineControl
                                         ' テキストの場合は LoadTextState で読み込み済みのため加算スキップのみ行う
                                         While i < cl.Length AndAlso cl(i).Trim() <> "[/CONTENT]" : i += 1 : End While
                                     Else
-                                        ' 形状・画像の場合は複数行の純粋なテキストとして取得する
+                                        ' 形状・画像などは文字を持たないため、複数行のテキストを読んで [/CONTENT] まで進むのみ
                                         i += 1
                                         Dim sb As New System.Text.StringBuilder()
                                         While i < cl.Length AndAlso cl(i).Trim() <> "[/CONTENT]"
                                             sb.AppendLine(cl(i)) ' 改行をそのまま保持する
                                             i += 1
                                         End While
-                                        DirectCast(c, TextClip).Content.Text = sb.ToString().TrimEnd(vbCrLf.ToCharArray())
                                     End If
 
                                 ElseIf lt = "[CHARDATA]" Then
@@ -293,7 +292,7 @@ Partial Public Class TimelineControl
                                         ' テキストの場合は LoadTextState で読み込み済みのため加算スキップのみ行う
                                         While i < cl.Length AndAlso cl(i).Trim() <> "[/CHARDATA]" : i += 1 : End While
                                     Else
-                                        ' 形状・画像の場合の一次元データリストの復元ループ
+                                        ' 形状・画像の場合の一次元データリストの読込ループ (文字を持たないため、読んだ文字は使わない)
                                         i += 1
                                         While i < cl.Length AndAlso cl(i).Trim() <> "[/CHARDATA]"
                                             Dim parts() As String = cl(i).Trim().Split(New Char() {"|"c})
@@ -315,7 +314,6 @@ Partial Public Class TimelineControl
                                                     charInfo.CharPivotOffsetY = Double.Parse(parts(12))
                                                 End If
                                                 charInfo.Brush.Freeze() ' 読み込んだブラシもフリーズしておく
-                                                DirectCast(c, TextClip).Content.Characters.Add(charInfo)
                                             End If
                                             i += 1
                                         End While

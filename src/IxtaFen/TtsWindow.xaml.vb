@@ -253,6 +253,8 @@ Public Class TtsWindow
             processInfo.CreateNoWindow = True : processInfo.UseShellExecute = False
             Using proc As Process = Process.Start(processInfo)
                 proc.WaitForExit()
+                ' 変換に失敗したら WAV を残し、呼び出し元に失敗として返す
+                If proc.ExitCode <> 0 Then Throw New Exception($"ffmpeg の変換に失敗しました (終了コード {proc.ExitCode})")
             End Using
 
             ' WAVファイルを消して完成
@@ -361,48 +363,53 @@ Public Class TtsWindow
         Dim updatedCount As Integer = 0
 
         ' 1. データモデルとオーディオエンジンの同期と、ファイル生成/保存
-        For Each clip As TimelineClipBase In ew._timelineControl.ProjectClips
-            If TypeOf clip Is TextClip Then
-                Dim textClip As TextClip = DirectCast(clip, TextClip)
+        ' 途中のクリップで失敗したら、そこで止めて知らせる (それまでに生成したクリップはそのまま)
+        Try
+            For Each clip As TimelineClipBase In ew._timelineControl.ProjectClips
+                If TypeOf clip Is TextClip Then
+                    Dim textClip As TextClip = DirectCast(clip, TextClip)
 
-                If textClip.TrackIndex = targetTrackIndex Then
+                    If textClip.TrackIndex = targetTrackIndex Then
 
-                    ' 設定値の更新
-                    textClip.TtsVoiceIndex = currentVoiceIndex
-                    textClip.TtsPitch = currentPitch
-                    textClip.TtsTempo = currentRate
+                        ' 設定値の更新
+                        textClip.TtsVoiceIndex = currentVoiceIndex
+                        textClip.TtsPitch = currentPitch
+                        textClip.TtsTempo = currentRate
 
-                    ' --- 音声ファイル生成/保存の実行 ---
-                    Dim textToSave As String = ""
-                    Dim tempTextPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.txt")
-                    ' A clip's saved text is reused. Otherwise the editor text is used and then
-                    ' written out, so every generated clip ends up with a .txt.
-                    If File.Exists(tempTextPath) Then
-                        textToSave = File.ReadAllText(tempTextPath, Encoding.UTF8)
-                    Else
-                        textToSave = textClip.Content.Text
-                    End If
+                        ' --- 音声ファイル生成/保存の実行 ---
+                        Dim textToSave As String = ""
+                        Dim tempTextPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.txt")
+                        ' A clip's saved text is reused. Otherwise the editor text is used and then
+                        ' written out, so every generated clip ends up with a .txt.
+                        If File.Exists(tempTextPath) Then
+                            textToSave = File.ReadAllText(tempTextPath, Encoding.UTF8)
+                        Else
+                            textToSave = textClip.Content.Text
+                        End If
 
-                    ' Clips with empty text keep the new settings but get no audio and are not
-                    ' counted.
-                    If Not String.IsNullOrEmpty(textToSave) Then
-                        Dim finalMp3Path As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.mp3")
-                        Dim tempWavPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.wav")
+                        ' Clips with empty text keep the new settings but get no audio and are not
+                        ' counted.
+                        If Not String.IsNullOrEmpty(textToSave) Then
+                            Dim finalMp3Path As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.mp3")
+                            Dim tempWavPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.wav")
 
-                        File.WriteAllText(tempTextPath, textToSave, Encoding.UTF8)
+                            File.WriteAllText(tempTextPath, textToSave, Encoding.UTF8)
 
-                        onseisave(tempWavPath, finalMp3Path, textToSave)
+                            onseisave(tempWavPath, finalMp3Path, textToSave)
 
-                        ' 4. MP3変換後の処理
-                        textClip.HasYomiageFile = True
-                        textClip.YomiageText = textToSave
-                        ' Resyncs each clip as soon as its MP3 exists.
-                        ew._timelineControl.SyncInternalAudio(textClip)
-                        updatedCount += 1
+                            ' 4. MP3変換後の処理
+                            textClip.HasYomiageFile = True
+                            textClip.YomiageText = textToSave
+                            ' Resyncs each clip as soon as its MP3 exists.
+                            ew._timelineControl.SyncInternalAudio(textClip)
+                            updatedCount += 1
+                        End If
                     End If
                 End If
-            End If
-        Next
+            Next
+        Catch ex As Exception
+            MessageBox.Show("一括生成エラー: " & ex.Message)
+        End Try
 
         ' 5. UI更新とプレビューの再描画
         LabelStatus.Text = $"{updatedCount} 個の音声ファイルを一括生成しました。"
