@@ -25,23 +25,24 @@ Public Class AppConfigWindow
 
     Private Sub RectBgColor_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         ' カラーダイアログを表示して色を選択
-        Dim colorDialog As New System.Windows.Forms.ColorDialog()
+        Using colorDialog As New System.Windows.Forms.ColorDialog()
 
-        ' 現在の色を設定
-        Dim brush As SolidColorBrush = TryCast(RectBgColor.Fill, SolidColorBrush)
-        ' The dialog opens on the current fill colour, with all four channels copied.
-        If brush IsNot Nothing Then
-            Dim color As System.Windows.Media.Color = brush.Color
-            colorDialog.Color = System.Drawing.Color.FromArgb(color.A, color.R, color.G, color.B)
-        End If
+            ' 現在の色を設定
+            Dim brush As SolidColorBrush = TryCast(RectBgColor.Fill, SolidColorBrush)
+            ' The dialog opens on the current fill colour, with all four channels copied.
+            If brush IsNot Nothing Then
+                Dim color As System.Windows.Media.Color = brush.Color
+                colorDialog.Color = System.Drawing.Color.FromArgb(color.A, color.R, color.G, color.B)
+            End If
 
-        ' ダイアログの表示
-        If colorDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            ' System.Drawing.Color を System.Windows.Media.Color に変換
-            Dim newColor As System.Windows.Media.Color = System.Windows.Media.Color.FromArgb(colorDialog.Color.A, colorDialog.Color.R, colorDialog.Color.G, colorDialog.Color.B)
-            ' 選択された色を設定
-            RectBgColor.Fill = New SolidColorBrush(newColor)
-        End If
+            ' ダイアログの表示
+            If colorDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                ' System.Drawing.Color を System.Windows.Media.Color に変換
+                Dim newColor As System.Windows.Media.Color = System.Windows.Media.Color.FromArgb(colorDialog.Color.A, colorDialog.Color.R, colorDialog.Color.G, colorDialog.Color.B)
+                ' 選択された色を設定
+                RectBgColor.Fill = New SolidColorBrush(newColor)
+            End If
+        End Using
     End Sub
 
     ''' <summary>

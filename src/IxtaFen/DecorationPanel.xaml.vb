@@ -98,19 +98,20 @@ Partial Public Class DecorationPanel
         Dim index = GetIndexFromControlName(rect.Name)
 
         If index >= 0 AndAlso index < _textObject.Decorations.Count Then
-            Dim cd As New System.Windows.Forms.ColorDialog()
-            ' 現在色をセット
-            Dim curColor As Color = CType(rect.Fill, SolidColorBrush).Color
-            ' The WinForms dialog takes a System.Drawing colour, so the ARGB parts are copied
-            ' across here and back on OK.
-            cd.Color = System.Drawing.Color.FromArgb(curColor.A, curColor.R, curColor.G, curColor.B)
+            Using cd As New System.Windows.Forms.ColorDialog()
+                ' 現在色をセット
+                Dim curColor As Color = CType(rect.Fill, SolidColorBrush).Color
+                ' The WinForms dialog takes a System.Drawing colour, so the ARGB parts are copied
+                ' across here and back on OK.
+                cd.Color = System.Drawing.Color.FromArgb(curColor.A, curColor.R, curColor.G, curColor.B)
 
-            If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                Dim newColor = System.Windows.Media.Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
-                _textObject.Decorations(index).Color = newColor
-                rect.Fill = New SolidColorBrush(newColor)
-                FireRender()
-            End If
+                If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                    Dim newColor = System.Windows.Media.Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
+                    _textObject.Decorations(index).Color = newColor
+                    rect.Fill = New SolidColorBrush(newColor)
+                    FireRender()
+                End If
+            End Using
         End If
     End Sub
 
@@ -123,16 +124,17 @@ Partial Public Class DecorationPanel
 
     Private Sub RectColorShadow_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs) Handles RectColorShadow.MouseLeftButtonDown
         If _textObject Is Nothing Then Return
-        Dim cd As New System.Windows.Forms.ColorDialog()
-        Dim curColor = _textObject.ShadowColor
-        cd.Color = System.Drawing.Color.FromArgb(curColor.A, curColor.R, curColor.G, curColor.B)
+        Using cd As New System.Windows.Forms.ColorDialog()
+            Dim curColor = _textObject.ShadowColor
+            cd.Color = System.Drawing.Color.FromArgb(curColor.A, curColor.R, curColor.G, curColor.B)
 
-        If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            Dim newColor = System.Windows.Media.Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
-            _textObject.ShadowColor = newColor
-            RectColorShadow.Fill = New SolidColorBrush(newColor)
-            FireRender()
-        End If
+            If cd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                Dim newColor = System.Windows.Media.Color.FromArgb(cd.Color.A, cd.Color.R, cd.Color.G, cd.Color.B)
+                _textObject.ShadowColor = newColor
+                RectColorShadow.Fill = New SolidColorBrush(newColor)
+                FireRender()
+            End If
+        End Using
     End Sub
 
     Private Sub SldSizeShadow_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldSizeShadow.ValueChanged

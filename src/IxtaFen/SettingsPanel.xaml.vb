@@ -1453,27 +1453,28 @@ Public Class SettingsPanel
         If textObj Is Nothing Then Return
 
         Dim rect = CType(sender, Rectangle)
-        Dim dlg As New Forms.ColorDialog()
-        Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
-        If currentBrush IsNot Nothing Then dlg.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
+        Using dlg As New Forms.ColorDialog()
+            Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
+            If currentBrush IsNot Nothing Then dlg.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
 
-        If dlg.ShowDialog() = Forms.DialogResult.OK Then
-            Dim newColor = System.Windows.Media.Color.FromArgb(dlg.Color.A, dlg.Color.R, dlg.Color.G, dlg.Color.B)
-            Dim newBrush As New SolidColorBrush(newColor)
-            newBrush.Freeze()
-            rect.Fill = newBrush
+            If dlg.ShowDialog() = Forms.DialogResult.OK Then
+                Dim newColor = System.Windows.Media.Color.FromArgb(dlg.Color.A, dlg.Color.R, dlg.Color.G, dlg.Color.B)
+                Dim newBrush As New SolidColorBrush(newColor)
+                newBrush.Freeze()
+                rect.Fill = newBrush
 
-            ' Rectangle の Name 値でモデル内の色プロパティを個別に更新
-            If rect.Name = "RectBaseFillColor" Then textObj.BaseSettings.FillColor = newColor
-            If rect.Name = "RectBaseBorderColor" Then textObj.BaseSettings.BorderColor = newColor
-            If rect.Name = "RectBaseShadowColor" Then textObj.BaseSettings.ShadowColor = newColor
+                ' Rectangle の Name 値でモデル内の色プロパティを個別に更新
+                If rect.Name = "RectBaseFillColor" Then textObj.BaseSettings.FillColor = newColor
+                If rect.Name = "RectBaseBorderColor" Then textObj.BaseSettings.BorderColor = newColor
+                If rect.Name = "RectBaseShadowColor" Then textObj.BaseSettings.ShadowColor = newColor
 
-            Dim curObj As TextObject = TryCast(Me.DataContext, TextObject)
-            If curObj IsNot Nothing Then
-                curObj.NeedsLayout = True
+                Dim curObj As TextObject = TryCast(Me.DataContext, TextObject)
+                If curObj IsNot Nothing Then
+                    curObj.NeedsLayout = True
+                End If
+                RaiseEvent RenderRequested(Me, EventArgs.Empty)
             End If
-            RaiseEvent RenderRequested(Me, EventArgs.Empty)
-        End If
+        End Using
     End Sub
 
     Private Sub SldBase_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldBaseGlobalOpacity.ValueChanged, SldBaseShapeAdjust.ValueChanged, SldBaseFillOpacity.ValueChanged, SldBaseBorderThickness.ValueChanged

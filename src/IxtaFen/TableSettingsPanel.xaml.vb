@@ -455,33 +455,34 @@ Public Class TableSettingsPanel
         Handles RectTableBorderColor.MouseLeftButtonDown, RectCellTextColor.MouseLeftButtonDown, RectCellBackColor.MouseLeftButtonDown
         If _isInternalChange OrElse _tableObject Is Nothing Then Return
         Dim rect = CType(sender, Rectangle)
-        Dim dlg = New System.Windows.Forms.ColorDialog()
-        Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
-        If currentBrush IsNot Nothing Then
-            dlg.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
-        End If
-
-        If dlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-            ' For the background, the dialog's alpha is replaced by the slider's, so picking a new
-            ' colour keeps the current transparency. Border and text colours take the dialog's
-            ' alpha.
-            Dim alpha = If(rect.Name = "RectCellBackColor", CByte(255 * (100.0 - SldCellBackOpacity.Value) / 100.0), dlg.Color.A)
-            Dim newColor = System.Windows.Media.Color.FromArgb(alpha, dlg.Color.R, dlg.Color.G, dlg.Color.B)
-            rect.Fill = New SolidColorBrush(newColor)
-
-            If rect.Name = "RectTableBorderColor" Then
-                _tableObject.BorderColor = newColor
-            Else
-                Dim target = GetActiveTarget()
-                If rect.Name = "RectCellTextColor" Then
-                    target.TextColor = newColor
-                Else
-                    target.BackgroundColor = newColor
-                End If
+        Using dlg As New System.Windows.Forms.ColorDialog()
+            Dim currentBrush = TryCast(rect.Fill, SolidColorBrush)
+            If currentBrush IsNot Nothing Then
+                dlg.Color = System.Drawing.Color.FromArgb(currentBrush.Color.A, currentBrush.Color.R, currentBrush.Color.G, currentBrush.Color.B)
             End If
 
-            FireRender()
-        End If
+            If dlg.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                ' For the background, the dialog's alpha is replaced by the slider's, so picking a new
+                ' colour keeps the current transparency. Border and text colours take the dialog's
+                ' alpha.
+                Dim alpha = If(rect.Name = "RectCellBackColor", CByte(255 * (100.0 - SldCellBackOpacity.Value) / 100.0), dlg.Color.A)
+                Dim newColor = System.Windows.Media.Color.FromArgb(alpha, dlg.Color.R, dlg.Color.G, dlg.Color.B)
+                rect.Fill = New SolidColorBrush(newColor)
+
+                If rect.Name = "RectTableBorderColor" Then
+                    _tableObject.BorderColor = newColor
+                Else
+                    Dim target = GetActiveTarget()
+                    If rect.Name = "RectCellTextColor" Then
+                        target.TextColor = newColor
+                    Else
+                        target.BackgroundColor = newColor
+                    End If
+                End If
+
+                FireRender()
+            End If
+        End Using
     End Sub
 
     Private Sub ChkHighlight_Checked(sender As Object, e As RoutedEventArgs) Handles ChkHighlight.Checked, ChkHighlight.Unchecked
