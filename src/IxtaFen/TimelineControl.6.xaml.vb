@@ -274,18 +274,8 @@ Partial Public Class TimelineControl
                                 ElseIf lt = "[CONTENT]" Then
                                     ' The skip loop stops on the "[/CONTENT]" line, and the For
                                     ' step moves past it.
-                                    If TypeOf c Is TextClip Then
-                                        ' テキストの場合は LoadTextState で読み込み済みのため加算スキップのみ行う
-                                        While i < cl.Length AndAlso cl(i).Trim() <> "[/CONTENT]" : i += 1 : End While
-                                    Else
-                                        ' 形状・画像などは文字を持たないため、複数行のテキストを読んで [/CONTENT] まで進むのみ
-                                        i += 1
-                                        Dim sb As New System.Text.StringBuilder()
-                                        While i < cl.Length AndAlso cl(i).Trim() <> "[/CONTENT]"
-                                            sb.AppendLine(cl(i)) ' 改行をそのまま保持する
-                                            i += 1
-                                        End While
-                                    End If
+                                    ' テキストの場合は LoadTextState で読み込み済み、形状・画像などは文字を持たないため、加算スキップのみ行う
+                                    While i < cl.Length AndAlso cl(i).Trim() <> "[/CONTENT]" : i += 1 : End While
 
                                 ElseIf lt = "[CHARDATA]" Then
                                     If TypeOf c Is TextClip Then
