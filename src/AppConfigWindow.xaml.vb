@@ -56,7 +56,7 @@ Public Class AppConfigWindow
         ChkDefaultTrackEnlarged.IsChecked = False
         TxtDefaultExportPath.Text = Environment.GetFolderPath(Environment.SpecialFolder.MyVideos)
         ChkOpenFolderAfterExport.IsChecked = True
-        ChkGa42.IsChecked = False
+        ChkHighQualityProxy.IsChecked = False
         ' 背景色の既定はエディタの既定 (GlobalAppSettings) と同じ色 (XAML の白ではなく)
         RectBgColor.Fill = New SolidColorBrush(New IxtaFen.GlobalAppSettings().BackgroundColor)
 
@@ -93,7 +93,7 @@ Public Class AppConfigWindow
                             RectBgColor.Fill = System.Windows.Media.Brushes.White
                         End Try
                     Case "HighQualityProxy"
-                        ChkGa42.IsChecked = Boolean.Parse(value)
+                        ChkHighQualityProxy.IsChecked = Boolean.Parse(value)
                 End Select
         End Sub)
     End Sub
@@ -163,7 +163,7 @@ Public Class AppConfigWindow
                 Dim bgValue = bg.Color
                 writer.WriteLine("BackgroundColor=" & bgValue.ToString())
 
-                writer.WriteLine("HighQualityProxy=" & ChkGa42.IsChecked.ToString())
+                writer.WriteLine("HighQualityProxy=" & ChkHighQualityProxy.IsChecked.ToString())
             End Using
 
             ' ダイアログを閉じる
