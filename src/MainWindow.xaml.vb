@@ -464,7 +464,7 @@ Public Class MainWindow
             Directory.CreateDirectory(IO.Path.Combine(projectPath, "Temp"))
 
             ' EditorWindowを開いて処理終了
-            OpenMainWindow(projectPath, True)
+            OpenEditorWindow(projectPath, True)
         Catch ex As Exception
             ' ここに到達した場合、それは予期せぬ深刻なエラー（権限など）
             MessageBox.Show("プロジェクトフォルダの作成中にエラーが発生しました。" & vbCrLf & ex.Message, "重大なエラー", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -502,12 +502,12 @@ Public Class MainWindow
     Private Sub OpenSelectedProject()
         Dim selectedProject = TryCast(projectListBox.SelectedItem, ProjectInfo)
         If selectedProject IsNot Nothing Then
-            OpenMainWindow(selectedProject.ProjectFolderPath, False)
+            OpenEditorWindow(selectedProject.ProjectFolderPath, False)
         End If
     End Sub
 
     ' メインウィンドウを開く
-    Private Sub OpenMainWindow(projectPath As String, isNew As Boolean)
+    Private Sub OpenEditorWindow(projectPath As String, isNew As Boolean)
 
         OverlayStatusText.Text = "判太ぶいとるんシステム起動開始します"
 
