@@ -160,8 +160,7 @@ Public Class AppConfigWindow
 
                 ' Fill is only ever assigned a SolidColorBrush in this class.
                 Dim bg = CType(RectBgColor.Fill, SolidColorBrush)
-                Dim bgValue = bg.Color
-                writer.WriteLine("BackgroundColor=" & bgValue.ToString())
+                writer.WriteLine("BackgroundColor=" & bg.Color.ToString())
 
                 writer.WriteLine("HighQualityProxy=" & ChkHighQualityProxy.IsChecked.ToString())
             End Using
