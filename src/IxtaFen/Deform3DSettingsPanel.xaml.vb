@@ -81,9 +81,9 @@ Public Class Deform3DSettingsPanel
         sldBRX.Value = _targetClip.PointBR.X : sldBRY.Value = _targetClip.PointBR.Y
 
         ' 3. 手动微调同步
-        sldPosX2.Value = _targetClip.ManualOffsetX
-        sldPosY2.Value = _targetClip.ManualOffsetY
-        sldScale2.Value = _targetClip.ManualScale
+        sldManualOffsetX.Value = _targetClip.ManualOffsetX
+        sldManualOffsetY.Value = _targetClip.ManualOffsetY
+        sldManualScale.Value = _targetClip.ManualScale
 
         ' 4. 模式切换面板同步
         If _targetClip.DeformEditMode = 0 Then
@@ -142,9 +142,9 @@ Public Class Deform3DSettingsPanel
             Case "sldBRY" : _targetClip.PointBR = New Point(_targetClip.PointBR.X, slider.Value)
 
             ' 手动微调
-            Case "sldPosX2" : _targetClip.ManualOffsetX = slider.Value
-            Case "sldPosY2" : _targetClip.ManualOffsetY = slider.Value
-            Case "sldScale2" : _targetClip.ManualScale = slider.Value
+            Case "sldManualOffsetX" : _targetClip.ManualOffsetX = slider.Value
+            Case "sldManualOffsetY" : _targetClip.ManualOffsetY = slider.Value
+            Case "sldManualScale" : _targetClip.ManualScale = slider.Value
         End Select
 
         ' 通知父级刷新画面
@@ -183,7 +183,7 @@ Public Class Deform3DSettingsPanel
 
     Private Sub RegisterSliderEvents()
         ' 使用循环绑定所有包含的 Slider，避免写成臃肿的 AddHandler 列表
-        Dim allSliders = {sldRotX, sldRotY, sldRotZ, sldPosX, sldPosY, sldScale, sldTLX, sldTLY, sldTRX, sldTRY, sldBLX, sldBLY, sldBRX, sldBRY, sldPosX2, sldPosY2, sldScale2}
+        Dim allSliders = {sldRotX, sldRotY, sldRotZ, sldPosX, sldPosY, sldScale, sldTLX, sldTLY, sldTRX, sldTRY, sldBLX, sldBLY, sldBRX, sldBRY, sldManualOffsetX, sldManualOffsetY, sldManualScale}
         For Each s In allSliders
             AddHandler s.ValueChanged, AddressOf OnSliderValueChanged
         Next
