@@ -167,7 +167,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
         TxtInFrames.Text = clip.AnimInDuration.ToString()
         TxtOutFrames.Text = clip.AnimOutDuration.ToString()
         ' Nothing clamps this; if in plus out exceed the total, the normal count shows negative.
-        TxtNomalFrames.Text = normalFrames.ToString()
+        TxtNormalFrames.Text = normalFrames.ToString()
         ' UI：easing： クリップからイージングの設定を取得して設定
         SelectEasing(CmbInEasing, clip.AnimInEasing)
         SelectEasing(CmbOutEasing, clip.AnimOutEasing)
@@ -206,7 +206,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
         TxtTotalFrames.Text = totalFrames.ToString()
         TxtInFrames.Text = inFrames.ToString()
         TxtOutFrames.Text = outFrames.ToString()
-        TxtNomalFrames.Text = normalFrames.ToString()
+        TxtNormalFrames.Text = normalFrames.ToString()
     End Sub
 
 End Class
