@@ -43,7 +43,7 @@ Public Class TimeInputDialog
         _isInternalChange = False
     End Sub
 
-    Private Sub TextBox_PreviewMouseMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles _
+    Private Sub TextBox_PreviewMouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles _
         txtH1.PreviewMouseLeftButtonDown, txtH2.PreviewMouseLeftButtonDown,
         txtM1.PreviewMouseLeftButtonDown, txtM2.PreviewMouseLeftButtonDown,
         txtS1.PreviewMouseLeftButtonDown, txtS2.PreviewMouseLeftButtonDown,
