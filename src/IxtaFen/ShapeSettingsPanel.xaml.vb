@@ -50,10 +50,10 @@ Public Class ShapeSettingsPanel
         ' match the enum order, and the selection handler casts back the same way.
         Me.CmbShapeType.SelectedIndex = CInt(_shapeObject.ShapeType)
 
-        Me.RectColor1.Fill = New SolidColorBrush(Me._shapeObject.FillColor)
-        Me.SldOpacity1.Value = Me._shapeObject.FillOpacity
+        Me.RectFillColor.Fill = New SolidColorBrush(Me._shapeObject.FillColor)
+        Me.SldFillOpacity.Value = Me._shapeObject.FillOpacity
 
-        Me.RectColor2.Fill = New SolidColorBrush(Me._shapeObject.BorderColor)
+        Me.RectBorderColor.Fill = New SolidColorBrush(Me._shapeObject.BorderColor)
         Me.SldThickness.Value = Me._shapeObject.BorderThickness
 
         ' 回転
@@ -140,12 +140,12 @@ Public Class ShapeSettingsPanel
 
     ' --- プロパティ変更 ---
     ' UIの変更をShapeObjectに反映
-    Private Sub CommonSlider_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldOpacity1.ValueChanged, SldThickness.ValueChanged, SldRotation.ValueChanged, SldX.ValueChanged, SldY.ValueChanged
+    Private Sub CommonSlider_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldFillOpacity.ValueChanged, SldThickness.ValueChanged, SldRotation.ValueChanged, SldX.ValueChanged, SldY.ValueChanged
         ' One handler serves five sliders and rewrites all five values, whichever slider moved. A
         ' position change therefore also re-rounds the rotation.
         If Me._isInternalChange OrElse Me._targetClip Is Nothing Then Return
 
-        Me._shapeObject.FillOpacity = Me.SldOpacity1.Value
+        Me._shapeObject.FillOpacity = Me.SldFillOpacity.Value
         Me._shapeObject.BorderThickness = Me.SldThickness.Value
 
         ' 角度
@@ -216,7 +216,7 @@ Public Class ShapeSettingsPanel
         ' 一旦すべてのオプションを隠すかリセット
         ' 必要に応じて各タイプ設定時に表示する
         Me.rblColor1.Visibility = Visibility.Visible
-        Me.RectColor1.Visibility = Visibility.Visible
+        Me.RectFillColor.Visibility = Visibility.Visible
         Me.rblLineJoin.Visibility = Visibility.Visible
         Me.CmbLineJoin.Visibility = Visibility.Visible
         Me.rblOption3.Visibility = Visibility.Collapsed
@@ -289,7 +289,7 @@ Public Class ShapeSettingsPanel
             ' slider as line density from 0 to 1000, and it is the only type that shows option 3.
             Case ShapeType.ConcentratedLines
                 Me.rblColor1.Visibility = Visibility.Hidden
-                Me.RectColor1.Visibility = Visibility.Hidden
+                Me.RectFillColor.Visibility = Visibility.Hidden
                 Me.rblLineJoin.Visibility = Visibility.Collapsed
                 Me.CmbLineJoin.Visibility = Visibility.Collapsed
 
@@ -324,12 +324,12 @@ Public Class ShapeSettingsPanel
         FireRender()
     End Sub
 
-    Private Sub RectColor_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles RectColor1.MouseLeftButtonDown, RectColor2.MouseLeftButtonDown
+    Private Sub RectColor_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles RectFillColor.MouseLeftButtonDown, RectBorderColor.MouseLeftButtonDown
         If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         ' Both color rectangles share this handler and are told apart by Name.
         Dim rect = DirectCast(sender, System.Windows.Shapes.Rectangle)
-        Dim isFill = rect.Name = "RectColor1"
+        Dim isFill = rect.Name = "RectFillColor"
 
         Using cd As New System.Windows.Forms.ColorDialog()
 
@@ -473,7 +473,7 @@ Public Class ShapeSettingsPanel
     ' --- 色変更エリア 右クリック ---
     Private Sub RectColor_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim rect = DirectCast(sender, System.Windows.Shapes.Rectangle)
-        Dim isFill = (rect.Name = "RectColor1")
+        Dim isFill = (rect.Name = "RectFillColor")
 
         Dim prop = If(isFill, "FillColor", "BorderColor")
 
