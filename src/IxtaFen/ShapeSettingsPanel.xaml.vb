@@ -215,11 +215,11 @@ Public Class ShapeSettingsPanel
 
         ' 一旦すべてのオプションを隠すかリセット
         ' 必要に応じて各タイプ設定時に表示する
-        Me.rblColor1.Visibility = Visibility.Visible
+        Me.LblFillColor.Visibility = Visibility.Visible
         Me.RectFillColor.Visibility = Visibility.Visible
-        Me.rblLineJoin.Visibility = Visibility.Visible
+        Me.LblLineJoin.Visibility = Visibility.Visible
         Me.CmbLineJoin.Visibility = Visibility.Visible
-        Me.rblOption3.Visibility = Visibility.Collapsed
+        Me.LblOption3.Visibility = Visibility.Collapsed
         Me.SldOption3.Visibility = Visibility.Collapsed
         Me.TxtOption3.Visibility = Visibility.Collapsed
         Me.GridOption1.Visibility = Visibility.Collapsed
@@ -232,7 +232,7 @@ Public Class ShapeSettingsPanel
         Me.LblOption2.Text = "オプション2"
         Me.SldOption2.Minimum = 0.0
         Me.SldOption2.Maximum = 500.0
-        Me.rblRotation.Text = "角度"
+        Me.LblRotation.Text = "角度"
         Me.SldRotation.Minimum = 0
         Me.SldRotation.Maximum = 360
 
@@ -288,9 +288,9 @@ Public Class ShapeSettingsPanel
             ' This type hides the first color and the corner style. It repurposes the rotation
             ' slider as line density from 0 to 1000, and it is the only type that shows option 3.
             Case ShapeType.ConcentratedLines
-                Me.rblColor1.Visibility = Visibility.Hidden
+                Me.LblFillColor.Visibility = Visibility.Hidden
                 Me.RectFillColor.Visibility = Visibility.Hidden
-                Me.rblLineJoin.Visibility = Visibility.Collapsed
+                Me.LblLineJoin.Visibility = Visibility.Collapsed
                 Me.CmbLineJoin.Visibility = Visibility.Collapsed
 
                 Me.GridOption1.Visibility = Visibility.Visible
@@ -302,13 +302,13 @@ Public Class ShapeSettingsPanel
                 Me.SldOption2.Minimum = -1000
                 Me.SldOption2.Maximum = 1000
 
-                Me.rblOption3.Visibility = Visibility.Visible
+                Me.LblOption3.Visibility = Visibility.Visible
                 Me.SldOption3.Visibility = Visibility.Visible
                 Me.TxtOption3.Visibility = Visibility.Visible
                 Me.SldOption3.Minimum = 0.0
                 Me.SldOption3.Maximum = 1000
 
-                Me.rblRotation.Text = "線の密度"
+                Me.LblRotation.Text = "線の密度"
                 Me.SldRotation.Minimum = 0
                 Me.SldRotation.Maximum = 1000
         End Select
