@@ -83,8 +83,8 @@ Public Class ShapeSettingsPanel
         Me.ChkSyncSize.IsChecked = Me._shapeObject.IsSizeSynced
 
         ' チェックボックスの状態によってX/Y欄の表示を切り替える
-        Dim TextBoxVisibility = If(Me._shapeObject.IsSizeSynced, Visibility.Hidden, Visibility.Visible)
-        Me.SldWidth.Visibility = TextBoxVisibility
+        Dim widthVisibility = If(Me._shapeObject.IsSizeSynced, Visibility.Hidden, Visibility.Visible)
+        Me.SldWidth.Visibility = widthVisibility
         Me.SldWidth.IsEnabled = Not Me._shapeObject.IsSizeSynced
         Me.TxtWidth.IsEnabled = Not Me._shapeObject.IsSizeSynced
 
