@@ -315,7 +315,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     Private Sub CmbShapeType_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CmbShapeType.SelectionChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         Me._shapeObject.ShapeType = CType(CmbShapeType.SelectedIndex, ShapeType)
 
@@ -361,7 +361,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     Private Sub CmbLineJoin_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CmbLineJoin.SelectionChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         ' Indexes follow the XAML item order. With no selection (-1) the line join is left
         ' unchanged.
@@ -375,7 +375,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     Private Sub SldOption_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldOption1.ValueChanged, SldOption2.ValueChanged, SldOption3.ValueChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         If sender Is Me.SldOption1 Then
             Me._shapeObject.OptionValue1 = Me.SldOption1.Value
