@@ -978,14 +978,14 @@ Public Class SettingsPanel
                 e.Handled = True
             ElseIf pressedKey = Key.V Then
                 ' 直前にコピーした内容であればバッファを参照して紐づけを維持する
-                Dim internalPasteCanceled As Boolean = False
+                Dim isInternalPaste As Boolean = False
                 If AppClipboard.Buffer IsNot Nothing AndAlso AppClipboard.Buffer.Count > 0 Then
                     If Forms.Clipboard.ContainsText() AndAlso Forms.Clipboard.GetText() = AppClipboard.GetBufferString() Then
-                        internalPasteCanceled = True
+                        isInternalPaste = True
                     End If
                 End If
 
-                If internalPasteCanceled Then
+                If isInternalPaste Then
                     ' ＝＝＝ 内部貼り付け（バッファの参照による厳密な代入完全復元） ＝＝＝
                     Dim idx As Integer = txtBox.SelectionStart
 
