@@ -8,7 +8,6 @@ Namespace IxtaFen
 ''' </summary>
 Partial Public Class AnimationBehaviorSettingsPanel
 #Disable Warning BC42105 ' 関数はすべてのコード パスで値を返しません
-#Disable Warning BC42105 ' 関数はすべてのコード パスで値を返しません
     Private _rs As AnimRangeSlider
     Private _targetClip As VisualClip
     ''' <summary>
@@ -85,7 +84,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
 #Disable Warning BC42016 ' 暗黙的な型変換。
         ' --- インジケーターの数値をビデオクリップに反映 ---
         ' 万が一アニメーションの設定がすでにあった場合の対処
-        If CInt(_rs.StartValue) = CInt(0) AndAlso _targetClip.AnimInDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
+        If CInt(_rs.StartValue) = 0 AndAlso _targetClip.AnimInDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
             Dim txtClip As TextClip = DirectCast(_targetClip, TextClip)
             ' もし「フレーム0」に既存のアニメーションが残っていたら警告する
             If txtClip.AllContents.ContainsKey(0) Then
@@ -101,7 +100,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
                 End If
             End If
         End If
-        If CInt(_rs.Maximum - _rs.EndValue) = CInt(0) AndAlso _targetClip.AnimOutDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
+        If CInt(_rs.Maximum - _rs.EndValue) = 0 AndAlso _targetClip.AnimOutDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
             Dim txtClip As TextClip = DirectCast(_targetClip, TextClip)
             ' もし最終フレームに既存のアニメーションが残っていたら警告する
             If txtClip.AllContents.ContainsKey(299) Then
