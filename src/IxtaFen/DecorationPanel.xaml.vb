@@ -21,12 +21,12 @@ Partial Public Class DecorationPanel
 
     ' --- 初期化 ---
     Private Sub UserControl_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        ' ★★ 修正：ここで安全にキャストを試み、結果をメンバー変数に保存する
+        ' ここで安全にキャストを試み、結果をメンバー変数に保存する
         _textObject = TryCast(e.NewValue, TextObject)
         UpdateUI()
     End Sub
 
-    ' ★★ 追加：UIにデータを反映する処理をメソッドに分離する
+    ' UIにデータを反映する処理
     Private Sub UpdateUI()
         ' With no TextObject the controls keep their previous values.
         If _textObject IsNot Nothing Then

@@ -10,9 +10,9 @@ Namespace IxtaFen
         ''' <summary>
         ''' Raised only after a user change has been written to the clip. UpdateUI never raises it.
         ''' </summary>
-        Public Event RenderRequested As EventHandler ' ★追加
+        Public Event RenderRequested As EventHandler
 
-        ' ★追加: フィールドとプロパティ
+        ' フィールドとプロパティ
         Private _targetClip As VisualClip
 
 
@@ -35,11 +35,11 @@ Namespace IxtaFen
             RsX = New RangeSlider()
             RsY = New RangeSlider()
 
-            ' ★追加: プログラムで生成したコントロールをコレクションに追加
+            ' プログラムで生成したコントロールをコレクションに追加
             RsContainerX.Child = RsX
             RsContainerY.Child = RsY
 
-            ' ★追加: x:Nameの代わりに動的に名前を登録
+            ' x:Nameの代わりに動的に名前を登録
             Me.RegisterName("RsCropX", RsX)
             Me.RegisterName("RsCropY", RsY)
 
@@ -74,14 +74,14 @@ Namespace IxtaFen
             _targetClip = TryCast(e.NewValue, VisualClip)
             UpdateUI()
         End Sub
-        ' ★追加: 音量スライダーの変更
+        ' 音量スライダーの変更
         Private Sub SldVolume_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldVolume.ValueChanged
             If _isInternalChange OrElse _targetClip Is Nothing Then Return
             If TypeOf _targetClip Is VideoClip Then
                 ' The 0–200 % slider value is stored as a gain (100 % = 1.0). Image clips hide
                 ' this section and ignore it.
                 CType(_targetClip, VideoClip).Volume = e.NewValue / 100.0
-                RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
+                RaiseEvent RenderRequested(Me, EventArgs.Empty)
             End If
         End Sub
 
@@ -173,7 +173,7 @@ Namespace IxtaFen
         Private Sub Rs_ValueChanged(sender As Object, e As EventArgs)
             If _isInternalChange OrElse _targetClip Is Nothing Then Return
 
-            ' ★新機能: モデルにも反映
+            ' モデルにも反映
             _targetClip.CropLeft = RsX.Start
             ' This undoes the mapping in UpdateUI. All four crop values are rewritten from both
             ' sliders on each change.
@@ -181,7 +181,7 @@ Namespace IxtaFen
             _targetClip.CropTop = RsY.Start
             _targetClip.CropBottom = _baseHeight - RsY.End
 
-            RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
         End Sub
 
         ''' <summary>
@@ -217,7 +217,7 @@ Namespace IxtaFen
             End Select
 
             UpdateLeftTopDisplay()
-            RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
         End Sub
         ''' <summary>
         ''' 左上座標表示を更新します。
@@ -237,7 +237,7 @@ Namespace IxtaFen
 
             Dim newValue As Double = e.NewValue
 
-            ' 修正1: モデルに値を設定
+            ' モデルに値を設定
             If TypeOf _targetClip Is ImageClip Then
                 ' ImageClipのプロパティ: Content.Width
                 DirectCast(_targetClip, ImageClip).Content.Width = newValue
@@ -246,7 +246,7 @@ Namespace IxtaFen
                 DirectCast(_targetClip, VideoClip).Width = newValue
             End If
 
-            ' 修正2: アスペクト比維持ロジック
+            ' アスペクト比維持ロジック
             If ChkKeepAspect.IsChecked AndAlso _baseWidth > 0 Then
                 ' 無限ループを防止しつつ、SldHeightの値を更新
                 _isInternalChange = True
@@ -263,7 +263,7 @@ Namespace IxtaFen
                 _isInternalChange = False
             End If
             UpdateLeftTopDisplay()
-            RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
         End Sub
         ''' <summary>
         ''' Heightスライダー操作
@@ -274,7 +274,7 @@ Namespace IxtaFen
 
             Dim newValue As Double = e.NewValue
 
-            ' 修正1: モデルに値を設定
+            ' モデルに値を設定
             If TypeOf _targetClip Is ImageClip Then
                 ' ImageClipのプロパティ: Content.Height
                 DirectCast(_targetClip, ImageClip).Content.Height = newValue
@@ -284,7 +284,7 @@ Namespace IxtaFen
             End If
 
 
-            ' 修正2: アスペクト比維持ロジック
+            ' アスペクト比維持ロジック
             If ChkKeepAspect.IsChecked AndAlso _baseHeight > 0 Then
                 ' 無限ループを防止しつつ、SldWidthの値を更新
                 _isInternalChange = True
@@ -299,13 +299,13 @@ Namespace IxtaFen
                 _isInternalChange = False
             End If
             UpdateLeftTopDisplay()
-            RaiseEvent RenderRequested(Me, EventArgs.Empty) ' ★追加
+            RaiseEvent RenderRequested(Me, EventArgs.Empty)
         End Sub
 
 
         ' ----------------------------------------------------------------------
-        ' 2. LabelクリックリセットとCtrl+クリックリセット処理の実装
-        '【2】Width Label Ctrl + Click Reset
+        ' LabelクリックリセットとCtrl+クリックリセット処理
+        ' Width Label Ctrl + Click Reset
         Private Sub Width_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーを100%にリセット
@@ -314,7 +314,7 @@ Namespace IxtaFen
             End If
 
         End Sub
-        '【3】Height Label Ctrl + Click Reset
+        ' Height Label Ctrl + Click Reset
         Private Sub Height_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーを_baseHeightにリセット
@@ -325,8 +325,8 @@ Namespace IxtaFen
         End Sub
 
         ' ----------------------------------------------------------------------
-        ' 2. LabelクリックリセットとCtrl+クリックリセット処理の実装
-        '【4】X Label Ctrl + Click Reset
+        ' LabelクリックリセットとCtrl+クリックリセット処理
+        ' X Label Ctrl + Click Reset
         Private Sub X_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーをX座標センター（960）にリセット
@@ -335,7 +335,7 @@ Namespace IxtaFen
             End If
 
         End Sub
-        '【5】Y Label Ctrl + Click Reset
+        ' Y Label Ctrl + Click Reset
         Private Sub Y_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーをY座標センター（540）にリセット
@@ -344,7 +344,7 @@ Namespace IxtaFen
             End If
 
         End Sub
-        '【6】Rotate Label Ctrl + Click Reset
+        ' Rotate Label Ctrl + Click Reset
         Private Sub Rotate_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーを０にリセット
@@ -352,7 +352,7 @@ Namespace IxtaFen
                 e.Handled = True ' ここでイベントを処理済みとしてマーク
             End If
         End Sub
-        ' 新しい関数：Ctrl + クリックでX軸トリミングをリセット
+        ' Ctrl + クリックでX軸トリミングをリセット
         Private Sub CropX_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーを0、幅100%にリセット
@@ -362,7 +362,7 @@ Namespace IxtaFen
             End If
 
         End Sub
-        ' 新しい関数：Ctrl + クリックでY軸トリミングをリセット
+        ' Ctrl + クリックでY軸トリミングをリセット
         Private Sub CropY_MouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
             If Keyboard.Modifiers.HasFlag(ModifierKeys.Control) Then
                 ' スライダーを0、高さ100%にリセット

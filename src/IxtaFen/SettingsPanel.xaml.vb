@@ -210,7 +210,7 @@ Public Class SettingsPanel
 
         End If
 
-        ' 2. TtsWindowの呼び出し（第3引数にクリップIDを追加）
+        ' 2. TtsWindowの呼び出し（第3引数はクリップID）
         Dim targetClipId = If(activeClip IsNot Nothing, activeClip.ClipID, -1)
 
         ' コンストラクタシグネチャ（TextClip?, String, Integer, Boolean）に対応
@@ -450,7 +450,7 @@ Public Class SettingsPanel
     End Sub
 
 
-    ' 1. フォントサイズの正確な相対計算
+    ' フォントサイズの正確な相対計算
     Private Sub SldFontSize_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         If _isInternalChange Then Return
 
@@ -530,7 +530,7 @@ Public Class SettingsPanel
         End If
     End Sub
 
-    ' 2. スキュー角度のクランプ処理追加
+    ' スキュー角度のクランプ処理
     Private Sub SldSkewAngle_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         If _isInternalChange Then Return
         Dim textObj = TryCast(Me.DataContext, TextObject)
@@ -543,7 +543,7 @@ Public Class SettingsPanel
                     Dim idx = _lastTargetIndices(i)
                     If idx < textObj.Characters.Count Then
                         Dim finalAngle = initialSkewAngles(i) + newValue
-                        ' 【修正済】クランプ範囲を適正化[-60, 60]
+                        ' クランプ範囲[-60, 60]
                         finalAngle = Math.Max(-60.0, Math.Min(60.0, finalAngle))
                         textObj.Characters(idx).SkewAngle = finalAngle
                     End If

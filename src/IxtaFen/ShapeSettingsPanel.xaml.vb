@@ -96,7 +96,7 @@ Public Class ShapeSettingsPanel
         Me._isInternalChange = False
     End Sub
 
-    ' --- T025: 回転の数値入力（Enterキー・フォーカス喪失でロジック反映） ---
+    ' --- 回転の数値入力（Enterキー・フォーカス喪失でロジック反映） ---
     Private Sub TxtRotation_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtRotation.KeyDown
         If e.Key = Key.Enter Then
             ApplyNumericRotation()
