@@ -65,7 +65,7 @@ Public Class SettingsPanel
             SldFontSize.Value = textObj.DefaultFontSize
             SldSkewAngle.Value = textObj.DefaultSkewAngle
             TxtInput.Text = textObj.Text
-            TxtLineHeight.Text = textObj.LineSpacing.ToString()
+            TxtLineSpacing.Text = textObj.LineSpacing.ToString()
             TxtGlobalKerning.Text = textObj.GlobalKerning.ToString()
             CmbTextAlignment.SelectedIndex = textObj.TextAlignment
             CmbHorizontalAlignment.SelectedIndex = textObj.HorizontalAlignment
@@ -151,7 +151,7 @@ Public Class SettingsPanel
         End Set
     End Property
 
-    Private Sub TxtNumericInput_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtLineHeight.KeyDown, TxtGlobalKerning.KeyDown, TxtAdjustX.KeyDown, TxtAdjustY.KeyDown, TxtRotation.KeyDown
+    Private Sub TxtNumericInput_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtLineSpacing.KeyDown, TxtGlobalKerning.KeyDown, TxtAdjustX.KeyDown, TxtAdjustY.KeyDown, TxtRotation.KeyDown
         If e.Key = Key.Enter Then
             ApplyNumericSettings()
             e.Handled = True
@@ -167,7 +167,7 @@ Public Class SettingsPanel
         Try
             '行間と下部空白の適用
             Dim lineSpacing As Double, kerning As Double
-            If Double.TryParse(TxtLineHeight.Text, lineSpacing) Then textObj.LineSpacing = lineSpacing
+            If Double.TryParse(TxtLineSpacing.Text, lineSpacing) Then textObj.LineSpacing = lineSpacing
             If Double.TryParse(TxtGlobalKerning.Text, kerning) Then textObj.GlobalKerning = kerning
 
             ' 位置調整の適用
@@ -190,7 +190,7 @@ Public Class SettingsPanel
         End Try
     End Sub
 
-    Private Sub TxtNumericInput_LostFocus(sender As Object, e As RoutedEventArgs) Handles TxtLineHeight.LostFocus, TxtGlobalKerning.LostFocus, TxtAdjustX.LostFocus, TxtAdjustY.LostFocus, TxtRotation.LostFocus
+    Private Sub TxtNumericInput_LostFocus(sender As Object, e As RoutedEventArgs) Handles TxtLineSpacing.LostFocus, TxtGlobalKerning.LostFocus, TxtAdjustX.LostFocus, TxtAdjustY.LostFocus, TxtRotation.LostFocus
         ' フォーカスが外れたときはモデルの値に戻す
         UpdateUI()
     End Sub
@@ -636,9 +636,9 @@ Public Class SettingsPanel
         Dim textObj = DirectCast(Me.DataContext, TextObject)
         If textObj Is Nothing OrElse Not isInitialized Then Return
 
-        Dim lineHeight As Double
-        If Double.TryParse(TxtLineHeight.Text, lineHeight) Then
-            textObj.LineSpacing = lineHeight
+        Dim lineSpacing As Double
+        If Double.TryParse(TxtLineSpacing.Text, lineSpacing) Then
+            textObj.LineSpacing = lineSpacing
         End If
 
         Dim kerning As Double
@@ -1353,7 +1353,7 @@ Public Class SettingsPanel
             CmbVerticalAlignment.SelectedIndex = textObj.VerticalAlignment
 
             ' 6. 行間と下部空白
-            TxtLineHeight.Text = textObj.LineSpacing.ToString("F0")
+            TxtLineSpacing.Text = textObj.LineSpacing.ToString("F0")
             TxtGlobalKerning.Text = textObj.GlobalKerning.ToString("F0")
 
             ' 7. ベース設定
