@@ -8,7 +8,6 @@ Namespace IxtaFen
 ''' </summary>
 Partial Public Class AnimationBehaviorSettingsPanel
 #Disable Warning BC42105 ' 関数はすべてのコード パスで値を返しません
-#Disable Warning BC42105 ' 関数はすべてのコード パスで値を返しません
     Private _rs As AnimRangeSlider
     Private _targetClip As VisualClip
     ''' <summary>
@@ -85,7 +84,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
 #Disable Warning BC42016 ' 暗黙的な型変換。
         ' --- インジケーターの数値をビデオクリップに反映 ---
         ' 万が一アニメーションの設定がすでにあった場合の対処
-        If CInt(_rs.StartValue) = CInt(0) AndAlso _targetClip.AnimInDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
+        If CInt(_rs.StartValue) = 0 AndAlso _targetClip.AnimInDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
             Dim txtClip As TextClip = DirectCast(_targetClip, TextClip)
             ' もし「フレーム0」に既存のアニメーションが残っていたら警告する
             If txtClip.AllContents.ContainsKey(0) Then
@@ -101,7 +100,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
                 End If
             End If
         End If
-        If CInt(_rs.Maximum - _rs.EndValue) = CInt(0) AndAlso _targetClip.AnimOutDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
+        If CInt(_rs.Maximum - _rs.EndValue) = 0 AndAlso _targetClip.AnimOutDuration > 0 AndAlso TypeOf _targetClip Is TextClip Then
             Dim txtClip As TextClip = DirectCast(_targetClip, TextClip)
             ' もし最終フレームに既存のアニメーションが残っていたら警告する
             If txtClip.AllContents.ContainsKey(299) Then
@@ -167,7 +166,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
         TxtInFrames.Text = clip.AnimInDuration.ToString()
         TxtOutFrames.Text = clip.AnimOutDuration.ToString()
         ' Nothing clamps this; if in plus out exceed the total, the normal count shows negative.
-        TxtNomalFrames.Text = normalFrames.ToString()
+        TxtNormalFrames.Text = normalFrames.ToString()
         ' UI：easing： クリップからイージングの設定を取得して設定
         SelectEasing(CmbInEasing, clip.AnimInEasing)
         SelectEasing(CmbOutEasing, clip.AnimOutEasing)
@@ -206,7 +205,7 @@ Partial Public Class AnimationBehaviorSettingsPanel
         TxtTotalFrames.Text = totalFrames.ToString()
         TxtInFrames.Text = inFrames.ToString()
         TxtOutFrames.Text = outFrames.ToString()
-        TxtNomalFrames.Text = normalFrames.ToString()
+        TxtNormalFrames.Text = normalFrames.ToString()
     End Sub
 
 End Class

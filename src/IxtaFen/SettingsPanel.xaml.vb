@@ -65,7 +65,7 @@ Public Class SettingsPanel
             SldFontSize.Value = textObj.DefaultFontSize
             SldSkewAngle.Value = textObj.DefaultSkewAngle
             TxtInput.Text = textObj.Text
-            TxtLineHeight.Text = textObj.LineSpacing.ToString()
+            TxtLineSpacing.Text = textObj.LineSpacing.ToString()
             TxtGlobalKerning.Text = textObj.GlobalKerning.ToString()
             CmbTextAlignment.SelectedIndex = textObj.TextAlignment
             CmbHorizontalAlignment.SelectedIndex = textObj.HorizontalAlignment
@@ -151,7 +151,7 @@ Public Class SettingsPanel
         End Set
     End Property
 
-    Private Sub TxtNumericInput_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtLineHeight.KeyDown, TxtGlobalKerning.KeyDown, TxtAdjustX.KeyDown, TxtAdjustY.KeyDown, TxtRotation.KeyDown
+    Private Sub TxtNumericInput_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtLineSpacing.KeyDown, TxtGlobalKerning.KeyDown, TxtAdjustX.KeyDown, TxtAdjustY.KeyDown, TxtRotation.KeyDown
         If e.Key = Key.Enter Then
             ApplyNumericSettings()
             e.Handled = True
@@ -167,7 +167,7 @@ Public Class SettingsPanel
         Try
             '行間と下部空白の適用
             Dim lineSpacing As Double, kerning As Double
-            If Double.TryParse(TxtLineHeight.Text, lineSpacing) Then textObj.LineSpacing = lineSpacing
+            If Double.TryParse(TxtLineSpacing.Text, lineSpacing) Then textObj.LineSpacing = lineSpacing
             If Double.TryParse(TxtGlobalKerning.Text, kerning) Then textObj.GlobalKerning = kerning
 
             ' 位置調整の適用
@@ -190,7 +190,7 @@ Public Class SettingsPanel
         End Try
     End Sub
 
-    Private Sub TxtNumericInput_LostFocus(sender As Object, e As RoutedEventArgs) Handles TxtLineHeight.LostFocus, TxtGlobalKerning.LostFocus, TxtAdjustX.LostFocus, TxtAdjustY.LostFocus, TxtRotation.LostFocus
+    Private Sub TxtNumericInput_LostFocus(sender As Object, e As RoutedEventArgs) Handles TxtLineSpacing.LostFocus, TxtGlobalKerning.LostFocus, TxtAdjustX.LostFocus, TxtAdjustY.LostFocus, TxtRotation.LostFocus
         ' フォーカスが外れたときはモデルの値に戻す
         UpdateUI()
     End Sub
@@ -210,7 +210,7 @@ Public Class SettingsPanel
 
         End If
 
-        ' 2. TtsWindowの呼び出し（第3引数にクリップIDを追加）
+        ' 2. TtsWindowの呼び出し（第3引数はクリップID）
         Dim targetClipId = If(activeClip IsNot Nothing, activeClip.ClipID, -1)
 
         ' コンストラクタシグネチャ（TextClip?, String, Integer, Boolean）に対応
@@ -450,7 +450,7 @@ Public Class SettingsPanel
     End Sub
 
 
-    ' 1. フォントサイズの正確な相対計算
+    ' フォントサイズの正確な相対計算
     Private Sub SldFontSize_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         If _isInternalChange Then Return
 
@@ -530,7 +530,7 @@ Public Class SettingsPanel
         End If
     End Sub
 
-    ' 2. スキュー角度のクランプ処理追加
+    ' スキュー角度のクランプ処理
     Private Sub SldSkewAngle_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
         If _isInternalChange Then Return
         Dim textObj = TryCast(Me.DataContext, TextObject)
@@ -543,7 +543,7 @@ Public Class SettingsPanel
                     Dim idx = _lastTargetIndices(i)
                     If idx < textObj.Characters.Count Then
                         Dim finalAngle = initialSkewAngles(i) + newValue
-                        ' 【修正済】クランプ範囲を適正化[-60, 60]
+                        ' クランプ範囲[-60, 60]
                         finalAngle = Math.Max(-60.0, Math.Min(60.0, finalAngle))
                         textObj.Characters(idx).SkewAngle = finalAngle
                     End If
@@ -636,9 +636,9 @@ Public Class SettingsPanel
         Dim textObj = DirectCast(Me.DataContext, TextObject)
         If textObj Is Nothing OrElse Not isInitialized Then Return
 
-        Dim lineHeight As Double
-        If Double.TryParse(TxtLineHeight.Text, lineHeight) Then
-            textObj.LineSpacing = lineHeight
+        Dim lineSpacing As Double
+        If Double.TryParse(TxtLineSpacing.Text, lineSpacing) Then
+            textObj.LineSpacing = lineSpacing
         End If
 
         Dim kerning As Double
@@ -978,14 +978,14 @@ Public Class SettingsPanel
                 e.Handled = True
             ElseIf pressedKey = Key.V Then
                 ' 直前にコピーした内容であればバッファを参照して紐づけを維持する
-                Dim internalPasteCanceled As Boolean = False
+                Dim isInternalPaste As Boolean = False
                 If AppClipboard.Buffer IsNot Nothing AndAlso AppClipboard.Buffer.Count > 0 Then
                     If Forms.Clipboard.ContainsText() AndAlso Forms.Clipboard.GetText() = AppClipboard.GetBufferString() Then
-                        internalPasteCanceled = True
+                        isInternalPaste = True
                     End If
                 End If
 
-                If internalPasteCanceled Then
+                If isInternalPaste Then
                     ' ＝＝＝ 内部貼り付け（バッファの参照による厳密な代入完全復元） ＝＝＝
                     Dim idx As Integer = txtBox.SelectionStart
 
@@ -1353,7 +1353,7 @@ Public Class SettingsPanel
             CmbVerticalAlignment.SelectedIndex = textObj.VerticalAlignment
 
             ' 6. 行間と下部空白
-            TxtLineHeight.Text = textObj.LineSpacing.ToString("F0")
+            TxtLineSpacing.Text = textObj.LineSpacing.ToString("F0")
             TxtGlobalKerning.Text = textObj.GlobalKerning.ToString("F0")
 
             ' 7. ベース設定

@@ -50,10 +50,10 @@ Public Class ShapeSettingsPanel
         ' match the enum order, and the selection handler casts back the same way.
         Me.CmbShapeType.SelectedIndex = CInt(_shapeObject.ShapeType)
 
-        Me.RectColor1.Fill = New SolidColorBrush(Me._shapeObject.FillColor)
-        Me.SldOpacity1.Value = Me._shapeObject.FillOpacity
+        Me.RectFillColor.Fill = New SolidColorBrush(Me._shapeObject.FillColor)
+        Me.SldFillOpacity.Value = Me._shapeObject.FillOpacity
 
-        Me.RectColor2.Fill = New SolidColorBrush(Me._shapeObject.BorderColor)
+        Me.RectBorderColor.Fill = New SolidColorBrush(Me._shapeObject.BorderColor)
         Me.SldThickness.Value = Me._shapeObject.BorderThickness
 
         ' 回転
@@ -83,8 +83,8 @@ Public Class ShapeSettingsPanel
         Me.ChkSyncSize.IsChecked = Me._shapeObject.IsSizeSynced
 
         ' チェックボックスの状態によってX/Y欄の表示を切り替える
-        Dim TextBoxVisibility = If(Me._shapeObject.IsSizeSynced, Visibility.Hidden, Visibility.Visible)
-        Me.SldWidth.Visibility = TextBoxVisibility
+        Dim widthVisibility = If(Me._shapeObject.IsSizeSynced, Visibility.Hidden, Visibility.Visible)
+        Me.SldWidth.Visibility = widthVisibility
         Me.SldWidth.IsEnabled = Not Me._shapeObject.IsSizeSynced
         Me.TxtWidth.IsEnabled = Not Me._shapeObject.IsSizeSynced
 
@@ -96,7 +96,7 @@ Public Class ShapeSettingsPanel
         Me._isInternalChange = False
     End Sub
 
-    ' --- T025: 回転の数値入力（Enterキー・フォーカス喪失でロジック反映） ---
+    ' --- 回転の数値入力（Enterキー・フォーカス喪失でロジック反映） ---
     Private Sub TxtRotation_KeyDown(sender As Object, e As KeyEventArgs) Handles TxtRotation.KeyDown
         If e.Key = Key.Enter Then
             ApplyNumericRotation()
@@ -140,12 +140,12 @@ Public Class ShapeSettingsPanel
 
     ' --- プロパティ変更 ---
     ' UIの変更をShapeObjectに反映
-    Private Sub CommonSlider_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldOpacity1.ValueChanged, SldThickness.ValueChanged, SldRotation.ValueChanged, SldX.ValueChanged, SldY.ValueChanged
+    Private Sub CommonSlider_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldFillOpacity.ValueChanged, SldThickness.ValueChanged, SldRotation.ValueChanged, SldX.ValueChanged, SldY.ValueChanged
         ' One handler serves five sliders and rewrites all five values, whichever slider moved. A
         ' position change therefore also re-rounds the rotation.
         If Me._isInternalChange OrElse Me._targetClip Is Nothing Then Return
 
-        Me._shapeObject.FillOpacity = Me.SldOpacity1.Value
+        Me._shapeObject.FillOpacity = Me.SldFillOpacity.Value
         Me._shapeObject.BorderThickness = Me.SldThickness.Value
 
         ' 角度
@@ -215,11 +215,11 @@ Public Class ShapeSettingsPanel
 
         ' 一旦すべてのオプションを隠すかリセット
         ' 必要に応じて各タイプ設定時に表示する
-        Me.rblColor1.Visibility = Visibility.Visible
-        Me.RectColor1.Visibility = Visibility.Visible
-        Me.rblLineJoin.Visibility = Visibility.Visible
+        Me.LblFillColor.Visibility = Visibility.Visible
+        Me.RectFillColor.Visibility = Visibility.Visible
+        Me.LblLineJoin.Visibility = Visibility.Visible
         Me.CmbLineJoin.Visibility = Visibility.Visible
-        Me.rblOption3.Visibility = Visibility.Collapsed
+        Me.LblOption3.Visibility = Visibility.Collapsed
         Me.SldOption3.Visibility = Visibility.Collapsed
         Me.TxtOption3.Visibility = Visibility.Collapsed
         Me.GridOption1.Visibility = Visibility.Collapsed
@@ -232,7 +232,7 @@ Public Class ShapeSettingsPanel
         Me.LblOption2.Text = "オプション2"
         Me.SldOption2.Minimum = 0.0
         Me.SldOption2.Maximum = 500.0
-        Me.rblRotation.Text = "角度"
+        Me.LblRotation.Text = "角度"
         Me.SldRotation.Minimum = 0
         Me.SldRotation.Maximum = 360
 
@@ -288,9 +288,9 @@ Public Class ShapeSettingsPanel
             ' This type hides the first color and the corner style. It repurposes the rotation
             ' slider as line density from 0 to 1000, and it is the only type that shows option 3.
             Case ShapeType.ConcentratedLines
-                Me.rblColor1.Visibility = Visibility.Hidden
-                Me.RectColor1.Visibility = Visibility.Hidden
-                Me.rblLineJoin.Visibility = Visibility.Collapsed
+                Me.LblFillColor.Visibility = Visibility.Hidden
+                Me.RectFillColor.Visibility = Visibility.Hidden
+                Me.LblLineJoin.Visibility = Visibility.Collapsed
                 Me.CmbLineJoin.Visibility = Visibility.Collapsed
 
                 Me.GridOption1.Visibility = Visibility.Visible
@@ -302,20 +302,20 @@ Public Class ShapeSettingsPanel
                 Me.SldOption2.Minimum = -1000
                 Me.SldOption2.Maximum = 1000
 
-                Me.rblOption3.Visibility = Visibility.Visible
+                Me.LblOption3.Visibility = Visibility.Visible
                 Me.SldOption3.Visibility = Visibility.Visible
                 Me.TxtOption3.Visibility = Visibility.Visible
                 Me.SldOption3.Minimum = 0.0
                 Me.SldOption3.Maximum = 1000
 
-                Me.rblRotation.Text = "線の密度"
+                Me.LblRotation.Text = "線の密度"
                 Me.SldRotation.Minimum = 0
                 Me.SldRotation.Maximum = 1000
         End Select
     End Sub
 
     Private Sub CmbShapeType_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CmbShapeType.SelectionChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         Me._shapeObject.ShapeType = CType(CmbShapeType.SelectedIndex, ShapeType)
 
@@ -324,12 +324,12 @@ Public Class ShapeSettingsPanel
         FireRender()
     End Sub
 
-    Private Sub RectColor_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles RectColor1.MouseLeftButtonDown, RectColor2.MouseLeftButtonDown
+    Private Sub RectColor_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) Handles RectFillColor.MouseLeftButtonDown, RectBorderColor.MouseLeftButtonDown
         If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         ' Both color rectangles share this handler and are told apart by Name.
         Dim rect = DirectCast(sender, System.Windows.Shapes.Rectangle)
-        Dim isFill = rect.Name = "RectColor1"
+        Dim isFill = rect.Name = "RectFillColor"
 
         Using cd As New System.Windows.Forms.ColorDialog()
 
@@ -361,7 +361,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     Private Sub CmbLineJoin_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CmbLineJoin.SelectionChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         ' Indexes follow the XAML item order. With no selection (-1) the line join is left
         ' unchanged.
@@ -375,7 +375,7 @@ Public Class ShapeSettingsPanel
     End Sub
 
     Private Sub SldOption_ValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double)) Handles SldOption1.ValueChanged, SldOption2.ValueChanged, SldOption3.ValueChanged
-        If Me._isInternalChange OrElse Me._shapeObject Is Nothing OrElse Me._isInternalChange Then Return
+        If Me._isInternalChange OrElse Me._shapeObject Is Nothing Then Return
 
         If sender Is Me.SldOption1 Then
             Me._shapeObject.OptionValue1 = Me.SldOption1.Value
@@ -473,7 +473,7 @@ Public Class ShapeSettingsPanel
     ' --- 色変更エリア 右クリック ---
     Private Sub RectColor_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim rect = DirectCast(sender, System.Windows.Shapes.Rectangle)
-        Dim isFill = (rect.Name = "RectColor1")
+        Dim isFill = (rect.Name = "RectFillColor")
 
         Dim prop = If(isFill, "FillColor", "BorderColor")
 
