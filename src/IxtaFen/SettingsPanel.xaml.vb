@@ -217,7 +217,7 @@ Public Class SettingsPanel
         Dim wnd As New TtsWindow(activeClip, resolvedProjectPath, targetClipId, False) With {
             .Owner = Window.GetWindow(Me)
         }
-        wnd.Button4.Visibility = Visibility.Collapsed
+        wnd.ButtonBulkGenerate.Visibility = Visibility.Collapsed
         wnd.ShowDialog()
         ' 3. UIとクリップ状態を同期
         UpdateUI()

@@ -23,7 +23,7 @@ Public Class TtsWindow
 
     ''' <summary>
     ''' In bulk mode targetClip is not read and may be Nothing. TargetTrack must be set before
-    ''' Button4 or chkAllSettings do anything.
+    ''' ButtonBulkGenerate or chkAllSettings do anything.
     ''' </summary>
     Public Sub New(targetClip As TextClip, trackFolderPath As String, clipId As Integer, Optional isBulk As Boolean = False)
         InitializeComponent()
@@ -69,14 +69,14 @@ Public Class TtsWindow
             If _isBulkMode Then
                 ' The voice is preset here because bulk mode has no owner clip to read it from.
                 cmbOnsei.SelectedIndex = 0
-                TextBox1.Visibility = Visibility.Collapsed
-                Button5.Visibility = Visibility.Collapsed
+                TextBoxYomiage.Visibility = Visibility.Collapsed
+                ButtonGetEditorText.Visibility = Visibility.Collapsed
                 ButtonSave.Visibility = Visibility.Hidden
-                Button4.Visibility = Visibility.Visible
+                ButtonBulkGenerate.Visibility = Visibility.Visible
                 chkAllSettings.Visibility = Visibility.Visible
                 ' The text box is hidden in bulk mode, but its sample text is still what the
                 ' preview button speaks.
-                TextBox1.Text = "さんぷるおんせいをさいせいします" ' ★サンプルテキスト
+                TextBoxYomiage.Text = "さんぷるおんせいをさいせいします" ' ★サンプルテキスト
             ElseIf _ownerClip IsNot Nothing Then
                 ' 通常モード：声選択
                 cmbOnsei.SelectedIndex = _ownerClip.TtsVoiceIndex
@@ -85,10 +85,10 @@ Public Class TtsWindow
                 Dim settingsPath = Path.Combine(_trackFolderPath, $"{_clipId}Yomiage.txt")
                 ' Saved narration text takes precedence over the clip's on-screen text.
                 If File.Exists(settingsPath) Then
-                    TextBox1.Text = File.ReadAllText(settingsPath, Encoding.UTF8)
+                    TextBoxYomiage.Text = File.ReadAllText(settingsPath, Encoding.UTF8)
                     LabelStatus.Text = "保存済みの調整用テキストを読み込みました。"
                 Else
-                    TextBox1.Text = If(_sourceTextObject IsNot Nothing, _sourceTextObject.Text, "")
+                    TextBoxYomiage.Text = If(_sourceTextObject IsNot Nothing, _sourceTextObject.Text, "")
                 End If
             End If
         Catch ex As Exception
@@ -104,16 +104,16 @@ Public Class TtsWindow
         Try : Me.DragMove() : Catch : End Try
     End Sub
 
-    Private Sub Button5_Click(sender As Object, e As RoutedEventArgs) Handles Button5.Click
+    Private Sub ButtonGetEditorText_Click(sender As Object, e As RoutedEventArgs) Handles ButtonGetEditorText.Click
         If _sourceTextObject IsNot Nothing Then
-            TextBox1.Text = _sourceTextObject.Text
+            TextBoxYomiage.Text = _sourceTextObject.Text
             LabelStatus.Text = "エディタのテキストで上書きしました。"
         End If
     End Sub
 
     Private Sub ButtonRead_Click(sender As Object, e As RoutedEventArgs) Handles ButtonRead.Click
         Try
-            Dim text = TextBox1.Text
+            Dim text = TextBoxYomiage.Text
             If String.IsNullOrWhiteSpace(text) Then Exit Sub
 
             ' Stops the previous preview before its source is replaced.
@@ -156,13 +156,13 @@ Public Class TtsWindow
         End Try
     End Sub
 
-    Private Sub Button3_Click(sender As Object, e As RoutedEventArgs) Handles Button3.Click
+    Private Sub ButtonStop_Click(sender As Object, e As RoutedEventArgs) Handles ButtonStop.Click
         If _mediaPlayer IsNot Nothing Then _mediaPlayer.Pause()
     End Sub
 
     ' ★テキスト保存処理 (主にプロジェクト保存を担う)
     Private Sub ButtonSave_Click(sender As Object, e As RoutedEventArgs) Handles ButtonSave.Click
-        Dim textToSave = TextBox1.Text
+        Dim textToSave = TextBoxYomiage.Text
         If String.IsNullOrWhiteSpace(textToSave) Then
             MessageBox.Show("テキストを入力してください")
             Exit Sub
@@ -170,7 +170,7 @@ Public Class TtsWindow
 
         Try
             ' Every per-clip file shares the "{clipId}Yomiage" name, e.g. clip 7 gives
-            ' 7Yomiage.txt, .mp3 and .wav. Loaded and Button4 rely on this name.
+            ' 7Yomiage.txt, .mp3 and .wav. Loaded and ButtonBulkGenerate rely on this name.
             Dim baseFileName As String = $"{_clipId}Yomiage"
             Dim finalMp3Path As String = Path.Combine(_trackFolderPath, baseFileName & ".mp3")
             Dim finalTextPath As String = Path.Combine(_trackFolderPath, baseFileName & ".txt")
@@ -267,7 +267,7 @@ Public Class TtsWindow
     End Sub
 
 
-    Private Sub Button1_Click(sender As Object, e As RoutedEventArgs) Handles Button1.Click
+    Private Sub ButtonSavePreset_Click(sender As Object, e As RoutedEventArgs) Handles ButtonSavePreset.Click
         Try
             Dim settingDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "setting")
             If Not Directory.Exists(settingDir) Then Directory.CreateDirectory(settingDir)
@@ -291,7 +291,7 @@ Public Class TtsWindow
         End Try
     End Sub
 
-    Private Sub Button2_Click(sender As Object, e As RoutedEventArgs) Handles Button2.Click
+    Private Sub ButtonLoadPreset_Click(sender As Object, e As RoutedEventArgs) Handles ButtonLoadPreset.Click
         Try
             Dim settingDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "setting")
             Dim ofd As New OpenFileDialog With {
@@ -348,7 +348,7 @@ Public Class TtsWindow
         ew._timelineControl.RefreshPreview()
     End Sub
 
-    Private Sub Button4_Click(sender As Object, e As RoutedEventArgs) Handles Button4.Click
+    Private Sub ButtonBulkGenerate_Click(sender As Object, e As RoutedEventArgs) Handles ButtonBulkGenerate.Click
         If TargetTrack Is Nothing OrElse String.IsNullOrEmpty(_trackFolderPath) Then Return
 
         Dim ew = TryCast(Me.Owner, EditorWindow)
