@@ -414,10 +414,9 @@ Partial Public Class MediaPoolControl
                                    Dim fps As Double = 0
                                    Dim duration As Long = 0
                                    Dim hMedia As IntPtr = IntPtr.Zero
-                                   Dim openFlag As Boolean = False
                                    ' A return value of 0 means the media opened. If it did not,
                                    ' width and height stay 0 and no handle is closed.
-                                   If MediaEngine.OpenMedia(file, hMedia, CInt(openFlag), 1, 0) = 0 Then
+                                   If MediaEngine.OpenMedia(file, hMedia, 0, 1, 0) = 0 Then
                                        MediaEngine.GetVideoInfo(hMedia, videoWidth, videoHeight, frameCount, fps, duration)
                                        MediaEngine.CloseMedia(hMedia)
                                    End If

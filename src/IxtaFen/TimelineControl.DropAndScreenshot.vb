@@ -444,7 +444,6 @@ Partial Public Class TimelineControl
             ' キャッシュ破棄処理ループの後
             MediaEngine.SentImageIDs.Clear()
 
-            Dim isProjectDirty As Boolean
             Dim videoHandle As IntPtr = IntPtr.Zero
             Dim previewHandle As IntPtr = IntPtr.Zero
             Dim usesOriginal As Boolean = False
@@ -465,7 +464,7 @@ Partial Public Class TimelineControl
                                                capturedVideoClip.FilePath,
                                                capturedVideoClip.OriginalFilePath)
                     ' ★★修正済み: 静的メソッドに修正
-                    Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, CInt(isProjectDirty), 1, 0)
+                    Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, 0, 1, 0)
                     ' A nonzero result skips playback setup, but the handle is still closed below
                     ' whenever it is nonzero.
                     If openResult = 0 Then

@@ -673,10 +673,9 @@ Partial Public Class TimelineControl
                             If TypeOf c Is VideoClip AndAlso Not DirectCast(c, VideoClip).IsStillImage AndAlso Not DirectCast(c, VideoClip).IsSolidColor Then
                                 Dim vc = DirectCast(c, VideoClip)
                                 Dim h As IntPtr = IntPtr.Zero
-                                Dim needsSeparateAudio As Boolean = False
                                 ' A result of 0 means the file opened. If it fails, the clip is
                                 ' still added, but it has no handle.
-                                If MediaEngine.OpenMedia(vc.FilePath, h, CInt(needsSeparateAudio), 1, 0) = 0 Then
+                                If MediaEngine.OpenMedia(vc.FilePath, h, 0, 1, 0) = 0 Then
                                     MediaEngine.InitializePlayback(h)
 
                                     Dim w As Integer, ht As Integer, st As Integer
