@@ -52,15 +52,15 @@ Partial Public Class MediaPoolControl
     ' 通常時の背景色（透明）
     Private ReadOnly normalBrush As Brush = Brushes.Transparent
     ' [追加] 二重登録を防ぐためのメモリ
-    Private addedVideoPaths As New List(Of String)
+    Private addedAssetPaths As New List(Of String)
 
     Public Sub New()
         InitializeComponent()
     End Sub
     ' ▼▼▼ [追加] 逆：モードに応じてUIの配置を変更する ▼▼▼
-    Public Sub SetTableImageMode(ByVal isMode As Boolean)
+    Public Sub SetTableImageMode(ByVal enabled As Boolean)
         ' The zero height also switches the click and drag handlers into image mode.
-        If isMode Then
+        If enabled Then
             ' ONの時：動画とエリアを隠して、表でテレビっぽくする
             Me.VideoDropArea.Height = 0
             Me.AudioDropArea.Height = 0
@@ -250,7 +250,7 @@ Partial Public Class MediaPoolControl
         AudioPoolPanel.Children.Clear()
         ' The duplicate list is rebuilt together with the panels so that it matches _projectAssets
         ' exactly.
-        addedVideoPaths.Clear()
+        addedAssetPaths.Clear()
 
         If _projectAssets IsNot Nothing Then
             Dim pendingProxies As New List(Of MediaAsset)()
@@ -273,7 +273,7 @@ Partial Public Class MediaPoolControl
                 End If
                 ' Every asset path is recorded, including ones with an unsupported extension, so a
                 ' later drop of that path is treated as a duplicate.
-                addedVideoPaths.Add(asset.FilePath)
+                addedAssetPaths.Add(asset.FilePath)
             Next
             ' 保存時に作成途中だったプロキシを、ドロップ時と同じく 1 本ずつ作り直す (ファイルが既にあれば即完了扱い)
             Task.Run(Async Function()
@@ -387,12 +387,11 @@ Partial Public Class MediaPoolControl
         ' As an Async Sub, this returns to the caller at its first Await and cannot be awaited.
         If allFiles Is Nothing OrElse allFiles.Length = 0 Then Return
 
-        Dim files = allFiles
-        For Each file In files
+        For Each file In allFiles
             Dim ext As String = IO.Path.GetExtension(file).ToLower()
 
             ' ▼▼▼ [修正] D&Dした瞬間にプールへ追加し、バックグラウンドで変換を開始する ▼▼▼
-            If addedVideoPaths.Contains(file) Then
+            If addedAssetPaths.Contains(file) Then
                 ' Only video items are searched, so a repeated image or audio drop selects
                 ' nothing.
                 SelectItemByPath(file)
@@ -402,7 +401,7 @@ Partial Public Class MediaPoolControl
             If SupportedVideoExtensions.Contains(ext) Then
                 ' The path is recorded before any await, so dropping the same file again while it
                 ' is still converting counts as a duplicate.
-                addedVideoPaths.Add(file)
+                addedAssetPaths.Add(file)
 
                 ' Each video is handled on a worker thread, and the loop awaits it fully, proxy
                 ' creation included, before the next dropped file starts. UI work inside must go
@@ -410,14 +409,14 @@ Partial Public Class MediaPoolControl
                 Await Task.Run(Async Function()
                                    Dim videoWidth As Integer = 0
                                    Dim videoHeight As Integer = 0
-                                   Dim frameCount As Integer = 0
+                                   Dim bpp As Integer = 0
                                    Dim fps As Double = 0
-                                   Dim duration As Long = 0
+                                   Dim totalFrames As Long = 0
                                    Dim hMedia As IntPtr = IntPtr.Zero
                                    ' A return value of 0 means the media opened. If it did not,
                                    ' width and height stay 0 and no handle is closed.
                                    If MediaEngine.OpenMedia(file, hMedia, 0, 1, 0) = 0 Then
-                                       MediaEngine.GetVideoInfo(hMedia, videoWidth, videoHeight, frameCount, fps, duration)
+                                       MediaEngine.GetVideoInfo(hMedia, videoWidth, videoHeight, bpp, fps, totalFrames)
                                        MediaEngine.CloseMedia(hMedia)
                                    End If
 
@@ -444,11 +443,11 @@ Partial Public Class MediaPoolControl
                                        Await _mediaEngine.CreateProxyFileAsync(asset, projectFolderPath)
                                    Else
                                        ' プールに入らなかった動画は、もう一度ドロップできるよう記録から外す
-                                       Await Dispatcher.InvokeAsync(Sub() addedVideoPaths.Remove(file))
+                                       Await Dispatcher.InvokeAsync(Sub() addedAssetPaths.Remove(file))
                                    End If
                                End Function)
             ElseIf SupportedImageExtensions.Contains(ext) Then
-                addedVideoPaths.Add(file)
+                addedAssetPaths.Add(file)
                 Dim w As Double = 0, h As Double = 0
                 Try
                     Using stream = New IO.FileStream(file, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
@@ -477,10 +476,10 @@ Partial Public Class MediaPoolControl
                     AddImageItem(asset)
                 Else
                     ' プールに入らなかった画像は、もう一度ドロップできるよう記録から外す
-                    addedVideoPaths.Remove(file)
+                    addedAssetPaths.Remove(file)
                 End If
             ElseIf SupportedAudioExtensions.Contains(ext) Then
-                addedVideoPaths.Add(file)
+                addedAssetPaths.Add(file)
                 Await Task.Run(Async Function()
                                    Dim duration As Double = 0
                                    Dim waveData As Short() = Nothing
@@ -525,7 +524,7 @@ Partial Public Class MediaPoolControl
                                        ' On any failure in this block, no asset or item is created
                                        ' for the file, and its path leaves the added list, so a
                                        ' later drop tries again.
-                                       Application.Current.Dispatcher.Invoke(Sub() addedVideoPaths.Remove(file))
+                                       Application.Current.Dispatcher.Invoke(Sub() addedAssetPaths.Remove(file))
                                        Application.Current.Dispatcher.Invoke(Sub() MessageBox.Show("Audio registration error: " & ex.Message))
                                    End Try
                                End Function)
