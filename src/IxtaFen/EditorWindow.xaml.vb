@@ -507,7 +507,7 @@ Namespace IxtaFen
                 _timelineControl.UpdateClip(_isPreviewDragging)
                 ' 選択中のクリップのタイムライン上テキスト表示も即座に更新する
                 _timelineControl.UpdateSelectedClipsTimelineText()
-                _timelineControl.UpdateAllTextClipLayouts()
+                _timelineControl.UpdateAllClipLayouts()
 
                 ' 表示されている設定パネルのUIと値を同期させる
                 If settingsPanel.IsVisible Then

@@ -260,7 +260,7 @@ Partial Public Class TimelineControl
 
     ''' <summary>
     ''' クリップのバー上で押したら選択して移動・伸縮の準備をし、バーでマウスをキャプチャする
-    ''' （確定は TextClip_MouseLeftButtonUp）
+    ''' （確定は ClipBar_MouseLeftButtonUp）
     ''' </summary>
     Private Sub ScrollViewer_PreviewMouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
         Dim fe As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
@@ -395,7 +395,7 @@ Partial Public Class TimelineControl
         If _draggedClip Is Nothing Then Return
         Dim rect As Rectangle = FindClipBar(Me, _draggedClip)
         If rect IsNot Nothing AndAlso rect.CaptureMouse() Then
-            TextClip_MouseLeftButtonUp(rect, e)
+            ClipBar_MouseLeftButtonUp(rect, e)
         Else
             _draggedClip = Nothing
             _isDraggingClip = False

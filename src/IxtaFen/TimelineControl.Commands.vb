@@ -32,7 +32,7 @@ Partial Public Class TimelineControl
     ' 伸縮開始時の状態を保持する辞書
 
 
-    Private Sub TextClip_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Sub ClipBar_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         e.Handled = True
 
         Dim clickedPoint As Point = PointToScreen(e.GetPosition(Me))
@@ -271,7 +271,7 @@ Partial Public Class TimelineControl
     End Sub
 
     ' クリップ上でマウスボタンを離した時の処理（伸縮・移動の確定、またはシーク）
-    Private Sub TextClip_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
+    Private Sub ClipBar_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
         Dim rect As Rectangle = TryCast(sender, Rectangle)
 
         If rect.IsMouseCaptured AndAlso rect IsNot Nothing Then

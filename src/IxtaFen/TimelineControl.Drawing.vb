@@ -597,7 +597,7 @@ Namespace IxtaFen
             DrawWaveform()
             DrawTimeRuler()
 
-            UpdateAllTextClipLayouts()
+            UpdateAllClipLayouts()
             UpdateClipRangeIndicators()
             UpdatePlayheadVisualPosition()
         End Sub
@@ -825,7 +825,7 @@ Namespace IxtaFen
         ''' <summary>
         ''' 全クリップのバー (Rectangle, Tag = クリップ) を表示範囲に合わせて配置し、内容でラベルを付ける
         ''' </summary>
-        Public Sub UpdateAllTextClipLayouts()
+        Public Sub UpdateAllClipLayouts()
             Dim width As Double = timelineContentGrid.ActualWidth
             If width <= 0 OrElse currentViewDuration <= 0 Then Exit Sub
             Dim canvases As Dictionary(Of Integer, Canvas) = GetClipCanvases()
@@ -855,8 +855,8 @@ Namespace IxtaFen
                     End If
                 Else
                     bar = New Rectangle With {.Tag = clip}
-                    AddHandler bar.MouseRightButtonDown, AddressOf TextClip_MouseRightButtonDown
-                    AddHandler bar.MouseLeftButtonUp, AddressOf TextClip_MouseLeftButtonUp
+                    AddHandler bar.MouseRightButtonDown, AddressOf ClipBar_MouseRightButtonDown
+                    AddHandler bar.MouseLeftButtonUp, AddressOf ClipBar_MouseLeftButtonUp
                     cv.Children.Add(bar)
                 End If
 
