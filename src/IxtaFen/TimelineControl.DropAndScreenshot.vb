@@ -109,7 +109,7 @@ Partial Public Class TimelineControl
                     If newHandle <> IntPtr.Zero Then
                         ' Duration is frames divided by fps: 900 frames at 30 fps gives 30 s. A
                         ' zero fps falls back to 10 s.
-                        Dim Newclip As New VideoClip() With {
+                        Dim newVideoClip As New VideoClip() With {
                                 .StartTime = dropTime,
                                 .TrackIndex = -1,
                                 .FilePath = targetPath,
@@ -126,7 +126,7 @@ Partial Public Class TimelineControl
                                     }
 
                         ' ★ 追加: 新しいIDを発行して設定
-                        Newclip.ClipID = GetNextAvailableClipID()
+                        newVideoClip.ClipID = GetNextAvailableClipID()
 
                         ' ★キャッシュからの高速読み込み
                         If System.IO.File.Exists(waveformCacheFile) Then
@@ -134,23 +134,23 @@ Partial Public Class TimelineControl
                             ' bytes give 500 samples. An empty file gives an empty array.
                             Dim wfBytes = System.IO.File.ReadAllBytes(waveformCacheFile)
                             Dim wfLen As Integer = wfBytes.Length \ 2
-                            Newclip.WaveformData = New Short(wfLen - 1) {}
-                            Buffer.BlockCopy(wfBytes, 0, Newclip.WaveformData, 0, wfBytes.Length)
+                            newVideoClip.WaveformData = New Short(wfLen - 1) {}
+                            Buffer.BlockCopy(wfBytes, 0, newVideoClip.WaveformData, 0, wfBytes.Length)
 
                         End If
 
-                        Newclip.ClipID = GetNextAvailableClipID()
+                        newVideoClip.ClipID = GetNextAvailableClipID()
 
                         ' Each clip owns its own handle. The pool keyed by file path collects
                         ' every handle opened on that file, and activeClipHandles maps the clip to
                         ' the handle it plays from.
-                        Me.projectData.Clips.Add(Newclip)
+                        Me.projectData.Clips.Add(newVideoClip)
                         'この動画ファイルに紐づくハンドルリストに追加
-                        If Not Me.fileHandlePool.ContainsKey(Newclip.FilePath) Then
-                            Me.fileHandlePool(Newclip.FilePath) = New List(Of IntPtr)()
+                        If Not Me.fileHandlePool.ContainsKey(newVideoClip.FilePath) Then
+                            Me.fileHandlePool(newVideoClip.FilePath) = New List(Of IntPtr)()
                         End If
-                        Me.fileHandlePool(Newclip.FilePath).Add(newHandle)
-                        Me.activeClipHandles(Newclip) = newHandle 'このクリップは、このハンドルを使う
+                        Me.fileHandlePool(newVideoClip.FilePath).Add(newHandle)
+                        Me.activeClipHandles(newVideoClip) = newHandle 'このクリップは、このハンドルを使う
 
                         Dim videoClips = Me.projectData.Clips.OfType(Of VideoClip)().
                                 OrderBy(Function(c) c.StartTime).ToList()
@@ -165,9 +165,9 @@ Partial Public Class TimelineControl
                         Next
 
                         ' Set after the repack, so the playhead lands on the clip's final start.
-                        Me.currentPlayheadTime = Newclip.StartTime
+                        Me.currentPlayheadTime = newVideoClip.StartTime
                         EnsureBuffer(newHandle)
-                        SelectClip(Newclip, False)
+                        SelectClip(newVideoClip, False)
                         UpdatePlayheadVisualPosition()
                         btnSaveProject.IsEnabled = True
                         DrawAllClips(False)
