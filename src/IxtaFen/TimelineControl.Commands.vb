@@ -163,8 +163,7 @@ Partial Public Class TimelineControl
                                                 ' This makes sure SelectedClip is the right-clicked
                                                 ' clip before the dialog opens.
                                                 If SelectedClip IsNot safeClip Then
-                                                    Dim targetC = targetClip
-                                                    SelectClip(targetC)
+                                                    SelectClip(targetClip)
                                                 End If
 
                                                 ShowFadeDialog(safeClip, True)
@@ -194,8 +193,7 @@ Partial Public Class TimelineControl
                                                     Keyboard.ClearFocus()
 
                                                     If SelectedClip IsNot safeClip Then
-                                                        Dim targetC = targetClip
-                                                        SelectClip(targetC)
+                                                        SelectClip(targetClip)
                                                     End If
                                                     ShowFadeDialog(safeClip, True)
                                                 End Sub
@@ -221,8 +219,7 @@ Partial Public Class TimelineControl
 
                                                       ' 選択状態にする
                                                       If SelectedClip IsNot targetClip Then
-                                                          Dim targetC = targetClip
-                                                          SelectClip(targetC)
+                                                          SelectClip(targetClip)
                                                       End If
                                                       ChangeClipLengthToAllLength()
                                                   End Sub
