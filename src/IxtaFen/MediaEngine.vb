@@ -928,30 +928,30 @@ Public Class MediaEngine
             Await Task.Run(Sub()
                                Try
                                    Using reader As New AudioFileReader(videoPath)
-                                       Dim ppsPerReadCall As Integer = 100
+                                       Dim peaksPerSecond As Integer = 100
                                        ' The step counts interleaved floats across all channels,
                                        ' so it covers 1/100 s whatever the channel count: at
                                        ' 44.1 kHz stereo it is 882 floats.
-                                       Dim samplesPerPixel As Integer = CInt(reader.WaveFormat.SampleRate * reader.WaveFormat.Channels / ppsPerReadCall)
+                                       Dim samplesPerPixel As Integer = CInt(reader.WaveFormat.SampleRate * reader.WaveFormat.Channels / peaksPerSecond)
                                        ' A Step of 0 in the For loop below would never advance.
                                        ' CInt yields 0 for sample rates under 50 Hz.
                                        If samplesPerPixel = 0 Then samplesPerPixel = 1
 
                                        Dim buffer(reader.WaveFormat.SampleRate - 1) As Single
-                                       Dim bytesRead As Integer
+                                       Dim samplesRead As Integer
                                        Dim waveform As New List(Of Short)
 
                                        Do
                                            ' Read returns a count of floats, not bytes.
                                            ' AudioFileReader interleaves channels, so every
                                            ' channel's samples land in the same buffer.
-                                           bytesRead = reader.Read(buffer, 0, buffer.Length)
-                                           If bytesRead > 0 Then
-                                               For i As Integer = 0 To bytesRead - 1 Step samplesPerPixel
+                                           samplesRead = reader.Read(buffer, 0, buffer.Length)
+                                           If samplesRead > 0 Then
+                                               For i As Integer = 0 To samplesRead - 1 Step samplesPerPixel
                                                    Dim max As Single = 0
                                                    ' The last chunk can be shorter than
-                                                   ' samplesPerPixel; Min keeps j below bytesRead.
-                                                   For j As Integer = i To Math.Min(i + samplesPerPixel, bytesRead) - 1
+                                                   ' samplesPerPixel; Min keeps j below samplesRead.
+                                                   For j As Integer = i To Math.Min(i + samplesPerPixel, samplesRead) - 1
                                                        Dim val As Single = Math.Abs(buffer(j))
                                                        If val > max Then max = val
                                                    Next
@@ -964,7 +964,7 @@ Public Class MediaEngine
                                            ' Progress is Position over Length. It is reported once
                                            ' more after the final empty read.
                                            onProgress?.Invoke(CDbl(reader.Position) / reader.Length)
-                                       Loop While bytesRead > 0
+                                       Loop While samplesRead > 0
 
                                        ' Output is written only after the whole file has been
                                        ' read. It is raw little-endian Int16 values with no
