@@ -233,7 +233,7 @@ Public Class TtsWindow
                 Dim stream = synthOp.GetResults()
 
                 ' Stream から Wav ファイルへの保存処理
-                Dim streamSize As UInteger = CUInt(CObj(stream).Size)
+                Dim streamSize As UInteger = CUInt(stream.Size)
                 Dim dataReader As New Windows.Storage.Streams.DataReader(stream)
                 Dim loadOp = dataReader.LoadAsync(streamSize)
                 While loadOp.Status = Windows.Foundation.AsyncStatus.Started
@@ -245,7 +245,7 @@ Public Class TtsWindow
                 dataReader.ReadBytes(buffer)
                 File.WriteAllBytes(wavPath, buffer)
 
-                DirectCast(dataReader, IDisposable).Dispose()
+                dataReader.Dispose()
             End Using
 
             ' 2. FFmpeg呼び出し (WAV -> MP3変換)
@@ -326,7 +326,6 @@ Public Class TtsWindow
         Dim ew = TryCast(Me.Owner, EditorWindow)
         If ew Is Nothing Then Return
 
-        Dim targetTrackObj = TargetTrack
         Dim isChecked As Boolean = chkAllSettings.IsChecked.GetValueOrDefault()
 
         ' 1. データモデルの更新
@@ -335,7 +334,7 @@ Public Class TtsWindow
                 Dim tc = DirectCast(clip, TextClip)
                 ' Tracks are matched by reference, so tc.TrackIndex must be a valid index into
                 ' Tracks.
-                If ew._timelineControl.Tracks(tc.TrackIndex) Is targetTrackObj Then
+                If ew._timelineControl.Tracks(tc.TrackIndex) Is TargetTrack Then
                     tc.IsYomiageEnabled = isChecked
                     ew._timelineControl.SyncInternalAudio(tc)
                 End If
