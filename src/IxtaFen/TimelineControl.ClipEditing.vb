@@ -241,7 +241,7 @@ Partial Public Class TimelineControl
     ''' コントロール上の座標にあるトラック（動画の段は VideoTrack）を返す
     ''' </summary>
     Private Function GetTrackAtPoint(pos As Point) As TrackInfo
-        For Each child As UIElement In textTrackContentPanel.Children
+        For Each child As UIElement In trackContentPanel.Children
             Dim trackCanvas As Canvas = TryCast(child, Canvas)
             If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
             Dim p As Point = Me.TranslatePoint(pos, trackCanvas)

@@ -504,20 +504,20 @@ Partial Public Class TimelineControl
         ' The echo from the other viewer stops because its offset already matches.
         If currentScrollViewer Is Nothing Then Return
 
-        If currentScrollViewer Is textTrackHeadersScrollViewer Then
+        If currentScrollViewer Is trackHeadersScrollViewer Then
             ' 左側の縦スクロールが動いた → 右側トラック内容を同期
-            textTrackContentScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
-        ElseIf currentScrollViewer Is textTrackContentScrollViewer Then
+            trackContentScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
+        ElseIf currentScrollViewer Is trackContentScrollViewer Then
             ' 右側の縦スクロールが動いた → 左側ヘッダーを同期
-            textTrackHeadersScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
+            trackHeadersScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
         End If
     End Sub
 
-    Private Sub textTrackContentScrollViewer_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
+    Private Sub trackContentScrollViewer_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
 
     End Sub
 
-    Private Sub textTrackContentScrollViewer_ContextMenuClosing(sender As Object, e As ContextMenuEventArgs)
+    Private Sub trackContentScrollViewer_ContextMenuClosing(sender As Object, e As ContextMenuEventArgs)
 
     End Sub
 

@@ -651,8 +651,8 @@ Namespace IxtaFen
         ''' projectData.Tracks からトラックヘッダーとトラック Canvas (Tag = TrackInfo) を作り直し、クリップバーを描き直す
         ''' </summary>
         Private Sub RebuildTrackUI()
-            textTrackHeadersPanel.Children.Clear()
-            textTrackContentPanel.Children.Clear()
+            trackHeadersPanel.Children.Clear()
+            trackContentPanel.Children.Clear()
 
             ' 動画トラック (EditorWindow は videoTrackHeaderBorder.Tag から TrackInfo を読む)
             projectData.VideoTrack.Index = -1
@@ -667,7 +667,7 @@ Namespace IxtaFen
                 Dim track As TrackInfo = projectData.Tracks(i)
                 track.Index = i
                 track.Height = If(IsTrackEnlarged, 31.25, 25)
-                textTrackHeadersPanel.Children.Add(CreateTrackHeader(track))
+                trackHeadersPanel.Children.Add(CreateTrackHeader(track))
 
                 Dim trackCanvas As New Canvas With {
                     .Tag = track,
@@ -678,7 +678,7 @@ Namespace IxtaFen
                 Dim waveHost As New VisualHost With {.IsHitTestVisible = False}
                 Panel.SetZIndex(waveHost, 1)
                 trackCanvas.Children.Add(waveHost)
-                textTrackContentPanel.Children.Add(trackCanvas)
+                trackContentPanel.Children.Add(trackCanvas)
             Next
 
             UpdateTotalHeight()
@@ -794,8 +794,8 @@ Namespace IxtaFen
 
         Private Sub UpdateTotalHeight()
             currentTotalHeight = projectData.Tracks.Sum(Function(t) t.Height)
-            textTrackHeadersPanel.Height = currentTotalHeight
-            textTrackContentPanel.Height = currentTotalHeight
+            trackHeadersPanel.Height = currentTotalHeight
+            trackContentPanel.Height = currentTotalHeight
         End Sub
 
         ''' <summary>
@@ -816,7 +816,7 @@ Namespace IxtaFen
         ''' </summary>
         Private Function GetClipCanvases() As Dictionary(Of Integer, Canvas)
             Dim canvases As New Dictionary(Of Integer, Canvas) From {{-1, waveformCanvas}}
-            For Each trackCanvas As Canvas In textTrackContentPanel.Children.OfType(Of Canvas)()
+            For Each trackCanvas As Canvas In trackContentPanel.Children.OfType(Of Canvas)()
                 canvases(CType(trackCanvas.Tag, TrackInfo).Index) = trackCanvas
             Next
             Return canvases
@@ -940,7 +940,7 @@ Namespace IxtaFen
             End Using
             _waveformVisualHost.RenderVisual = videoVisual
 
-            For Each trackCanvas As Canvas In textTrackContentPanel.Children.OfType(Of Canvas)()
+            For Each trackCanvas As Canvas In trackContentPanel.Children.OfType(Of Canvas)()
                 Dim track As TrackInfo = CType(trackCanvas.Tag, TrackInfo)
                 Dim trackVisual As New DrawingVisual()
                 Using dc As DrawingContext = trackVisual.RenderOpen()
@@ -1105,7 +1105,7 @@ Namespace IxtaFen
         Private Sub SelectTrack(index As Integer)
             _activeTrackIndex = index
             videoTrackHeaderBorder.Background = GetTrackHeaderBrush(index = -1)
-            For Each header As Border In textTrackHeadersPanel.Children.OfType(Of Border)()
+            For Each header As Border In trackHeadersPanel.Children.OfType(Of Border)()
                 header.Background = GetTrackHeaderBrush(CType(header.Tag, TrackInfo).Index = index)
             Next
             RaiseEvent TrackSelected(If(index = -1, projectData.VideoTrack, projectData.Tracks(index)))
@@ -1120,14 +1120,14 @@ Namespace IxtaFen
             SelectTrack(CType(header.Tag, TrackInfo).Index)
             ' ドラッグでの並べ替えに備える
             _draggedTrackHeader = header
-            _trackDragStartPoint = e.GetPosition(textTrackHeadersPanel)
+            _trackDragStartPoint = e.GetPosition(trackHeadersPanel)
             header.CaptureMouse()
             e.Handled = True
         End Sub
 
         Private Sub TrackHeader_MouseMove(sender As Object, e As Input.MouseEventArgs)
             If _draggedTrackHeader Is Nothing OrElse _isDraggingTrack Then Exit Sub
-            If Math.Abs(e.GetPosition(textTrackHeadersPanel).Y - _trackDragStartPoint.Y) >= SystemParameters.MinimumVerticalDragDistance Then
+            If Math.Abs(e.GetPosition(trackHeadersPanel).Y - _trackDragStartPoint.Y) >= SystemParameters.MinimumVerticalDragDistance Then
                 _isDraggingTrack = True
                 _draggedTrackHeader.Opacity = 0.5
             End If
@@ -1143,7 +1143,7 @@ Namespace IxtaFen
             _isDraggingTrack = False
 
             ' 離した位置のトラック番号 (上下にはみ出したら先頭・末尾)
-            Dim y As Double = e.GetPosition(textTrackHeadersPanel).Y
+            Dim y As Double = e.GetPosition(trackHeadersPanel).Y
             Dim newIndex As Integer = projectData.Tracks.Count - 1
             Dim bottom As Double = 0
             For i As Integer = 0 To projectData.Tracks.Count - 1

@@ -255,7 +255,7 @@ Partial Public Class TimelineControl
 
                         ' ドロップ先のトラックを判断
                         Dim targetTrack As TrackInfo = Nothing
-                        For Each child As UIElement In Me.textTrackContentPanel.Children
+                        For Each child As UIElement In Me.trackContentPanel.Children
                             Dim trackCanvas = TryCast(child, Canvas)
                             If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
                             Dim posY = e.GetPosition(trackCanvas)
@@ -325,7 +325,7 @@ Partial Public Class TimelineControl
 
                     ' ドロップ先のサウンドトラックインデックスを判断する必要があります
                     Dim targetTrack As TrackInfo = Nothing
-                    For Each child As UIElement In Me.textTrackContentPanel.Children 'サウンドトラックの方が高速
+                    For Each child As UIElement In Me.trackContentPanel.Children 'サウンドトラックの方が高速
                         Dim trackCanvas = TryCast(child, Canvas)
                         If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
                         Dim posY = e.GetPosition(trackCanvas)

@@ -67,13 +67,13 @@ Partial Public Class TimelineControl
         waveformCanvas.Children.Add(_waveformVisualHost)
 
         AddHandler Me.SizeChanged, AddressOf OnSizeChanged
-        AddHandler textTrackContentPanel.SizeChanged, AddressOf OnTrackPanelSizeChanged
+        AddHandler trackContentPanel.SizeChanged, AddressOf OnTrackPanelSizeChanged
 
         mediaPlaybackTimer.Interval = TimeSpan.FromMilliseconds(4)
         AddHandler mediaPlaybackTimer.Tick, AddressOf MediaPlaybackTimer_Tick
 
-        AddHandler textTrackContentScrollViewer.PreviewMouseLeftButtonDown, AddressOf ScrollViewer_PreviewMouseLeftButtonDown
-        AddHandler textTrackContentScrollViewer.MouseLeftButtonUp, AddressOf ScrollViewer_MouseLeftButtonUp
+        AddHandler trackContentScrollViewer.PreviewMouseLeftButtonDown, AddressOf ScrollViewer_PreviewMouseLeftButtonDown
+        AddHandler trackContentScrollViewer.MouseLeftButtonUp, AddressOf ScrollViewer_MouseLeftButtonUp
         AddHandler videoTrackHeaderBorder.MouseLeftButtonDown, AddressOf VideoTrackHeader_MouseLeftButtonDown
 
         ' Ctrl + クリックで動画トラックのミュート切替
