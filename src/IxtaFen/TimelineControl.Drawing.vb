@@ -632,9 +632,9 @@ Namespace IxtaFen
             Dim lastselected As TimelineClipBase = _selectedClips.LastOrDefault
             If lastselected IsNot Nothing Then
                 Dim clipDurationFormatted As TimeSpan = TimeSpan.FromSeconds(lastselected.Duration)
-                txtVideoFrameInfo_Timeline.Text = $"クリップ長 {clipDurationFormatted:hh\:mm\:ss\.fff}"
+                txtClipLength_Timeline.Text = $"クリップ長 {clipDurationFormatted:hh\:mm\:ss\.fff}"
             Else
-                txtVideoFrameInfo_Timeline.Text = ""
+                txtClipLength_Timeline.Text = ""
             End If
         End Sub
 
