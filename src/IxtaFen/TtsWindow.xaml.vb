@@ -23,7 +23,7 @@ Public Class TtsWindow
 
     ''' <summary>
     ''' In bulk mode targetClip is not read and may be Nothing. TargetTrack must be set before
-    ''' ButtonBulkGenerate or chkAllSettings do anything.
+    ''' ButtonBulkGenerate or chkYomiageAllClips do anything.
     ''' </summary>
     Public Sub New(targetClip As TextClip, trackFolderPath As String, clipId As Integer, Optional isBulk As Boolean = False)
         InitializeComponent()
@@ -73,7 +73,7 @@ Public Class TtsWindow
                 ButtonGetEditorText.Visibility = Visibility.Collapsed
                 ButtonSave.Visibility = Visibility.Hidden
                 ButtonBulkGenerate.Visibility = Visibility.Visible
-                chkAllSettings.Visibility = Visibility.Visible
+                chkYomiageAllClips.Visibility = Visibility.Visible
                 ' The text box is hidden in bulk mode, but its sample text is still what the
                 ' preview button speaks.
                 TextBoxYomiage.Text = "さんぷるおんせいをさいせいします" ' ★サンプルテキスト
@@ -82,10 +82,10 @@ Public Class TtsWindow
                 cmbOnsei.SelectedIndex = _ownerClip.TtsVoiceIndex
 
                 ' テキストの読み込み
-                Dim settingsPath = Path.Combine(_trackFolderPath, $"{_clipId}Yomiage.txt")
+                Dim yomiageTextPath = Path.Combine(_trackFolderPath, $"{_clipId}Yomiage.txt")
                 ' Saved narration text takes precedence over the clip's on-screen text.
-                If File.Exists(settingsPath) Then
-                    TextBoxYomiage.Text = File.ReadAllText(settingsPath, Encoding.UTF8)
+                If File.Exists(yomiageTextPath) Then
+                    TextBoxYomiage.Text = File.ReadAllText(yomiageTextPath, Encoding.UTF8)
                     LabelStatus.Text = "保存済みの調整用テキストを読み込みました。"
                 Else
                     TextBoxYomiage.Text = If(_sourceTextObject IsNot Nothing, _sourceTextObject.Text, "")
@@ -320,13 +320,13 @@ Public Class TtsWindow
         End Try
     End Sub
 
-    Private Sub chkAllSettings_Click(sender As Object, e As RoutedEventArgs) Handles chkAllSettings.Click
+    Private Sub chkYomiageAllClips_Click(sender As Object, e As RoutedEventArgs) Handles chkYomiageAllClips.Click
         If TargetTrack Is Nothing Then Return
 
         Dim ew = TryCast(Me.Owner, EditorWindow)
         If ew Is Nothing Then Return
 
-        Dim isChecked As Boolean = chkAllSettings.IsChecked.GetValueOrDefault()
+        Dim isChecked As Boolean = chkYomiageAllClips.IsChecked.GetValueOrDefault()
 
         ' 1. データモデルの更新
         For Each clip As TimelineClipBase In ew._timelineControl.ProjectClips
@@ -377,11 +377,11 @@ Public Class TtsWindow
 
                         ' --- 音声ファイル生成/保存の実行 ---
                         Dim textToSave As String = ""
-                        Dim tempTextPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.txt")
+                        Dim yomiageTextPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.txt")
                         ' A clip's saved text is reused. Otherwise the editor text is used and then
                         ' written out, so every generated clip ends up with a .txt.
-                        If File.Exists(tempTextPath) Then
-                            textToSave = File.ReadAllText(tempTextPath, Encoding.UTF8)
+                        If File.Exists(yomiageTextPath) Then
+                            textToSave = File.ReadAllText(yomiageTextPath, Encoding.UTF8)
                         Else
                             textToSave = textClip.Content.Text
                         End If
@@ -392,7 +392,7 @@ Public Class TtsWindow
                             Dim finalMp3Path As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.mp3")
                             Dim tempWavPath As String = Path.Combine(_trackFolderPath, $"{textClip.ClipID}Yomiage.wav")
 
-                            File.WriteAllText(tempTextPath, textToSave, Encoding.UTF8)
+                            File.WriteAllText(yomiageTextPath, textToSave, Encoding.UTF8)
 
                             onseisave(tempWavPath, finalMp3Path, textToSave)
 
