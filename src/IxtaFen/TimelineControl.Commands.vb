@@ -153,9 +153,9 @@ Partial Public Class TimelineControl
             ' --- 4. クリップの種類に応じたコールバック設定 ---
             If TypeOf targetClip Is AudioClip Then
                 Dim safeClip As AudioClip = CType(targetClip, AudioClip)
-                Dim menuFade2 As New MenuItem() With {.Header = "フェードイン・フェードアウト設定"}
+                Dim menuAudioClipFade As New MenuItem() With {.Header = "フェードイン・フェードアウト設定"}
 
-                AddHandler menuFade2.Click, Sub(s, args)
+                AddHandler menuAudioClipFade.Click, Sub(s, args)
                                                 ' ① IME状態を確実に設定（安全な隔離処理）
                                                 System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                 Keyboard.ClearFocus()
@@ -169,7 +169,7 @@ Partial Public Class TimelineControl
                                                 ShowFadeDialog(safeClip, True)
                                             End Sub
 
-                ctxMenu.Items.Add(menuFade2)
+                ctxMenu.Items.Add(menuAudioClipFade)
             ElseIf TypeOf targetClip Is VideoClip Then
                 Dim safeClip As VideoClip = CType(targetClip, VideoClip)
 
