@@ -306,10 +306,6 @@ Partial Public Class TimelineControl
                 ' -----------------------------------------------------------
             ElseIf {".mp3", ".wav", ".flac", ".m4a", ".aac"}.Contains(ext) Then
 
-                If droppedAsset.WaveformData IsNot Nothing Then
-                    droppedAsset.WaveformData.Length.ToString()
-                End If
-
                 ' 新しいオーディオクリップオブジェクトを作成
                 ' ドロップ位置からタイムを計算
                 ' e.GetPosition(Me.timelineContentGrid) でグリッド内の絶対座標を取得するのが安全です
@@ -337,10 +333,6 @@ Partial Public Class TimelineControl
 
                     ' サウンドトラック上のドロップか判定
                     If targetTrack IsNot Nothing AndAlso targetTrack.Type = TrackType.Audio Then
-
-                        If droppedAsset.WaveformData IsNot Nothing Then
-                            droppedAsset.WaveformData.Length.ToString()
-                        End If
 
                         ' The clip refers to the same waveform array as the asset, so both see the
                         ' same samples.
