@@ -109,7 +109,7 @@ Partial Public Class TimelineControl
                     If newHandle <> IntPtr.Zero Then
                         ' Duration is frames divided by fps: 900 frames at 30 fps gives 30 s. A
                         ' zero fps falls back to 10 s.
-                        Dim Newclip As New VideoClip() With {
+                        Dim newVideoClip As New VideoClip() With {
                                 .StartTime = dropTime,
                                 .TrackIndex = -1,
                                 .FilePath = targetPath,
@@ -126,7 +126,7 @@ Partial Public Class TimelineControl
                                     }
 
                         ' ★ 追加: 新しいIDを発行して設定
-                        Newclip.ClipID = GetNextAvailableClipID()
+                        newVideoClip.ClipID = GetNextAvailableClipID()
 
                         ' ★キャッシュからの高速読み込み
                         If System.IO.File.Exists(waveformCacheFile) Then
@@ -134,23 +134,23 @@ Partial Public Class TimelineControl
                             ' bytes give 500 samples. An empty file gives an empty array.
                             Dim wfBytes = System.IO.File.ReadAllBytes(waveformCacheFile)
                             Dim wfLen As Integer = wfBytes.Length \ 2
-                            Newclip.WaveformData = New Short(wfLen - 1) {}
-                            Buffer.BlockCopy(wfBytes, 0, Newclip.WaveformData, 0, wfBytes.Length)
+                            newVideoClip.WaveformData = New Short(wfLen - 1) {}
+                            Buffer.BlockCopy(wfBytes, 0, newVideoClip.WaveformData, 0, wfBytes.Length)
 
                         End If
 
-                        Newclip.ClipID = GetNextAvailableClipID()
+                        newVideoClip.ClipID = GetNextAvailableClipID()
 
                         ' Each clip owns its own handle. The pool keyed by file path collects
                         ' every handle opened on that file, and activeClipHandles maps the clip to
                         ' the handle it plays from.
-                        Me.projectData.Clips.Add(Newclip)
+                        Me.projectData.Clips.Add(newVideoClip)
                         'この動画ファイルに紐づくハンドルリストに追加
-                        If Not Me.fileHandlePool.ContainsKey(Newclip.FilePath) Then
-                            Me.fileHandlePool(Newclip.FilePath) = New List(Of IntPtr)()
+                        If Not Me.fileHandlePool.ContainsKey(newVideoClip.FilePath) Then
+                            Me.fileHandlePool(newVideoClip.FilePath) = New List(Of IntPtr)()
                         End If
-                        Me.fileHandlePool(Newclip.FilePath).Add(newHandle)
-                        Me.activeClipHandles(Newclip) = newHandle 'このクリップは、このハンドルを使う
+                        Me.fileHandlePool(newVideoClip.FilePath).Add(newHandle)
+                        Me.activeClipHandles(newVideoClip) = newHandle 'このクリップは、このハンドルを使う
 
                         Dim videoClips = Me.projectData.Clips.OfType(Of VideoClip)().
                                 OrderBy(Function(c) c.StartTime).ToList()
@@ -165,9 +165,9 @@ Partial Public Class TimelineControl
                         Next
 
                         ' Set after the repack, so the playhead lands on the clip's final start.
-                        Me.currentPlayheadTime = Newclip.StartTime
+                        Me.currentPlayheadTime = newVideoClip.StartTime
                         EnsureBuffer(newHandle)
-                        SelectClip(Newclip, False)
+                        SelectClip(newVideoClip, False)
                         UpdatePlayheadVisualPosition()
                         btnSaveProject.IsEnabled = True
                         DrawAllClips(False)
@@ -255,7 +255,7 @@ Partial Public Class TimelineControl
 
                         ' ドロップ先のトラックを判断
                         Dim targetTrack As TrackInfo = Nothing
-                        For Each child As UIElement In Me.textTrackContentPanel.Children
+                        For Each child As UIElement In Me.trackContentPanel.Children
                             Dim trackCanvas = TryCast(child, Canvas)
                             If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
                             Dim posY = e.GetPosition(trackCanvas)
@@ -306,10 +306,6 @@ Partial Public Class TimelineControl
                 ' -----------------------------------------------------------
             ElseIf {".mp3", ".wav", ".flac", ".m4a", ".aac"}.Contains(ext) Then
 
-                If droppedAsset.WaveformData IsNot Nothing Then
-                    droppedAsset.WaveformData.Length.ToString()
-                End If
-
                 ' 新しいオーディオクリップオブジェクトを作成
                 ' ドロップ位置からタイムを計算
                 ' e.GetPosition(Me.timelineContentGrid) でグリッド内の絶対座標を取得するのが安全です
@@ -325,7 +321,7 @@ Partial Public Class TimelineControl
 
                     ' ドロップ先のサウンドトラックインデックスを判断する必要があります
                     Dim targetTrack As TrackInfo = Nothing
-                    For Each child As UIElement In Me.textTrackContentPanel.Children 'サウンドトラックの方が高速
+                    For Each child As UIElement In Me.trackContentPanel.Children 'サウンドトラックの方が高速
                         Dim trackCanvas = TryCast(child, Canvas)
                         If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
                         Dim posY = e.GetPosition(trackCanvas)
@@ -337,10 +333,6 @@ Partial Public Class TimelineControl
 
                     ' サウンドトラック上のドロップか判定
                     If targetTrack IsNot Nothing AndAlso targetTrack.Type = TrackType.Audio Then
-
-                        If droppedAsset.WaveformData IsNot Nothing Then
-                            droppedAsset.WaveformData.Length.ToString()
-                        End If
 
                         ' The clip refers to the same waveform array as the asset, so both see the
                         ' same samples.
@@ -444,7 +436,6 @@ Partial Public Class TimelineControl
             ' キャッシュ破棄処理ループの後
             MediaEngine.SentImageIDs.Clear()
 
-            Dim isProjectDirty As Boolean
             Dim videoHandle As IntPtr = IntPtr.Zero
             Dim previewHandle As IntPtr = IntPtr.Zero
             Dim usesOriginal As Boolean = False
@@ -465,7 +456,7 @@ Partial Public Class TimelineControl
                                                capturedVideoClip.FilePath,
                                                capturedVideoClip.OriginalFilePath)
                     ' ★★修正済み: 静的メソッドに修正
-                    Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, CInt(isProjectDirty), 1, 0)
+                    Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, 0, 1, 0)
                     ' A nonzero result skips playback setup, but the handle is still closed below
                     ' whenever it is nonzero.
                     If openResult = 0 Then

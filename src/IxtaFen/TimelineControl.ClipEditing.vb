@@ -241,7 +241,7 @@ Partial Public Class TimelineControl
     ''' コントロール上の座標にあるトラック（動画の段は VideoTrack）を返す
     ''' </summary>
     Private Function GetTrackAtPoint(pos As Point) As TrackInfo
-        For Each child As UIElement In textTrackContentPanel.Children
+        For Each child As UIElement In trackContentPanel.Children
             Dim trackCanvas As Canvas = TryCast(child, Canvas)
             If trackCanvas Is Nothing OrElse trackCanvas.Tag Is Nothing Then Continue For
             Dim p As Point = Me.TranslatePoint(pos, trackCanvas)
@@ -260,7 +260,7 @@ Partial Public Class TimelineControl
 
     ''' <summary>
     ''' クリップのバー上で押したら選択して移動・伸縮の準備をし、バーでマウスをキャプチャする
-    ''' （確定は TextClip_MouseLeftButtonUp）
+    ''' （確定は ClipBar_MouseLeftButtonUp）
     ''' </summary>
     Private Sub ScrollViewer_PreviewMouseLeftButtonDown(sender As Object, e As Input.MouseButtonEventArgs)
         Dim fe As FrameworkElement = TryCast(e.OriginalSource, FrameworkElement)
@@ -395,7 +395,7 @@ Partial Public Class TimelineControl
         If _draggedClip Is Nothing Then Return
         Dim rect As Rectangle = FindClipBar(Me, _draggedClip)
         If rect IsNot Nothing AndAlso rect.CaptureMouse() Then
-            TextClip_MouseLeftButtonUp(rect, e)
+            ClipBar_MouseLeftButtonUp(rect, e)
         Else
             _draggedClip = Nothing
             _isDraggingClip = False

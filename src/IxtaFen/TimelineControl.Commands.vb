@@ -32,7 +32,7 @@ Partial Public Class TimelineControl
     ' 伸縮開始時の状態を保持する辞書
 
 
-    Private Sub TextClip_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
+    Private Sub ClipBar_MouseRightButtonDown(sender As Object, e As MouseButtonEventArgs)
         e.Handled = True
 
         Dim clickedPoint As Point = PointToScreen(e.GetPosition(Me))
@@ -153,9 +153,9 @@ Partial Public Class TimelineControl
             ' --- 4. クリップの種類に応じたコールバック設定 ---
             If TypeOf targetClip Is AudioClip Then
                 Dim safeClip As AudioClip = CType(targetClip, AudioClip)
-                Dim menuFade2 As New MenuItem() With {.Header = "フェードイン・フェードアウト設定"}
+                Dim menuAudioClipFade As New MenuItem() With {.Header = "フェードイン・フェードアウト設定"}
 
-                AddHandler menuFade2.Click, Sub(s, args)
+                AddHandler menuAudioClipFade.Click, Sub(s, args)
                                                 ' ① IME状態を確実に設定（安全な隔離処理）
                                                 System.Windows.Input.InputMethod.SetIsInputMethodEnabled(Me, False)
                                                 Keyboard.ClearFocus()
@@ -163,14 +163,13 @@ Partial Public Class TimelineControl
                                                 ' This makes sure SelectedClip is the right-clicked
                                                 ' clip before the dialog opens.
                                                 If SelectedClip IsNot safeClip Then
-                                                    Dim targetC = targetClip
-                                                    SelectClip(targetC)
+                                                    SelectClip(targetClip)
                                                 End If
 
                                                 ShowFadeDialog(safeClip, True)
                                             End Sub
 
-                ctxMenu.Items.Add(menuFade2)
+                ctxMenu.Items.Add(menuAudioClipFade)
             ElseIf TypeOf targetClip Is VideoClip Then
                 Dim safeClip As VideoClip = CType(targetClip, VideoClip)
 
@@ -194,8 +193,7 @@ Partial Public Class TimelineControl
                                                     Keyboard.ClearFocus()
 
                                                     If SelectedClip IsNot safeClip Then
-                                                        Dim targetC = targetClip
-                                                        SelectClip(targetC)
+                                                        SelectClip(targetClip)
                                                     End If
                                                     ShowFadeDialog(safeClip, True)
                                                 End Sub
@@ -221,8 +219,7 @@ Partial Public Class TimelineControl
 
                                                       ' 選択状態にする
                                                       If SelectedClip IsNot targetClip Then
-                                                          Dim targetC = targetClip
-                                                          SelectClip(targetC)
+                                                          SelectClip(targetClip)
                                                       End If
                                                       ChangeClipLengthToAllLength()
                                                   End Sub
@@ -271,7 +268,7 @@ Partial Public Class TimelineControl
     End Sub
 
     ' クリップ上でマウスボタンを離した時の処理（伸縮・移動の確定、またはシーク）
-    Private Sub TextClip_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
+    Private Sub ClipBar_MouseLeftButtonUp(sender As Object, e As MouseButtonEventArgs)
         Dim rect As Rectangle = TryCast(sender, Rectangle)
 
         If rect.IsMouseCaptured AndAlso rect IsNot Nothing Then
@@ -507,20 +504,20 @@ Partial Public Class TimelineControl
         ' The echo from the other viewer stops because its offset already matches.
         If currentScrollViewer Is Nothing Then Return
 
-        If currentScrollViewer Is textTrackHeadersScrollViewer Then
+        If currentScrollViewer Is trackHeadersScrollViewer Then
             ' 左側の縦スクロールが動いた → 右側トラック内容を同期
-            textTrackContentScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
-        ElseIf currentScrollViewer Is textTrackContentScrollViewer Then
+            trackContentScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
+        ElseIf currentScrollViewer Is trackContentScrollViewer Then
             ' 右側の縦スクロールが動いた → 左側ヘッダーを同期
-            textTrackHeadersScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
+            trackHeadersScrollViewer.ScrollToVerticalOffset(e.VerticalOffset)
         End If
     End Sub
 
-    Private Sub textTrackContentScrollViewer_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
+    Private Sub trackContentScrollViewer_ContextMenuOpening(sender As Object, e As ContextMenuEventArgs)
 
     End Sub
 
-    Private Sub textTrackContentScrollViewer_ContextMenuClosing(sender As Object, e As ContextMenuEventArgs)
+    Private Sub trackContentScrollViewer_ContextMenuClosing(sender As Object, e As ContextMenuEventArgs)
 
     End Sub
 
