@@ -394,14 +394,14 @@ Namespace IxtaFen
         Protected Sub OnPropertyChanged(name As String)
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(name))
         End Sub
-        Private _Ga42 As Boolean = False
-        Public Property Ga42 As Boolean
+        Private _HighQualityProxy As Boolean = False
+        Public Property HighQualityProxy As Boolean
             Get
-                Return _Ga42
+                Return _HighQualityProxy
             End Get
             Set(value As Boolean)
-                _Ga42 = value
-                OnPropertyChanged("Ga42")
+                _HighQualityProxy = value
+                OnPropertyChanged("HighQualityProxy")
             End Set
         End Property
     End Class

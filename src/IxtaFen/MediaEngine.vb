@@ -815,8 +815,8 @@ Public Class MediaEngine
                                                                 System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "ffmpeg.exe"), "ffmpeg.exe")
 
                                ' 2. ハードウェアエンコード設定の最適化 (描画・エンコード優先)
-                               Dim isGA42 As Boolean = TimelineControl.AppSettings.Ga42
-                               ' The Ga42 setting selects a 1920x1080 proxy; otherwise it is
+                               Dim isGA42 As Boolean = TimelineControl.AppSettings.HighQualityProxy
+                               ' The HighQualityProxy setting selects a 1920x1080 proxy; otherwise it is
                                ' 960x540.
                                Dim proxyW As Integer = If(isGA42, 1920, 960)
                                Dim proxyH As Integer = If(isGA42, 1080, 540)

@@ -303,7 +303,7 @@ Namespace IxtaFen
                             Catch
                                 AppSettings.BackgroundColor = System.Windows.Media.Colors.White
                             End Try
-                        Case "HighQualityProxy" : AppSettings.Ga42 = Boolean.Parse(value)
+                        Case "HighQualityProxy" : AppSettings.HighQualityProxy = Boolean.Parse(value)
                     End Select
                 End Sub)
         End Sub
