@@ -229,13 +229,13 @@ Namespace IxtaFen
 
         ''' <summary>
         ''' Recomputes the four canvas corners and the unit-square homography from the current
-        ''' properties. The utfp flag ignores nested calls made while this one runs, and Finally
+        ''' properties. The _isUpdatingTransformedPoints flag ignores nested calls made while this one runs, and Finally
         ''' clears it even if a step throws.
         ''' </summary>
         Public Sub UpdateTransformedPoints(ByVal baseWidth As Double, ByVal baseHeight As Double)
             ' Re-entrancy koruması
-            If Me.utfp Then Return
-            Me.utfp = True
+            If Me._isUpdatingTransformedPoints Then Return
+            Me._isUpdatingTransformedPoints = True
             Try
                 ' Corner order is TL, TR, BL, BR. The homography code below depends on this order.
                 Dim array As System.Windows.Point() = New System.Windows.Point(3) {}
@@ -249,9 +249,9 @@ Namespace IxtaFen
                 ' frame chosen by its alignment. For example, Center with Position (0,0) puts the
                 ' centre at (960,540). Stretch or Justify match no case, so both offset and adjust
                 ' stay 0.
-                Dim textCliup = TryCast(Me, TextClip)
-                If textCliup IsNot Nothing Then
-                    Select Case textCliup.Content.HorizontalAlignment
+                Dim tClip = TryCast(Me, TextClip)
+                If tClip IsNot Nothing Then
+                    Select Case tClip.Content.HorizontalAlignment
                         Case System.Windows.HorizontalAlignment.Left
                             offsetX = 0.0
                             adjustX = halfWidth
@@ -263,7 +263,7 @@ Namespace IxtaFen
                             adjustX = -halfWidth
                     End Select
 
-                    Select Case textCliup.Content.VerticalAlignment
+                    Select Case tClip.Content.VerticalAlignment
                         Case System.Windows.VerticalAlignment.Top
                             offsetY = 0.0
                             adjustY = halfHeight
@@ -419,13 +419,13 @@ Namespace IxtaFen
                 Dim dx3 As Double = u0 - u1 + u3 - u2
                 Dim dy3 As Double = v0 - v1 + v3 - v2
 
-                Dim deter As Double = dx1 * dy2 - dx2 * dy1
-                ' deter is near zero when TR, BL and BR are collinear. In that case _h and _hInv
+                Dim det As Double = dx1 * dy2 - dx2 * dy1
+                ' det is near zero when TR, BL and BR are collinear. In that case _h and _hInv
                 ' keep their previous contents, which are all zeros before the first successful
                 ' update.
-                If Not (Math.Abs(deter) < 0.0001) Then
-                    Dim g13 As Double = (dx3 * dy2 - dx2 * dy3) / deter
-                    Dim g23 As Double = (dx1 * dy3 - dx3 * dy1) / deter
+                If Not (Math.Abs(det) < 0.0001) Then
+                    Dim g13 As Double = (dx3 * dy2 - dx2 * dy3) / det
+                    Dim g23 As Double = (dx1 * dy3 - dx3 * dy1) / det
 
                     Me._h(0) = u1 - u0 + g13 * u1 ' a
                     Me._h(1) = u2 - u0 + g23 * u2 ' b
@@ -456,11 +456,11 @@ Namespace IxtaFen
                         Me._hInv(6) = (hD * hH - hE * hG) * invInvDet
                         Me._hInv(7) = (hB * hG - hA * hH) * invInvDet
                         Me._hInv(8) = (hA * hE - hB * hD) * invInvDet
-                        Me.utfp = False
+                        Me._isUpdatingTransformedPoints = False
                     End If
                 End If
             Finally
-                Me.utfp = False
+                Me._isUpdatingTransformedPoints = False
             End Try
         End Sub
 
@@ -472,7 +472,7 @@ Namespace IxtaFen
         Private _h(8) As Double
         <XmlIgnore>
         Private _hInv(8) As Double
-        Private utfp As Boolean = False
+        Private _isUpdatingTransformedPoints As Boolean = False
 
         ''' <summary>
         ''' Maps a canvas point back to unit-square coordinates, so results between 0 and 1 lie
