@@ -2359,33 +2359,33 @@ Namespace IxtaFen
                                 Dim adjBottom = logicalTop
                                 Dim thr As Double = 24.0
 
-                                Dim isCTest1 As Boolean = clickedLocalX >= -adjRight AndAlso clickedLocalX <= -adjRight + thr
-                                Dim isCTest2 As Boolean = clickedLocalX <= adjRight AndAlso clickedLocalX >= adjRight - thr
-                                Dim isCTest3 As Boolean = clickedLocalY >= -adjBottom AndAlso clickedLocalY <= -adjBottom + thr
-                                Dim isCTest4 As Boolean = clickedLocalY <= adjBottom AndAlso clickedLocalY >= adjBottom - thr
+                                Dim inLeftBand As Boolean = clickedLocalX >= -adjRight AndAlso clickedLocalX <= -adjRight + thr
+                                Dim inRightBand As Boolean = clickedLocalX <= adjRight AndAlso clickedLocalX >= adjRight - thr
+                                Dim inTopBand As Boolean = clickedLocalY >= -adjBottom AndAlso clickedLocalY <= -adjBottom + thr
+                                Dim inBottomBand As Boolean = clickedLocalY <= adjBottom AndAlso clickedLocalY >= adjBottom - thr
 
                                 ' When the clip is smaller than two bands, the bottom corners
                                 ' overwrite the top ones. On the edges, left and right overwrite
                                 ' top and bottom. This is the same precedence as on mouse down.
-                                If (isCTest1 And isCTest3) Then
+                                If (inLeftBand And inTopBand) Then
                                     _resizeGrabMode = 1 ' 左上
-                                ElseIf (isCTest2 And isCTest3) Then
+                                ElseIf (inRightBand And inTopBand) Then
                                     _resizeGrabMode = 3 ' 右上
                                 End If
-                                If (isCTest1 And isCTest4) Then
+                                If (inLeftBand And inBottomBand) Then
                                     _resizeGrabMode = 6 ' 左下
-                                ElseIf (isCTest2 And isCTest4) Then
+                                ElseIf (inRightBand And inBottomBand) Then
                                     _resizeGrabMode = 8 ' 右下
                                 End If
                                 If _resizeGrabMode = 0 Then
-                                    If isCTest3 Then
+                                    If inTopBand Then
                                         _resizeGrabMode = 2 ' 上枠
-                                    ElseIf isCTest4 Then
+                                    ElseIf inBottomBand Then
                                         _resizeGrabMode = 7 ' 下枠
                                     End If
-                                    If isCTest1 Then
+                                    If inLeftBand Then
                                         _resizeGrabMode = 4 ' 左枠
-                                    ElseIf isCTest2 Then
+                                    ElseIf inRightBand Then
                                         _resizeGrabMode = 5 ' 右枠
                                     End If
                                 End If
