@@ -793,9 +793,9 @@ Partial Public Class ExportWindow
 
                 ' Silence uses 48 kHz stereo, the same as the clip parts (-ar 48000 -ac 2), so
                 ' every concat input has one format.
-                Dim tempFixquan = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
+                Dim silenceFormat = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
                 ' Invariant culture keeps '.' as the decimal separator in FFmpeg arguments.
-                Dim args = String.Format(ci, tempFixquan, gapDuration.ToString("F3", ci), gapPath)
+                Dim args = String.Format(ci, silenceFormat, gapDuration.ToString("F3", ci), gapPath)
                 Await RunFFmpegWithLoggingAsync(args)
                 partFiles.Add(gapPath)
                 currentGlobalPos += gapDuration
@@ -836,8 +836,8 @@ Partial Public Class ExportWindow
                 Dim afJoin As String = String.Join(",", afParts)
 
                 ' -ss before -i seeks the input, and -t limits the part to the clip's Duration.
-                Dim tempFixquan = "-ss {0} -t {1} -i ""{2}"" "
-                afOut = String.Concat(String.Format(ci, tempFixquan, vClip.SourceStartTime.ToString("F3", ci), vClip.Duration.ToString("F3", ci), src),
+                Dim seekInputFormat = "-ss {0} -t {1} -i ""{2}"" "
+                afOut = String.Concat(String.Format(ci, seekInputFormat, vClip.SourceStartTime.ToString("F3", ci), vClip.Duration.ToString("F3", ci), src),
                                     String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
             End If
             ' 音声ストリームのない動画からは ffmpeg が何も書き出さずに失敗する（partsDir は毎回空にしている）ので、その失敗だけは静止画と同じく長さ分の無音にする
@@ -993,8 +993,8 @@ Partial Public Class ExportWindow
                 Dim gapDuration = aClip.StartTime - currentGlobalPos
                 Dim gapPath = Path.Combine(partsDir, $"gap_{i:D4}.flac")
 
-                Dim gapFixquan = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
-                Dim gapArgs = String.Format(ci, gapFixquan, gapDuration.ToString("F3", ci), gapPath)
+                Dim silenceFormat = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
+                Dim gapArgs = String.Format(ci, silenceFormat, gapDuration.ToString("F3", ci), gapPath)
 
                 Await RunFFmpegWithLoggingAsync(gapArgs)
                 partFiles.Add(gapPath)
@@ -1016,8 +1016,8 @@ Partial Public Class ExportWindow
             If fadeOut > 0.0 Then afParts.Add($"afade=t=out:st={fadeDurationOut.ToString("F3", ci)}:d={fadeOut.ToString("F3", ci)}")
             Dim afJoin As String = String.Join(",", afParts)
 
-            Dim tempFixquan = "-ss {0} -t {1} -i ""{2}"" "
-            Dim args As String = String.Concat(String.Format(ci, tempFixquan, aClip.SourceStartTime.ToString("F3", ci), aClip.Duration.ToString("F3", ci), aClip.FilePath), String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
+            Dim seekInputFormat = "-ss {0} -t {1} -i ""{2}"" "
+            Dim args As String = String.Concat(String.Format(ci, seekInputFormat, aClip.SourceStartTime.ToString("F3", ci), aClip.Duration.ToString("F3", ci), aClip.FilePath), String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
 
             Await RunFFmpegWithLoggingAsync(args)
             partFiles.Add(partPath)
