@@ -429,7 +429,7 @@ Partial Public Class ExportWindow
     ''' Builds a 128-byte UTF-16 buffer. At most 126 bytes (63 code units) are copied, so the last
     ''' two bytes stay zero as the terminator. Null or empty input returns the zero-filled buffer.
     ''' </summary>
-    Private Function StringToCustom128(ByVal src As String) As Byte()
+    Private Function StringToUtf16Buffer128(ByVal src As String) As Byte()
         Dim tmp(127) As Byte
         If String.IsNullOrEmpty(src) Then Return tmp
         Dim d = System.Text.Encoding.Unicode.GetBytes(src)
