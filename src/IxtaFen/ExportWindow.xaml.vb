@@ -263,7 +263,7 @@ Partial Public Class ExportWindow
         ' 1. アニメーション区間かどうか
         Dim f_current As Double = Math.Round((time_global - clip.StartTime) * 30.0)
         Dim f_total_frames = Math.Round(clip.Duration * 30.0)
-        Dim isAnimationWindow As Boolean = (f_current < clip.AnimInDuration) Or (f_current >= f_total_frames - clip.AnimOutDuration)
+        Dim isInAnimation As Boolean = (f_current < clip.AnimInDuration) Or (f_current >= f_total_frames - clip.AnimOutDuration)
 
         Dim info = clip.GetInterpolatedState(time_global)
         Dim pBase As TextObject = info.Item1
@@ -272,7 +272,7 @@ Partial Public Class ExportWindow
         If pBase.Characters.Count = 0 Then Return
 
         ' 描画コマンドはいかなる場合でも必ず発行する（テロップを消さないため）
-        If isAnimationWindow OrElse pBase.NeedsLayout Then
+        If isInAnimation OrElse pBase.NeedsLayout Then
 
 
             ' プロジェクト基準解像度 1920x1080 での配置計算を行い、絶対座標を確定させる
