@@ -1097,7 +1097,7 @@ Partial Public Class ExportWindow
             targetW = 1080
             targetH = 1920
             hRotation = 1
-        ElseIf rbPortrait2.IsChecked Then
+        ElseIf rbPortraitReversed.IsChecked Then
             targetW = 1080
             targetH = 1920
             hRotation = 2
