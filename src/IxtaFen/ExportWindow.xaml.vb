@@ -668,7 +668,7 @@ Partial Public Class ExportWindow
     '-----------------------------------------------------------------------------------
     ' 音声だけを書き出し
     '-----------------------------------------------------------------------------------
-    Private Async Sub btnStartaudioExport_Click(sender As Object, e As RoutedEventArgs) Handles btnStartaudioExport.Click
+    Private Async Sub btnStartAudioExport_Click(sender As Object, e As RoutedEventArgs) Handles btnStartAudioExport.Click
         If _isExporting Then Return
 
         _isExporting = True
