@@ -308,7 +308,7 @@ Public Class TableRenderer
             ' Offsets count UTF-16 characters, not bytes. Each string takes Length + 1 to cover
             ' its null. For example, a cell with text "Hi" and font "Arial" gets textOffset 0 and
             ' fontOffset 3, and the next cell starts at 9.
-            Dim currentStrationOffset As Integer = 0
+            Dim currentStringOffset As Integer = 0
             Dim cellDataList As New System.Collections.Generic.List(Of MediaEngine.D2D_TableCellData)()
 
             For i As Integer = 0 To table.Cells.Count - 1
@@ -316,12 +316,12 @@ Public Class TableRenderer
                 Dim d2dCell As New MediaEngine.D2D_TableCellData()
                 d2dCell.rowIndex = cell.RowIndex
                 d2dCell.colIndex = cell.ColIndex
-                d2dCell.textOffset = currentStrationOffset
-                currentStrationOffset += If(cell.Text, "").Length + 1
-                d2dCell.fontOffset = currentStrationOffset
+                d2dCell.textOffset = currentStringOffset
+                currentStringOffset += If(cell.Text, "").Length + 1
+                d2dCell.fontOffset = currentStringOffset
                 ' allFonts holds one entry per cell, in Cells order, so index i matches the cell
                 ' being packed here.
-                currentStrationOffset += allFonts(i).Length + 1
+                currentStringOffset += allFonts(i).Length + 1
 
                 d2dCell.fontSize = CSng(cell.FontSize)
                 d2dCell.fontWeight = cell.FontWeight
@@ -370,9 +370,9 @@ Public Class TableRenderer
 
             ' The title text and title font come last in the string block, after every cell's
             ' pair.
-            header.title.textOffset = currentStrationOffset
-            currentStrationOffset += If(table.TitleCell.Text, "").Length + 1
-            header.title.fontOffset = currentStrationOffset
+            header.title.textOffset = currentStringOffset
+            currentStringOffset += If(table.TitleCell.Text, "").Length + 1
+            header.title.fontOffset = currentStringOffset
 
             Dim ptr As IntPtr = pPayload
             ' False because AllocHGlobal memory holds no earlier structure to release.
