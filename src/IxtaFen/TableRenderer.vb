@@ -256,8 +256,8 @@ Public Class TableRenderer
 
         ' Every string ends with a null: the join puts one between entries and the appended one
         ' ends the last. For example, "Hi" and "Arial" become "Hi\0Arial\0".
-        Dim popup As String = String.Join(vbNullChar, allStrings) & vbNullChar
-        Dim bytes As Byte() = System.Text.Encoding.Unicode.GetBytes(popup)
+        Dim stringBlock As String = String.Join(vbNullChar, allStrings) & vbNullChar
+        Dim bytes As Byte() = System.Text.Encoding.Unicode.GetBytes(stringBlock)
 
         Dim headerSize As Integer = System.Runtime.InteropServices.Marshal.SizeOf(GetType(MediaEngine.D2D_TableHeader))
         ' Each width is written as a Single, so each takes 4 bytes.
