@@ -387,8 +387,8 @@ Namespace IxtaFen
                 ' 角丸部 (法線 = 点 - 中心角付近の中心座標)
                 Dim cnX As Double = If(c.X < cx, straightLeft, straightRight)
                 Dim cnY As Double = If(c.Y < cy, straightTop, straightBottom)
-                Dim corCen As New Point(cnX, cnY)
-                normal = c - corCen
+                Dim cornerCenter As New Point(cnX, cnY)
+                normal = c - cornerCenter
                 normal.Normalize()
             End If
 
