@@ -1,7 +1,7 @@
 Imports System.Windows
 
 ''' <summary>
-''' Per-character style and placement. Clone copies most of it, but not Position, FontFamilyname or
+''' Per-character style and placement. Clone copies most of it, but not Position, FontFamilyName or
 ''' the Export values, which keep their defaults.
 ''' </summary>
 Public Class CharacterInfo
@@ -54,7 +54,7 @@ Public Class CharacterInfo
     Public Property ExportAbsG As Single = 1
     Public Property ExportAbsB As Single = 1
     Public Property ExportAbsA As Single = 1
-    Public Property FontFamilyname As String
+    Public Property FontFamilyName As String
 
     Public Function Clone() As CharacterInfo
         ' FontFamily and Brush are shared by reference with the source.

@@ -234,7 +234,7 @@ Public Class TextRenderer
                         ' position and the per-character Offset.
                         ci.ExportAbsPosX = pageX + ci.Position.X + ci.Offset.X
                         ci.ExportAbsPosY = pageY + ci.Position.Y + ci.Offset.Y
-                        ci.FontFamilyname = resolved.Name
+                        ci.FontFamilyName = resolved.Name
                         ci.ExportAbsRotation = ci.RotationAngle
                         ci.ExportAbsScaleX = ci.Scale.X
                         ci.ExportAbsScaleY = ci.Scale.Y
