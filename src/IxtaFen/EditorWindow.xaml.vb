@@ -183,7 +183,7 @@ Namespace IxtaFen
             AddHandler Me.Closing, AddressOf EditorWindow_Closing
             ' 素材タブ（メディアプール）の初期化
             ShowMediaPoolPanel()
-            ' 既存ファイル(MediaAssets.json)から読み込んだデータを流し込む
+            ' 既存ファイル(project.hveproj)から読み込んだデータを流し込む
             mediaPoolControl.SetProjectAssets(_timelineControl.ProjectMediaAssets)
             _imageSettingsPanel.Assets = _timelineControl.ProjectMediaAssets
             ' ボタン全体を一覧化
@@ -2836,7 +2836,7 @@ Namespace IxtaFen
             ' Tracks are handed to settingsPanel only after the await, and autosave starts only
             ' after load or initialization.
             If _isNewProject Then
-                ' 1. アプリ設定（config.json）からレイヤー開閉状態の初期値を適用
+                ' 1. アプリ設定（setting.hvedat）からレイヤー開閉状態の初期値を適用
                 _timelineControl.IsTrackEnlarged = TimelineControl.AppSettings.DefaultTrackEnlarged
 
                 ' 2. アプリ設定からデフォルト時間を読み込んで新規プロジェクト初期化
