@@ -2093,8 +2093,8 @@ Namespace IxtaFen
 
                 Try
                     ' モディファイア
-                    Dim isCtrlD As Boolean = (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control
-                    Dim isShiftL As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
+                    Dim isCtrl As Boolean = (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control
+                    Dim isShift As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
 
                     Dim clickPos As Point = e.GetPosition(PreviewCanvas)
                     Dim scaleX As Double = CDbl(1920.0) / PreviewCanvas.ActualWidth
@@ -2430,11 +2430,11 @@ Namespace IxtaFen
                         Dim worldDiffX As Double = worldClickPos.X - _previewDragStartPoint.X
                         Dim worldDiffY As Double = worldClickPos.Y - _previewDragStartPoint.Y
 
-                        If isCtrlD Then
+                        If isCtrl Then
                             ' 個別選択モード + Ctrl: 各文字を回転
                             Dim prevRot As Double = Math.Floor(Math.Abs(worldDiffX) / 20.0) * (2.0 / 40.0)
                             Dim rotationDegree As Double = (worldDiffX * 0.25) * (1.0 + prevRot)
-                            If isShiftL Then
+                            If isShift Then
                                 ' Shift 時：選択された各文字を中心(_previewDragPivot)の周りで公転させる
                                 Dim radians As Double = rotationDegree * Math.PI / 180.0
                                 ' Orbit mode uses the same angle for each character's own spin and
@@ -2505,7 +2505,7 @@ Namespace IxtaFen
                         ' 【標準操作モード】
                         If _dragLeadClip IsNot Nothing Then
                             ' Ctrl: 選択クリップを回転操作
-                            If isCtrlD Then
+                            If isCtrl Then
                                 Dim worldDiffX As Double = worldClickPos.X - _previewDragStartPoint.X
                                 ' This uses the same accelerating angle as character rotation:
                                 ' 31.25° for a 100 unit drag.
@@ -2537,7 +2537,7 @@ Namespace IxtaFen
 
                                     ' Without Shift only rotation changes, and positions stay
                                     ' where they were.
-                                    If isShiftL Then
+                                    If isShift Then
                                         ' Shift 時：重心を中心に、各オブジェクトを公転させる
                                         Dim iPosRX As Double = iPos.X - _previewDragPivot.X
                                         Dim iPosRY As Double = iPos.Y - _previewDragPivot.Y
@@ -2564,7 +2564,7 @@ Namespace IxtaFen
                                 Dim worldDiffY As Double = worldClickPos.Y - _previewDragStartPoint.Y
 
                                 ' まとめて移動時のスナップ処理
-                                If isShiftL Then
+                                If isShift Then
                                     ' Only the lead clip is tested against the canvas left edge,
                                     ' centre and right edge (0, 960, 1920); the delta it produces
                                     ' moves every clip. Example: a lead at X = 100 with half-width
