@@ -1737,7 +1737,7 @@ Namespace IxtaFen
             If settingsPanel.IsIndividualSelectionMode AndAlso _lastSelectedTextClip IsNot Nothing Then
                 ' In individual selection mode, clicks act on characters of the last text clip's
                 ' frame at _currentEditIndex instead of on clips.
-                Dim idx As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
+                Dim textObj As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
                 Dim hitCharIdx As Integer = -1
 
                 _isPreviewDragging = False
@@ -1745,16 +1745,16 @@ Namespace IxtaFen
                 ' Shift + Alt の優先処理
                 If isShift AndAlso isAltOnly Then
                     ' 全文字を選択
-                    For Each c In idx.Characters
+                    For Each c In textObj.Characters
                         c.IsSelected = True
                     Next
 
                 Else
                     ' ヒットテスト（逆順探索）
-                    Dim parentCenter As New Point(CDbl(idx.ExportGlobalPivotX), CDbl(idx.ExportGlobalPivotY))
+                    Dim parentCenter As New Point(textObj.ExportGlobalPivotX, textObj.ExportGlobalPivotY)
                     ' The click is unrotated around the text pivot so it can be compared with
                     ' unrotated character boxes.
-                    Dim rotRad As Double = -idx.Rotation * Math.PI / 180.0
+                    Dim rotRad As Double = -textObj.Rotation * Math.PI / 180.0
                     Dim rx As Double = worldClickPos.X - parentCenter.X
                     Dim ry As Double = worldClickPos.Y - parentCenter.Y
                     Dim unrotX As Double = parentCenter.X + (rx * Math.Cos(rotRad) - ry * Math.Sin(rotRad))
@@ -1762,8 +1762,8 @@ Namespace IxtaFen
 
                     ' The search runs from last to first, so a later character wins where boxes
                     ' overlap. Whitespace never takes a hit.
-                    For i As Integer = idx.Characters.Count - 1 To 0 Step -1
-                        Dim charInfo As CharacterInfo = idx.Characters(i)
+                    For i As Integer = textObj.Characters.Count - 1 To 0 Step -1
+                        Dim charInfo As CharacterInfo = textObj.Characters(i)
                         If Char.IsWhiteSpace(charInfo.Character) Then Continue For
 
                         Dim absoluteX As Single = charInfo.ExportAbsPosX + charInfo.ExportAbsCenterX
@@ -1780,7 +1780,7 @@ Namespace IxtaFen
                     Next
 
                     If hitCharIdx >= 0 Then
-                        Dim hitChar = idx.Characters(hitCharIdx)
+                        Dim hitChar = textObj.Characters(hitCharIdx)
                         ' Holding Ctrl, or grabbing a character that is already selected, starts a
                         ' drag. Shift alone toggles the character. A plain click makes it the only
                         ' selected character.
@@ -1796,7 +1796,7 @@ Namespace IxtaFen
                             hitChar.IsSelected = Not hitChar.IsSelected
                         Else
                             ' 通常クリック(shift,ctrlなし)は単一選択
-                            For Each c In idx.Characters
+                            For Each c In textObj.Characters
                                 c.IsSelected = False
                             Next
                             hitChar.IsSelected = True
@@ -1805,7 +1805,7 @@ Namespace IxtaFen
                     Else
                         ' ヒット文字なし: Shift以外は全選択解除
                         If Not isShift Then
-                            For Each c In idx.Characters
+                            For Each c In textObj.Characters
                                 c.IsSelected = False
                             Next
                         End If
@@ -1823,8 +1823,8 @@ Namespace IxtaFen
                     Dim sumX As Double = 0
                     Dim sumY As Double = 0
                     Dim count As Integer = 0
-                    For i As Integer = 0 To idx.Characters.Count - 1
-                        Dim c = idx.Characters(i)
+                    For i As Integer = 0 To textObj.Characters.Count - 1
+                        Dim c = textObj.Characters(i)
                         If c.IsSelected Then
                             _charDragInitialOffsets(i) = c.Offset
                             _charDragInitialRotations(i) = c.RotationAngle
@@ -2426,7 +2426,7 @@ Namespace IxtaFen
                             Return
                         End If
 
-                        Dim idx As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
+                        Dim textObj As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
                         Dim worldDiffX As Double = worldClickPos.X - _previewDragStartPoint.X
                         Dim worldDiffY As Double = worldClickPos.Y - _previewDragStartPoint.Y
 
@@ -2444,8 +2444,8 @@ Namespace IxtaFen
 
                                 For Each kvp In _charDragInitialRotations
                                     Dim i As Integer = kvp.Key
-                                    If i < idx.Characters.Count Then
-                                        Dim charInfo As CharacterInfo = idx.Characters(i)
+                                    If i < textObj.Characters.Count Then
+                                        Dim charInfo As CharacterInfo = textObj.Characters(i)
                                         ' 公転に合わせて自転も行う
                                         charInfo.RotationAngle = kvp.Value + rotationDegree
 
@@ -2471,15 +2471,15 @@ Namespace IxtaFen
                                 ' 通常時：自転のみ
                                 For Each kvp In _charDragInitialRotations
                                     Dim i As Integer = kvp.Key
-                                    If i < idx.Characters.Count Then
-                                        idx.Characters(i).RotationAngle = kvp.Value + rotationDegree
+                                    If i < textObj.Characters.Count Then
+                                        textObj.Characters(i).RotationAngle = kvp.Value + rotationDegree
                                     End If
                                 Next
                             End If
                         Else
                             ' 個別選択モード + shift / なし: 選択された各文字の Offset(相対座標) を移動
                             ' 縦書き(IsVertical)の時は 90度オフセットして回転を打ち消す
-                            Dim effAngle As Double = If(idx.IsVertical, -idx.Rotation - 90.0, -idx.Rotation)
+                            Dim effAngle As Double = If(textObj.IsVertical, -textObj.Rotation - 90.0, -textObj.Rotation)
                             ' Offsets are in the text's local axes, so the world delta is rotated
                             ' by −Rotation. Vertical text uses a further −90°. Offsets are set
                             ' from their mouse-down values plus the delta, not accumulated.
@@ -2491,9 +2491,9 @@ Namespace IxtaFen
 
                             For Each kvp In _charDragInitialOffsets
                                 Dim i As Integer = kvp.Key
-                                If i < idx.Characters.Count Then
+                                If i < textObj.Characters.Count Then
                                     ' ドラッグ開始時点（_previewDragStartPoint）からの差分のみで Offset を計算
-                                    idx.Characters(i).Offset = New Point(kvp.Value.X + loc_dX, kvp.Value.Y + loc_dY)
+                                    textObj.Characters(i).Offset = New Point(kvp.Value.X + loc_dX, kvp.Value.Y + loc_dY)
                                 End If
                             Next
                         End If
