@@ -2097,8 +2097,8 @@ Namespace IxtaFen
                     Dim isShift As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
 
                     Dim clickPos As Point = e.GetPosition(PreviewCanvas)
-                    Dim scaleX As Double = CDbl(1920.0) / PreviewCanvas.ActualWidth
-                    Dim scaleY As Double = CDbl(1080.0) / PreviewCanvas.ActualHeight
+                    Dim scaleX As Double = 1920.0 / PreviewCanvas.ActualWidth
+                    Dim scaleY As Double = 1080.0 / PreviewCanvas.ActualHeight
 
                     ' worldClickPos は MouseDown の計算と同じ
                     Dim worldClickPos As New Point(clickPos.X * scaleX, clickPos.Y * scaleY)
@@ -2699,8 +2699,8 @@ Namespace IxtaFen
                 rtb.Render(samunecap)
                 ' The 1920 × 1080 render is scaled to 320 × 180 (1/6) and written to
                 ' Temp/samune.png. Any error is ignored.
-                Dim scaleX As Double = CDbl(320) / CDbl(1920)
-                Dim scaleY As Double = CDbl(180) / CDbl(1080)
+                Dim scaleX As Double = 320 / 1920
+                Dim scaleY As Double = 180 / 1080
                 Dim scaled As New TransformedBitmap(rtb, New ScaleTransform(scaleX, scaleY))
                 ' Tempフォルダのパスを取得
                 Dim tempFolder As String = System.IO.Path.Combine(projectFolderPath, "Temp")
