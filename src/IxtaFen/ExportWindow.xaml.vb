@@ -1259,20 +1259,20 @@ Partial Public Class ExportWindow
 
                                            ' 5. 次に、VisualClip（シェイプ、画像、テキスト、表）を描画する
                                            For i As Integer = visualClips.Count() - 1 To 0 Step -1
-                                               Dim activeVisibleClips = visualClips(i)
-                                               If time >= activeVisibleClips.StartTime - 0.0001 AndAlso time < activeVisibleClips.StartTime + activeVisibleClips.Duration - 0.0001 Then
+                                               Dim clip = visualClips(i)
+                                               If time >= clip.StartTime - 0.0001 AndAlso time < clip.StartTime + clip.Duration - 0.0001 Then
 
                                                    ' Local frame number inside the clip, counted from
                                                    ' its StartTime at 30 fps.
-                                                   Dim f_local As Long = tF - CLng(activeVisibleClips.StartTime * TARGET_FPS)
-                                                   If TypeOf activeVisibleClips Is ShapeClip Then
-                                                       RenderShapeSub(TryCast(activeVisibleClips, ShapeClip), time, activeVisibleClips.TrackIndex + 1)
-                                                   ElseIf TypeOf activeVisibleClips Is ImageClip Then
-                                                       RenderImageSub(TryCast(activeVisibleClips, ImageClip), f_local, time, activeVisibleClips.TrackIndex + 1)
-                                                   ElseIf TypeOf activeVisibleClips Is TextClip Then
-                                                       RenderTextSub(TryCast(activeVisibleClips, TextClip), f_local, time)
-                                                   ElseIf TypeOf activeVisibleClips Is TableClip Then
-                                                       RenderTableSub(TryCast(activeVisibleClips, TableClip), time)
+                                                   Dim f_local As Long = tF - CLng(clip.StartTime * TARGET_FPS)
+                                                   If TypeOf clip Is ShapeClip Then
+                                                       RenderShapeSub(TryCast(clip, ShapeClip), time, clip.TrackIndex + 1)
+                                                   ElseIf TypeOf clip Is ImageClip Then
+                                                       RenderImageSub(TryCast(clip, ImageClip), f_local, time, clip.TrackIndex + 1)
+                                                   ElseIf TypeOf clip Is TextClip Then
+                                                       RenderTextSub(TryCast(clip, TextClip), f_local, time)
+                                                   ElseIf TypeOf clip Is TableClip Then
+                                                       RenderTableSub(TryCast(clip, TableClip), time)
                                                    End If
                                                End If
                                            Next
