@@ -44,8 +44,8 @@ Partial Public Class ExportWindow
     Private ReadOnly _handleLock As Object = New Object()
     Private _overlayCache As New Dictionary(Of String, Visual)()
 
-    Private dbufferSize
-    Private decPtr
+    Private dbufferSize As Integer
+    Private decPtr As IntPtr
 
     Private lastCID As Integer = 0
     Private cW As Integer = 0
@@ -1296,8 +1296,8 @@ Partial Public Class ExportWindow
                                MediaEngine.InitBuf(1920, 1080, 2)
                                Dim Vb0 As IntPtr = MediaEngine.GetVramPtr(0)
                                MediaEngine.SetGlobalVideoTargetPointer(0, Vb0, 1920, 1080)
-                               If CType(decPtr, IntPtr) <> IntPtr.Zero Then
-                                   Marshal.FreeHGlobal(CType(decPtr, IntPtr))
+                               If decPtr <> IntPtr.Zero Then
+                                   Marshal.FreeHGlobal(decPtr)
                                    decPtr = IntPtr.Zero
                                End If
                            End Try
