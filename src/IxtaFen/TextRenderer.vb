@@ -163,7 +163,7 @@ Public Class TextRenderer
         If Not finalBounds.IsEmpty Then finalBounds.Inflate(maxOutlineSize, maxOutlineSize)
 
         ' テロップの当てはめ基準の矩形（文字と装飾のみ）
-        Dim baseBounds2 As Rect = finalBounds
+        Dim outlineBounds As Rect = finalBounds
 
         If targetForStyle.BaseSettings.IsVisible AndAlso Not finalBounds.IsEmpty Then
             Dim bs = targetForStyle.BaseSettings
@@ -191,7 +191,7 @@ Public Class TextRenderer
         End If
 
         ' Alignment uses either the background-shape bounds or only the glyph-plus-outline bounds.
-        Dim layoutBounds As Rect = If(targetForStyle.IsLayoutIncludingDecoration, finalBounds, baseBounds2)
+        Dim layoutBounds As Rect = If(targetForStyle.IsLayoutIncludingDecoration, finalBounds, outlineBounds)
 
         Dim layoutX As Double = 0
         Dim layoutY As Double = 0
