@@ -247,13 +247,13 @@ Public Class TextRenderer
                         ' Colour is exported only for solid brushes; any other brush leaves the
                         ' previous export values unchanged.
                         If TypeOf ci.Brush Is SolidColorBrush Then
-                            Dim Color1 = DirectCast(ci.Brush, SolidColorBrush).Color
+                            Dim brushColor = DirectCast(ci.Brush, SolidColorBrush).Color
                             ' Channels are exported as 0 to 1, so 255 gives 1.0 and 128 gives
                             ' about 0.502.
-                            ci.ExportAbsR = Color1.R / 255.0F
-                            ci.ExportAbsG = Color1.G / 255.0F
-                            ci.ExportAbsB = Color1.B / 255.0F
-                            ci.ExportAbsA = Color1.A / 255.0F
+                            ci.ExportAbsR = brushColor.R / 255.0F
+                            ci.ExportAbsG = brushColor.G / 255.0F
+                            ci.ExportAbsB = brushColor.B / 255.0F
+                            ci.ExportAbsA = brushColor.A / 255.0F
 
                         End If
                     End If
