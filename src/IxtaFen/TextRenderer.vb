@@ -179,7 +179,7 @@ Public Class TextRenderer
                     Dim bg1offsetL = Math.Abs(bs.ShapeOption)
                     bgBounds = New Rect(bgBounds.Left - bg1offsetL - borderThickness, bgBounds.Top - borderThickness, bgBounds.Width + (bg1offsetL + borderThickness) * 2, bgBounds.Height + borderThickness * 2)
                 Case AppClipboard.TelopBaseShape.SideBorderParallelogram
-                    ' This must stay equal to extend2ScaleY in DrawTelopBase, or the bounds will
+                    ' This must stay equal to sideBaseSize in DrawTelopBase, or the bounds will
                     ' not cover the drawn side bars.
                     Dim sideBaseSize = 15.0  '左右の太さのオフセット
                     Dim sideBaseL = Math.Abs(bs.ShapeOption)
@@ -467,21 +467,21 @@ Public Class TextRenderer
 
                 Case AppClipboard.TelopBaseShape.SideBorderParallelogram
                     Dim bg1offsetL = bs.ShapeOption
-                    Dim extend2ScaleY As Double = 15.0
+                    Dim sideBaseSize As Double = 15.0
 
                     Dim borderGeo As New StreamGeometry()
                     Using ctx As StreamGeometryContext = borderGeo.Open()
                         ' Two separate side bars, each frameThickness wide, start 15 beyond
                         ' baseRect and slant like the fill.
-                        ctx.BeginFigure(New Point(baseRect.Left - extend2ScaleY - frameThickness, baseRect.Top), True, True)         '左上
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY, baseRect.Top), True, False)
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY - bg1offsetL, baseRect.Bottom), True, False)
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY - bg1offsetL - frameThickness, baseRect.Bottom), True, False)
+                        ctx.BeginFigure(New Point(baseRect.Left - sideBaseSize - frameThickness, baseRect.Top), True, True)         '左上
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize, baseRect.Top), True, False)
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize - bg1offsetL, baseRect.Bottom), True, False)
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize - bg1offsetL - frameThickness, baseRect.Bottom), True, False)
 
-                        ctx.BeginFigure(New Point(baseRect.Right + extend2ScaleY + bg1offsetL, baseRect.Top), True, True)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY + bg1offsetL + frameThickness, baseRect.Top), True, False)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY + frameThickness, baseRect.Bottom), True, False)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY, baseRect.Bottom), True, False)
+                        ctx.BeginFigure(New Point(baseRect.Right + sideBaseSize + bg1offsetL, baseRect.Top), True, True)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize + bg1offsetL + frameThickness, baseRect.Top), True, False)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize + frameThickness, baseRect.Bottom), True, False)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize, baseRect.Bottom), True, False)
                     End Using
                     borderGeo.Freeze()
                     dc.DrawGeometry(borderBrush, Nothing, borderGeo)
