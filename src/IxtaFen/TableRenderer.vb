@@ -379,14 +379,14 @@ Public Class TableRenderer
             System.Runtime.InteropServices.Marshal.StructureToPtr(header, ptr, False)
             ptr += headerSize
 
-            Dim colPtr(table.ColumnWidths.Count - 1) As Single
-            For i As Integer = 0 To colPtr.Length - 1 : colPtr(i) = CSng(table.ColumnWidths(i)) : Next
-            System.Runtime.InteropServices.Marshal.Copy(colPtr, 0, ptr, colPtr.Length)
+            Dim colWidthArray(table.ColumnWidths.Count - 1) As Single
+            For i As Integer = 0 To colWidthArray.Length - 1 : colWidthArray(i) = CSng(table.ColumnWidths(i)) : Next
+            System.Runtime.InteropServices.Marshal.Copy(colWidthArray, 0, ptr, colWidthArray.Length)
             ptr += colSize
 
-            Dim rowPtr(table.RowHeights.Count - 1) As Single
-            For i As Integer = 0 To rowPtr.Length - 1 : rowPtr(i) = CSng(table.RowHeights(i)) : Next
-            System.Runtime.InteropServices.Marshal.Copy(rowPtr, 0, ptr, rowPtr.Length)
+            Dim rowHeightArray(table.RowHeights.Count - 1) As Single
+            For i As Integer = 0 To rowHeightArray.Length - 1 : rowHeightArray(i) = CSng(table.RowHeights(i)) : Next
+            System.Runtime.InteropServices.Marshal.Copy(rowHeightArray, 0, ptr, rowHeightArray.Length)
             ptr += rowSize
 
             For Each cd In cellDataList
