@@ -183,7 +183,7 @@ Namespace IxtaFen
             AddHandler Me.Closing, AddressOf EditorWindow_Closing
             ' 素材タブ（メディアプール）の初期化
             ShowMediaPoolPanel()
-            ' 既存ファイル(MediaAssets.json)から読み込んだデータを流し込む
+            ' 既存ファイル(project.hveproj)から読み込んだデータを流し込む
             mediaPoolControl.SetProjectAssets(_timelineControl.ProjectMediaAssets)
             _imageSettingsPanel.Assets = _timelineControl.ProjectMediaAssets
             ' ボタン全体を一覧化
@@ -1737,7 +1737,7 @@ Namespace IxtaFen
             If settingsPanel.IsIndividualSelectionMode AndAlso _lastSelectedTextClip IsNot Nothing Then
                 ' In individual selection mode, clicks act on characters of the last text clip's
                 ' frame at _currentEditIndex instead of on clips.
-                Dim idx As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
+                Dim textObj As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
                 Dim hitCharIdx As Integer = -1
 
                 _isPreviewDragging = False
@@ -1745,16 +1745,16 @@ Namespace IxtaFen
                 ' Shift + Alt の優先処理
                 If isShift AndAlso isAltOnly Then
                     ' 全文字を選択
-                    For Each c In idx.Characters
+                    For Each c In textObj.Characters
                         c.IsSelected = True
                     Next
 
                 Else
                     ' ヒットテスト（逆順探索）
-                    Dim parentCenter As New Point(CDbl(idx.ExportGlobalPivotX), CDbl(idx.ExportGlobalPivotY))
+                    Dim parentCenter As New Point(textObj.ExportGlobalPivotX, textObj.ExportGlobalPivotY)
                     ' The click is unrotated around the text pivot so it can be compared with
                     ' unrotated character boxes.
-                    Dim rotRad As Double = -idx.Rotation * Math.PI / 180.0
+                    Dim rotRad As Double = -textObj.Rotation * Math.PI / 180.0
                     Dim rx As Double = worldClickPos.X - parentCenter.X
                     Dim ry As Double = worldClickPos.Y - parentCenter.Y
                     Dim unrotX As Double = parentCenter.X + (rx * Math.Cos(rotRad) - ry * Math.Sin(rotRad))
@@ -1762,8 +1762,8 @@ Namespace IxtaFen
 
                     ' The search runs from last to first, so a later character wins where boxes
                     ' overlap. Whitespace never takes a hit.
-                    For i As Integer = idx.Characters.Count - 1 To 0 Step -1
-                        Dim charInfo As CharacterInfo = idx.Characters(i)
+                    For i As Integer = textObj.Characters.Count - 1 To 0 Step -1
+                        Dim charInfo As CharacterInfo = textObj.Characters(i)
                         If Char.IsWhiteSpace(charInfo.Character) Then Continue For
 
                         Dim absoluteX As Single = charInfo.ExportAbsPosX + charInfo.ExportAbsCenterX
@@ -1780,7 +1780,7 @@ Namespace IxtaFen
                     Next
 
                     If hitCharIdx >= 0 Then
-                        Dim hitChar = idx.Characters(hitCharIdx)
+                        Dim hitChar = textObj.Characters(hitCharIdx)
                         ' Holding Ctrl, or grabbing a character that is already selected, starts a
                         ' drag. Shift alone toggles the character. A plain click makes it the only
                         ' selected character.
@@ -1796,7 +1796,7 @@ Namespace IxtaFen
                             hitChar.IsSelected = Not hitChar.IsSelected
                         Else
                             ' 通常クリック(shift,ctrlなし)は単一選択
-                            For Each c In idx.Characters
+                            For Each c In textObj.Characters
                                 c.IsSelected = False
                             Next
                             hitChar.IsSelected = True
@@ -1805,7 +1805,7 @@ Namespace IxtaFen
                     Else
                         ' ヒット文字なし: Shift以外は全選択解除
                         If Not isShift Then
-                            For Each c In idx.Characters
+                            For Each c In textObj.Characters
                                 c.IsSelected = False
                             Next
                         End If
@@ -1823,8 +1823,8 @@ Namespace IxtaFen
                     Dim sumX As Double = 0
                     Dim sumY As Double = 0
                     Dim count As Integer = 0
-                    For i As Integer = 0 To idx.Characters.Count - 1
-                        Dim c = idx.Characters(i)
+                    For i As Integer = 0 To textObj.Characters.Count - 1
+                        Dim c = textObj.Characters(i)
                         If c.IsSelected Then
                             _charDragInitialOffsets(i) = c.Offset
                             _charDragInitialRotations(i) = c.RotationAngle
@@ -2093,12 +2093,12 @@ Namespace IxtaFen
 
                 Try
                     ' モディファイア
-                    Dim isCtrlD As Boolean = (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control
-                    Dim isShiftL As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
+                    Dim isCtrl As Boolean = (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control
+                    Dim isShift As Boolean = (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift
 
                     Dim clickPos As Point = e.GetPosition(PreviewCanvas)
-                    Dim scaleX As Double = CDbl(1920.0) / PreviewCanvas.ActualWidth
-                    Dim scaleY As Double = CDbl(1080.0) / PreviewCanvas.ActualHeight
+                    Dim scaleX As Double = 1920.0 / PreviewCanvas.ActualWidth
+                    Dim scaleY As Double = 1080.0 / PreviewCanvas.ActualHeight
 
                     ' worldClickPos は MouseDown の計算と同じ
                     Dim worldClickPos As New Point(clickPos.X * scaleX, clickPos.Y * scaleY)
@@ -2359,33 +2359,33 @@ Namespace IxtaFen
                                 Dim adjBottom = logicalTop
                                 Dim thr As Double = 24.0
 
-                                Dim isCTest1 As Boolean = clickedLocalX >= -adjRight AndAlso clickedLocalX <= -adjRight + thr
-                                Dim isCTest2 As Boolean = clickedLocalX <= adjRight AndAlso clickedLocalX >= adjRight - thr
-                                Dim isCTest3 As Boolean = clickedLocalY >= -adjBottom AndAlso clickedLocalY <= -adjBottom + thr
-                                Dim isCTest4 As Boolean = clickedLocalY <= adjBottom AndAlso clickedLocalY >= adjBottom - thr
+                                Dim inLeftBand As Boolean = clickedLocalX >= -adjRight AndAlso clickedLocalX <= -adjRight + thr
+                                Dim inRightBand As Boolean = clickedLocalX <= adjRight AndAlso clickedLocalX >= adjRight - thr
+                                Dim inTopBand As Boolean = clickedLocalY >= -adjBottom AndAlso clickedLocalY <= -adjBottom + thr
+                                Dim inBottomBand As Boolean = clickedLocalY <= adjBottom AndAlso clickedLocalY >= adjBottom - thr
 
                                 ' When the clip is smaller than two bands, the bottom corners
                                 ' overwrite the top ones. On the edges, left and right overwrite
                                 ' top and bottom. This is the same precedence as on mouse down.
-                                If (isCTest1 And isCTest3) Then
+                                If (inLeftBand And inTopBand) Then
                                     _resizeGrabMode = 1 ' 左上
-                                ElseIf (isCTest2 And isCTest3) Then
+                                ElseIf (inRightBand And inTopBand) Then
                                     _resizeGrabMode = 3 ' 右上
                                 End If
-                                If (isCTest1 And isCTest4) Then
+                                If (inLeftBand And inBottomBand) Then
                                     _resizeGrabMode = 6 ' 左下
-                                ElseIf (isCTest2 And isCTest4) Then
+                                ElseIf (inRightBand And inBottomBand) Then
                                     _resizeGrabMode = 8 ' 右下
                                 End If
                                 If _resizeGrabMode = 0 Then
-                                    If isCTest3 Then
+                                    If inTopBand Then
                                         _resizeGrabMode = 2 ' 上枠
-                                    ElseIf isCTest4 Then
+                                    ElseIf inBottomBand Then
                                         _resizeGrabMode = 7 ' 下枠
                                     End If
-                                    If isCTest1 Then
+                                    If inLeftBand Then
                                         _resizeGrabMode = 4 ' 左枠
-                                    ElseIf isCTest2 Then
+                                    ElseIf inRightBand Then
                                         _resizeGrabMode = 5 ' 右枠
                                     End If
                                 End If
@@ -2426,15 +2426,15 @@ Namespace IxtaFen
                             Return
                         End If
 
-                        Dim idx As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
+                        Dim textObj As TextObject = _lastSelectedTextClip.AllContents(_currentEditIndex)
                         Dim worldDiffX As Double = worldClickPos.X - _previewDragStartPoint.X
                         Dim worldDiffY As Double = worldClickPos.Y - _previewDragStartPoint.Y
 
-                        If isCtrlD Then
+                        If isCtrl Then
                             ' 個別選択モード + Ctrl: 各文字を回転
                             Dim prevRot As Double = Math.Floor(Math.Abs(worldDiffX) / 20.0) * (2.0 / 40.0)
                             Dim rotationDegree As Double = (worldDiffX * 0.25) * (1.0 + prevRot)
-                            If isShiftL Then
+                            If isShift Then
                                 ' Shift 時：選択された各文字を中心(_previewDragPivot)の周りで公転させる
                                 Dim radians As Double = rotationDegree * Math.PI / 180.0
                                 ' Orbit mode uses the same angle for each character's own spin and
@@ -2444,8 +2444,8 @@ Namespace IxtaFen
 
                                 For Each kvp In _charDragInitialRotations
                                     Dim i As Integer = kvp.Key
-                                    If i < idx.Characters.Count Then
-                                        Dim charInfo As CharacterInfo = idx.Characters(i)
+                                    If i < textObj.Characters.Count Then
+                                        Dim charInfo As CharacterInfo = textObj.Characters(i)
                                         ' 公転に合わせて自転も行う
                                         charInfo.RotationAngle = kvp.Value + rotationDegree
 
@@ -2471,15 +2471,15 @@ Namespace IxtaFen
                                 ' 通常時：自転のみ
                                 For Each kvp In _charDragInitialRotations
                                     Dim i As Integer = kvp.Key
-                                    If i < idx.Characters.Count Then
-                                        idx.Characters(i).RotationAngle = kvp.Value + rotationDegree
+                                    If i < textObj.Characters.Count Then
+                                        textObj.Characters(i).RotationAngle = kvp.Value + rotationDegree
                                     End If
                                 Next
                             End If
                         Else
                             ' 個別選択モード + shift / なし: 選択された各文字の Offset(相対座標) を移動
                             ' 縦書き(IsVertical)の時は 90度オフセットして回転を打ち消す
-                            Dim effAngle As Double = If(idx.IsVertical, -idx.Rotation - 90.0, -idx.Rotation)
+                            Dim effAngle As Double = If(textObj.IsVertical, -textObj.Rotation - 90.0, -textObj.Rotation)
                             ' Offsets are in the text's local axes, so the world delta is rotated
                             ' by −Rotation. Vertical text uses a further −90°. Offsets are set
                             ' from their mouse-down values plus the delta, not accumulated.
@@ -2491,9 +2491,9 @@ Namespace IxtaFen
 
                             For Each kvp In _charDragInitialOffsets
                                 Dim i As Integer = kvp.Key
-                                If i < idx.Characters.Count Then
+                                If i < textObj.Characters.Count Then
                                     ' ドラッグ開始時点（_previewDragStartPoint）からの差分のみで Offset を計算
-                                    idx.Characters(i).Offset = New Point(kvp.Value.X + loc_dX, kvp.Value.Y + loc_dY)
+                                    textObj.Characters(i).Offset = New Point(kvp.Value.X + loc_dX, kvp.Value.Y + loc_dY)
                                 End If
                             Next
                         End If
@@ -2505,7 +2505,7 @@ Namespace IxtaFen
                         ' 【標準操作モード】
                         If _dragLeadClip IsNot Nothing Then
                             ' Ctrl: 選択クリップを回転操作
-                            If isCtrlD Then
+                            If isCtrl Then
                                 Dim worldDiffX As Double = worldClickPos.X - _previewDragStartPoint.X
                                 ' This uses the same accelerating angle as character rotation:
                                 ' 31.25° for a 100 unit drag.
@@ -2537,7 +2537,7 @@ Namespace IxtaFen
 
                                     ' Without Shift only rotation changes, and positions stay
                                     ' where they were.
-                                    If isShiftL Then
+                                    If isShift Then
                                         ' Shift 時：重心を中心に、各オブジェクトを公転させる
                                         Dim iPosRX As Double = iPos.X - _previewDragPivot.X
                                         Dim iPosRY As Double = iPos.Y - _previewDragPivot.Y
@@ -2564,7 +2564,7 @@ Namespace IxtaFen
                                 Dim worldDiffY As Double = worldClickPos.Y - _previewDragStartPoint.Y
 
                                 ' まとめて移動時のスナップ処理
-                                If isShiftL Then
+                                If isShift Then
                                     ' Only the lead clip is tested against the canvas left edge,
                                     ' centre and right edge (0, 960, 1920); the delta it produces
                                     ' moves every clip. Example: a lead at X = 100 with half-width
@@ -2699,8 +2699,8 @@ Namespace IxtaFen
                 rtb.Render(samunecap)
                 ' The 1920 × 1080 render is scaled to 320 × 180 (1/6) and written to
                 ' Temp/samune.png. Any error is ignored.
-                Dim scaleX As Double = CDbl(320) / CDbl(1920)
-                Dim scaleY As Double = CDbl(180) / CDbl(1080)
+                Dim scaleX As Double = 320 / 1920
+                Dim scaleY As Double = 180 / 1080
                 Dim scaled As New TransformedBitmap(rtb, New ScaleTransform(scaleX, scaleY))
                 ' Tempフォルダのパスを取得
                 Dim tempFolder As String = System.IO.Path.Combine(projectFolderPath, "Temp")
@@ -2836,7 +2836,7 @@ Namespace IxtaFen
             ' Tracks are handed to settingsPanel only after the await, and autosave starts only
             ' after load or initialization.
             If _isNewProject Then
-                ' 1. アプリ設定（config.json）からレイヤー開閉状態の初期値を適用
+                ' 1. アプリ設定（setting.hvedat）からレイヤー開閉状態の初期値を適用
                 _timelineControl.IsTrackEnlarged = TimelineControl.AppSettings.DefaultTrackEnlarged
 
                 ' 2. アプリ設定からデフォルト時間を読み込んで新規プロジェクト初期化

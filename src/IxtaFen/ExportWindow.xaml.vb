@@ -44,8 +44,8 @@ Partial Public Class ExportWindow
     Private ReadOnly _handleLock As Object = New Object()
     Private _overlayCache As New Dictionary(Of String, Visual)()
 
-    Private dbufferSize
-    Private decPtr
+    Private dbufferSize As Integer
+    Private decPtr As IntPtr
 
     Private lastCID As Integer = 0
     Private cW As Integer = 0
@@ -263,7 +263,7 @@ Partial Public Class ExportWindow
         ' 1. アニメーション区間かどうか
         Dim f_current As Double = Math.Round((time_global - clip.StartTime) * 30.0)
         Dim f_total_frames = Math.Round(clip.Duration * 30.0)
-        Dim isAnimationWindow As Boolean = (f_current < clip.AnimInDuration) Or (f_current >= f_total_frames - clip.AnimOutDuration)
+        Dim isInAnimation As Boolean = (f_current < clip.AnimInDuration) Or (f_current >= f_total_frames - clip.AnimOutDuration)
 
         Dim info = clip.GetInterpolatedState(time_global)
         Dim pBase As TextObject = info.Item1
@@ -272,7 +272,7 @@ Partial Public Class ExportWindow
         If pBase.Characters.Count = 0 Then Return
 
         ' 描画コマンドはいかなる場合でも必ず発行する（テロップを消さないため）
-        If isAnimationWindow OrElse pBase.NeedsLayout Then
+        If isInAnimation OrElse pBase.NeedsLayout Then
 
 
             ' プロジェクト基準解像度 1920x1080 での配置計算を行い、絶対座標を確定させる
@@ -429,7 +429,7 @@ Partial Public Class ExportWindow
     ''' Builds a 128-byte UTF-16 buffer. At most 126 bytes (63 code units) are copied, so the last
     ''' two bytes stay zero as the terminator. Null or empty input returns the zero-filled buffer.
     ''' </summary>
-    Private Function StringToCustom128(ByVal src As String) As Byte()
+    Private Function StringToUtf16Buffer128(ByVal src As String) As Byte()
         Dim tmp(127) As Byte
         If String.IsNullOrEmpty(src) Then Return tmp
         Dim d = System.Text.Encoding.Unicode.GetBytes(src)
@@ -668,7 +668,7 @@ Partial Public Class ExportWindow
     '-----------------------------------------------------------------------------------
     ' 音声だけを書き出し
     '-----------------------------------------------------------------------------------
-    Private Async Sub btnStartaudioExport_Click(sender As Object, e As RoutedEventArgs) Handles btnStartaudioExport.Click
+    Private Async Sub btnStartAudioExport_Click(sender As Object, e As RoutedEventArgs) Handles btnStartAudioExport.Click
         If _isExporting Then Return
 
         _isExporting = True
@@ -793,9 +793,9 @@ Partial Public Class ExportWindow
 
                 ' Silence uses 48 kHz stereo, the same as the clip parts (-ar 48000 -ac 2), so
                 ' every concat input has one format.
-                Dim tempFixquan = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
+                Dim silenceFormat = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
                 ' Invariant culture keeps '.' as the decimal separator in FFmpeg arguments.
-                Dim args = String.Format(ci, tempFixquan, gapDuration.ToString("F3", ci), gapPath)
+                Dim args = String.Format(ci, silenceFormat, gapDuration.ToString("F3", ci), gapPath)
                 Await RunFFmpegWithLoggingAsync(args)
                 partFiles.Add(gapPath)
                 currentGlobalPos += gapDuration
@@ -836,8 +836,8 @@ Partial Public Class ExportWindow
                 Dim afJoin As String = String.Join(",", afParts)
 
                 ' -ss before -i seeks the input, and -t limits the part to the clip's Duration.
-                Dim tempFixquan = "-ss {0} -t {1} -i ""{2}"" "
-                afOut = String.Concat(String.Format(ci, tempFixquan, vClip.SourceStartTime.ToString("F3", ci), vClip.Duration.ToString("F3", ci), src),
+                Dim seekInputFormat = "-ss {0} -t {1} -i ""{2}"" "
+                afOut = String.Concat(String.Format(ci, seekInputFormat, vClip.SourceStartTime.ToString("F3", ci), vClip.Duration.ToString("F3", ci), src),
                                     String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
             End If
             ' 音声ストリームのない動画からは ffmpeg が何も書き出さずに失敗する（partsDir は毎回空にしている）ので、その失敗だけは静止画と同じく長さ分の無音にする
@@ -993,8 +993,8 @@ Partial Public Class ExportWindow
                 Dim gapDuration = aClip.StartTime - currentGlobalPos
                 Dim gapPath = Path.Combine(partsDir, $"gap_{i:D4}.flac")
 
-                Dim gapFixquan = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
-                Dim gapArgs = String.Format(ci, gapFixquan, gapDuration.ToString("F3", ci), gapPath)
+                Dim silenceFormat = "-f lavfi -i anullsrc=r=48000:cl=stereo -t {0} -c:a flac -y ""{1}"""
+                Dim gapArgs = String.Format(ci, silenceFormat, gapDuration.ToString("F3", ci), gapPath)
 
                 Await RunFFmpegWithLoggingAsync(gapArgs)
                 partFiles.Add(gapPath)
@@ -1016,8 +1016,8 @@ Partial Public Class ExportWindow
             If fadeOut > 0.0 Then afParts.Add($"afade=t=out:st={fadeDurationOut.ToString("F3", ci)}:d={fadeOut.ToString("F3", ci)}")
             Dim afJoin As String = String.Join(",", afParts)
 
-            Dim tempFixquan = "-ss {0} -t {1} -i ""{2}"" "
-            Dim args As String = String.Concat(String.Format(ci, tempFixquan, aClip.SourceStartTime.ToString("F3", ci), aClip.Duration.ToString("F3", ci), aClip.FilePath), String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
+            Dim seekInputFormat = "-ss {0} -t {1} -i ""{2}"" "
+            Dim args As String = String.Concat(String.Format(ci, seekInputFormat, aClip.SourceStartTime.ToString("F3", ci), aClip.Duration.ToString("F3", ci), aClip.FilePath), String.Format(ci, "-vn -af ""{0}"" -c:a flac -ar 48000 -ac 2 -y ""{1}""", afJoin, partPath))
 
             Await RunFFmpegWithLoggingAsync(args)
             partFiles.Add(partPath)
@@ -1097,7 +1097,7 @@ Partial Public Class ExportWindow
             targetW = 1080
             targetH = 1920
             hRotation = 1
-        ElseIf rbPortrait2.IsChecked Then
+        ElseIf rbPortraitReversed.IsChecked Then
             targetW = 1080
             targetH = 1920
             hRotation = 2
@@ -1259,20 +1259,20 @@ Partial Public Class ExportWindow
 
                                            ' 5. 次に、VisualClip（シェイプ、画像、テキスト、表）を描画する
                                            For i As Integer = visualClips.Count() - 1 To 0 Step -1
-                                               Dim activeVisibleClips = visualClips(i)
-                                               If time >= activeVisibleClips.StartTime - 0.0001 AndAlso time < activeVisibleClips.StartTime + activeVisibleClips.Duration - 0.0001 Then
+                                               Dim clip = visualClips(i)
+                                               If time >= clip.StartTime - 0.0001 AndAlso time < clip.StartTime + clip.Duration - 0.0001 Then
 
                                                    ' Local frame number inside the clip, counted from
                                                    ' its StartTime at 30 fps.
-                                                   Dim f_local As Long = tF - CLng(activeVisibleClips.StartTime * TARGET_FPS)
-                                                   If TypeOf activeVisibleClips Is ShapeClip Then
-                                                       RenderShapeSub(TryCast(activeVisibleClips, ShapeClip), time, activeVisibleClips.TrackIndex + 1)
-                                                   ElseIf TypeOf activeVisibleClips Is ImageClip Then
-                                                       RenderImageSub(TryCast(activeVisibleClips, ImageClip), f_local, time, activeVisibleClips.TrackIndex + 1)
-                                                   ElseIf TypeOf activeVisibleClips Is TextClip Then
-                                                       RenderTextSub(TryCast(activeVisibleClips, TextClip), f_local, time)
-                                                   ElseIf TypeOf activeVisibleClips Is TableClip Then
-                                                       RenderTableSub(TryCast(activeVisibleClips, TableClip), time)
+                                                   Dim f_local As Long = tF - CLng(clip.StartTime * TARGET_FPS)
+                                                   If TypeOf clip Is ShapeClip Then
+                                                       RenderShapeSub(TryCast(clip, ShapeClip), time, clip.TrackIndex + 1)
+                                                   ElseIf TypeOf clip Is ImageClip Then
+                                                       RenderImageSub(TryCast(clip, ImageClip), f_local, time, clip.TrackIndex + 1)
+                                                   ElseIf TypeOf clip Is TextClip Then
+                                                       RenderTextSub(TryCast(clip, TextClip), f_local, time)
+                                                   ElseIf TypeOf clip Is TableClip Then
+                                                       RenderTableSub(TryCast(clip, TableClip), time)
                                                    End If
                                                End If
                                            Next
@@ -1296,8 +1296,8 @@ Partial Public Class ExportWindow
                                MediaEngine.InitBuf(1920, 1080, 2)
                                Dim Vb0 As IntPtr = MediaEngine.GetVramPtr(0)
                                MediaEngine.SetGlobalVideoTargetPointer(0, Vb0, 1920, 1080)
-                               If CType(decPtr, IntPtr) <> IntPtr.Zero Then
-                                   Marshal.FreeHGlobal(CType(decPtr, IntPtr))
+                               If decPtr <> IntPtr.Zero Then
+                                   Marshal.FreeHGlobal(decPtr)
                                    decPtr = IntPtr.Zero
                                End If
                            End Try

@@ -256,8 +256,8 @@ Public Class TableRenderer
 
         ' Every string ends with a null: the join puts one between entries and the appended one
         ' ends the last. For example, "Hi" and "Arial" become "Hi\0Arial\0".
-        Dim popup As String = String.Join(vbNullChar, allStrings) & vbNullChar
-        Dim bytes As Byte() = System.Text.Encoding.Unicode.GetBytes(popup)
+        Dim stringBlock As String = String.Join(vbNullChar, allStrings) & vbNullChar
+        Dim bytes As Byte() = System.Text.Encoding.Unicode.GetBytes(stringBlock)
 
         Dim headerSize As Integer = System.Runtime.InteropServices.Marshal.SizeOf(GetType(MediaEngine.D2D_TableHeader))
         ' Each width is written as a Single, so each takes 4 bytes.
@@ -308,7 +308,7 @@ Public Class TableRenderer
             ' Offsets count UTF-16 characters, not bytes. Each string takes Length + 1 to cover
             ' its null. For example, a cell with text "Hi" and font "Arial" gets textOffset 0 and
             ' fontOffset 3, and the next cell starts at 9.
-            Dim currentStrationOffset As Integer = 0
+            Dim currentStringOffset As Integer = 0
             Dim cellDataList As New System.Collections.Generic.List(Of MediaEngine.D2D_TableCellData)()
 
             For i As Integer = 0 To table.Cells.Count - 1
@@ -316,12 +316,12 @@ Public Class TableRenderer
                 Dim d2dCell As New MediaEngine.D2D_TableCellData()
                 d2dCell.rowIndex = cell.RowIndex
                 d2dCell.colIndex = cell.ColIndex
-                d2dCell.textOffset = currentStrationOffset
-                currentStrationOffset += If(cell.Text, "").Length + 1
-                d2dCell.fontOffset = currentStrationOffset
+                d2dCell.textOffset = currentStringOffset
+                currentStringOffset += If(cell.Text, "").Length + 1
+                d2dCell.fontOffset = currentStringOffset
                 ' allFonts holds one entry per cell, in Cells order, so index i matches the cell
                 ' being packed here.
-                currentStrationOffset += allFonts(i).Length + 1
+                currentStringOffset += allFonts(i).Length + 1
 
                 d2dCell.fontSize = CSng(cell.FontSize)
                 d2dCell.fontWeight = cell.FontWeight
@@ -370,23 +370,23 @@ Public Class TableRenderer
 
             ' The title text and title font come last in the string block, after every cell's
             ' pair.
-            header.title.textOffset = currentStrationOffset
-            currentStrationOffset += If(table.TitleCell.Text, "").Length + 1
-            header.title.fontOffset = currentStrationOffset
+            header.title.textOffset = currentStringOffset
+            currentStringOffset += If(table.TitleCell.Text, "").Length + 1
+            header.title.fontOffset = currentStringOffset
 
             Dim ptr As IntPtr = pPayload
             ' False because AllocHGlobal memory holds no earlier structure to release.
             System.Runtime.InteropServices.Marshal.StructureToPtr(header, ptr, False)
             ptr += headerSize
 
-            Dim colPtr(table.ColumnWidths.Count - 1) As Single
-            For i As Integer = 0 To colPtr.Length - 1 : colPtr(i) = CSng(table.ColumnWidths(i)) : Next
-            System.Runtime.InteropServices.Marshal.Copy(colPtr, 0, ptr, colPtr.Length)
+            Dim colWidthArray(table.ColumnWidths.Count - 1) As Single
+            For i As Integer = 0 To colWidthArray.Length - 1 : colWidthArray(i) = CSng(table.ColumnWidths(i)) : Next
+            System.Runtime.InteropServices.Marshal.Copy(colWidthArray, 0, ptr, colWidthArray.Length)
             ptr += colSize
 
-            Dim rowPtr(table.RowHeights.Count - 1) As Single
-            For i As Integer = 0 To rowPtr.Length - 1 : rowPtr(i) = CSng(table.RowHeights(i)) : Next
-            System.Runtime.InteropServices.Marshal.Copy(rowPtr, 0, ptr, rowPtr.Length)
+            Dim rowHeightArray(table.RowHeights.Count - 1) As Single
+            For i As Integer = 0 To rowHeightArray.Length - 1 : rowHeightArray(i) = CSng(table.RowHeights(i)) : Next
+            System.Runtime.InteropServices.Marshal.Copy(rowHeightArray, 0, ptr, rowHeightArray.Length)
             ptr += rowSize
 
             For Each cd In cellDataList

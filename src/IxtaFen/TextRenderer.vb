@@ -163,7 +163,7 @@ Public Class TextRenderer
         If Not finalBounds.IsEmpty Then finalBounds.Inflate(maxOutlineSize, maxOutlineSize)
 
         ' テロップの当てはめ基準の矩形（文字と装飾のみ）
-        Dim baseBounds2 As Rect = finalBounds
+        Dim outlineBounds As Rect = finalBounds
 
         If targetForStyle.BaseSettings.IsVisible AndAlso Not finalBounds.IsEmpty Then
             Dim bs = targetForStyle.BaseSettings
@@ -179,7 +179,7 @@ Public Class TextRenderer
                     Dim bg1offsetL = Math.Abs(bs.ShapeOption)
                     bgBounds = New Rect(bgBounds.Left - bg1offsetL - borderThickness, bgBounds.Top - borderThickness, bgBounds.Width + (bg1offsetL + borderThickness) * 2, bgBounds.Height + borderThickness * 2)
                 Case AppClipboard.TelopBaseShape.SideBorderParallelogram
-                    ' This must stay equal to extend2ScaleY in DrawTelopBase, or the bounds will
+                    ' This must stay equal to sideBaseSize in DrawTelopBase, or the bounds will
                     ' not cover the drawn side bars.
                     Dim sideBaseSize = 15.0  '左右の太さのオフセット
                     Dim sideBaseL = Math.Abs(bs.ShapeOption)
@@ -191,7 +191,7 @@ Public Class TextRenderer
         End If
 
         ' Alignment uses either the background-shape bounds or only the glyph-plus-outline bounds.
-        Dim layoutBounds As Rect = If(targetForStyle.IsLayoutIncludingDecoration, finalBounds, baseBounds2)
+        Dim layoutBounds As Rect = If(targetForStyle.IsLayoutIncludingDecoration, finalBounds, outlineBounds)
 
         Dim layoutX As Double = 0
         Dim layoutY As Double = 0
@@ -234,7 +234,7 @@ Public Class TextRenderer
                         ' position and the per-character Offset.
                         ci.ExportAbsPosX = pageX + ci.Position.X + ci.Offset.X
                         ci.ExportAbsPosY = pageY + ci.Position.Y + ci.Offset.Y
-                        ci.FontFamilyname = resolved.Name
+                        ci.FontFamilyName = resolved.Name
                         ci.ExportAbsRotation = ci.RotationAngle
                         ci.ExportAbsScaleX = ci.Scale.X
                         ci.ExportAbsScaleY = ci.Scale.Y
@@ -247,13 +247,13 @@ Public Class TextRenderer
                         ' Colour is exported only for solid brushes; any other brush leaves the
                         ' previous export values unchanged.
                         If TypeOf ci.Brush Is SolidColorBrush Then
-                            Dim Color1 = DirectCast(ci.Brush, SolidColorBrush).Color
+                            Dim brushColor = DirectCast(ci.Brush, SolidColorBrush).Color
                             ' Channels are exported as 0 to 1, so 255 gives 1.0 and 128 gives
                             ' about 0.502.
-                            ci.ExportAbsR = Color1.R / 255.0F
-                            ci.ExportAbsG = Color1.G / 255.0F
-                            ci.ExportAbsB = Color1.B / 255.0F
-                            ci.ExportAbsA = Color1.A / 255.0F
+                            ci.ExportAbsR = brushColor.R / 255.0F
+                            ci.ExportAbsG = brushColor.G / 255.0F
+                            ci.ExportAbsB = brushColor.B / 255.0F
+                            ci.ExportAbsA = brushColor.A / 255.0F
 
                         End If
                     End If
@@ -467,21 +467,21 @@ Public Class TextRenderer
 
                 Case AppClipboard.TelopBaseShape.SideBorderParallelogram
                     Dim bg1offsetL = bs.ShapeOption
-                    Dim extend2ScaleY As Double = 15.0
+                    Dim sideBaseSize As Double = 15.0
 
                     Dim borderGeo As New StreamGeometry()
                     Using ctx As StreamGeometryContext = borderGeo.Open()
                         ' Two separate side bars, each frameThickness wide, start 15 beyond
                         ' baseRect and slant like the fill.
-                        ctx.BeginFigure(New Point(baseRect.Left - extend2ScaleY - frameThickness, baseRect.Top), True, True)         '左上
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY, baseRect.Top), True, False)
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY - bg1offsetL, baseRect.Bottom), True, False)
-                        ctx.LineTo(New Point(baseRect.Left - extend2ScaleY - bg1offsetL - frameThickness, baseRect.Bottom), True, False)
+                        ctx.BeginFigure(New Point(baseRect.Left - sideBaseSize - frameThickness, baseRect.Top), True, True)         '左上
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize, baseRect.Top), True, False)
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize - bg1offsetL, baseRect.Bottom), True, False)
+                        ctx.LineTo(New Point(baseRect.Left - sideBaseSize - bg1offsetL - frameThickness, baseRect.Bottom), True, False)
 
-                        ctx.BeginFigure(New Point(baseRect.Right + extend2ScaleY + bg1offsetL, baseRect.Top), True, True)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY + bg1offsetL + frameThickness, baseRect.Top), True, False)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY + frameThickness, baseRect.Bottom), True, False)
-                        ctx.LineTo(New Point(baseRect.Right + extend2ScaleY, baseRect.Bottom), True, False)
+                        ctx.BeginFigure(New Point(baseRect.Right + sideBaseSize + bg1offsetL, baseRect.Top), True, True)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize + bg1offsetL + frameThickness, baseRect.Top), True, False)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize + frameThickness, baseRect.Bottom), True, False)
+                        ctx.LineTo(New Point(baseRect.Right + sideBaseSize, baseRect.Bottom), True, False)
                     End Using
                     borderGeo.Freeze()
                     dc.DrawGeometry(borderBrush, Nothing, borderGeo)
