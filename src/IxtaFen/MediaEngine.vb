@@ -815,11 +815,11 @@ Public Class MediaEngine
                                                                 System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "ffmpeg.exe"), "ffmpeg.exe")
 
                                ' 2. ハードウェアエンコード設定の最適化 (描画・エンコード優先)
-                               Dim isGA42 As Boolean = TimelineControl.AppSettings.HighQualityProxy
+                               Dim isHighQuality As Boolean = TimelineControl.AppSettings.HighQualityProxy
                                ' The HighQualityProxy setting selects a 1920x1080 proxy; otherwise it is
                                ' 960x540.
-                               Dim proxyW As Integer = If(isGA42, 1920, 960)
-                               Dim proxyH As Integer = If(isGA42, 1080, 540)
+                               Dim proxyW As Integer = If(isHighQuality, 1920, 960)
+                               Dim proxyH As Integer = If(isHighQuality, 1080, 540)
                                Dim proxyGop As Integer = 20 ' 編集のシークのしやすさを考慮し20
 
                                ' グローバルに設定されたコーデックを使用
@@ -834,21 +834,21 @@ Public Class MediaEngine
                                ' to libx264 and omits -hwaccel.
                                Select Case encoderName
                                    Case "h264_nvenc"
-                                       Dim cq As Integer = If(isGA42, 19, 30)
+                                       Dim cq As Integer = If(isHighQuality, 19, 30)
                                        quality = $"-c:v h264_nvenc -preset p1 -cq {cq} {gopArgs}"
                                        ' scale=W:H forces the exact output size, so sources that
                                        ' are not 16:9 are stretched rather than letterboxed.
                                        ffmpegArgs = $"-y -hwaccel auto -i ""{asset.FilePath}"" {quality} {audioArgs} -vf ""scale={proxyW}:{proxyH}"" ""{asset.ProxyFilePath}"""
                                    Case "h264_amf"
-                                       Dim qp As Integer = If(isGA42, 19, 30)
+                                       Dim qp As Integer = If(isHighQuality, 19, 30)
                                        quality = $"-c:v h264_amf -quality speed -rc cqp -qp_i {qp} -qp_p {qp} {gopArgs}"
                                        ffmpegArgs = $"-y -hwaccel auto -i ""{asset.FilePath}"" {quality} {audioArgs} -vf ""scale={proxyW}:{proxyH}"" ""{asset.ProxyFilePath}"""
                                    Case "h264_qsv"
-                                       Dim q As Integer = If(isGA42, 19, 30)
+                                       Dim q As Integer = If(isHighQuality, 19, 30)
                                        quality = $"-c:v h264_qsv -preset veryfast -global_quality {q} {gopArgs}"
                                        ffmpegArgs = $"-y -hwaccel auto -i ""{asset.FilePath}"" {quality} {audioArgs} -vf ""scale={proxyW}:{proxyH}"" ""{asset.ProxyFilePath}"""
                                    Case Else
-                                       Dim crf As Integer = If(isGA42, 18, 32)
+                                       Dim crf As Integer = If(isHighQuality, 18, 32)
                                        quality = $"-c:v libx264 -preset ultrafast -crf {crf} {gopArgs}"
                                        ffmpegArgs = $"-y -i ""{asset.FilePath}"" {quality} {audioArgs} -vf ""scale={proxyW}:{proxyH}"" ""{asset.ProxyFilePath}"""
                                End Select
