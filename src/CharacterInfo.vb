@@ -20,7 +20,7 @@ Public Class CharacterInfo
 
     Public Property Offset As Point = New Point(0, 0)
 
-    ' ★修正: 抽象的なX/Y変数を削除し、上下左右の4点座標プロパティに置き換え
+    ' 抽象的なX/Y変数を削除し、上下左右の4点座標プロパティに置き換え
     Public Property CharRotX As Double = 0
     Public Property CharRotY As Double = 0
 
@@ -35,11 +35,11 @@ Public Class CharacterInfo
     Public Property CharPivotOffsetX As Double = 0
     Public Property CharPivotOffsetY As Double = 0
 
-    ' ★追加: 文字に対して完全に設定されたかどうかのフラグ
+    ' 文字に対して完全に設定されたかどうかのフラグ
     Public Property IsSelected As Boolean = False
 
 
-    ' ★ 追加: 書き出し（エクスポート）用に仮想サイズで計算された絶対座標（Pivotオフセット適用後）
+    ' 書き出し（エクスポート）用に仮想サイズで計算された絶対座標（Pivotオフセット適用後）
     Public Property ExportAbsPosX As Single = 0
     Public Property ExportAbsPosY As Single = 0
     Public Property ExportAbsRotation As Single = 0
@@ -70,7 +70,7 @@ Public Class CharacterInfo
         clonedObj.Scale = New Point(Me.Scale.X, Me.Scale.Y)
         clonedObj.Kerning = Me.Kerning
         clonedObj.Offset = Me.Offset
-        ' ★修正: クローン時も新しい4点座標をコピー
+        ' クローン時も新しい4点座標をコピー
         clonedObj.CharPointTL = Me.CharPointTL
         clonedObj.CharPointTR = Me.CharPointTR
         clonedObj.CharPointBL = Me.CharPointBL

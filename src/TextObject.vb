@@ -34,7 +34,7 @@ Public Class TextObject
     Public Property CropRight As Double = 0
     Public Property CropBottom As Double = 0
 
-    ' ★追加: 縦書きフラグ
+    ' 縦書きフラグ
     Public Property IsVertical As Boolean = False
 
     Public Property DefaultFontFamily As New Media.FontFamily("Meiryo")
@@ -53,7 +53,7 @@ Public Class TextObject
     Public Property ShadowSize As Double = 0
     Public Property ShadowAngle As Double = 315
     Public Property ShadowBlur As Double = 0
-    ' ★ 追加: テロップの土台（背景・枠線・影パラメータ等）を保持するコンテナ
+    ' テロップの土台（背景・枠線・影パラメータ等）を保持するコンテナ
     Public Property BaseSettings As New AppClipboard.TelopBaseSettings()
 
     Public Property ExportGlobalPivotX As Single = 0
@@ -105,7 +105,7 @@ Public Class TextObject
         clonedObj.ExportGlobalPivotX = Me.ExportGlobalPivotX
         clonedObj.ExportGlobalPivotY = Me.ExportGlobalPivotY
 
-        ' ★追加: 縦書きフラグをコピー
+        ' 縦書きフラグをコピー
         clonedObj.IsVertical = Me.IsVertical
 
         ' The font family and brush objects are shared with the source, not duplicated.
@@ -135,7 +135,7 @@ Public Class TextObject
         clonedObj.ShadowSize = Me.ShadowSize
         clonedObj.ShadowAngle = Me.ShadowAngle
         clonedObj.ShadowBlur = Me.ShadowBlur
-        ' ★ 修正: BaseSettings は Me.BaseArea ではなく Me.BaseSettings を丸ごとコピー
+        ' BaseSettings は Me.BaseArea ではなく Me.BaseSettings を丸ごとコピー
         clonedObj.BaseSettings = New AppClipboard.TelopBaseSettings With {
         .IsVisible = Me.BaseSettings.IsVisible,
         .GlobalOpacity = Me.BaseSettings.GlobalOpacity,

@@ -69,7 +69,7 @@ Namespace IxtaFen
             End Set
         End Property
 
-        ' ★追加: 内部的に生成した音声クリップ（保存はせず、実行時のみ持つ）
+        ' 内部的に生成した音声クリップ（保存はせず、実行時のみ持つ）
         <Xml.Serialization.XmlIgnore>
         Public Property InternalAudio As AudioClip = Nothing
 
