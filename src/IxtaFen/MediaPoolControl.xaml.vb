@@ -22,15 +22,15 @@ Partial Public Class MediaPoolControl
     Private ReadOnly SupportedImageExtensions As New List(Of String) From {".jpg", ".jpeg", ".png", ".bmp", ".gif", ".webp"}
 
     Private ReadOnly SupportedAudioExtensions As New List(Of String) From {".mp3", ".wav", ".m4a", ".aac", ".flac"}
-    ' [追加] 外から渡されてくるプロジェクトの資産リスト（データ、UIではない）
+    ' 外から渡されてくるプロジェクトの資産リスト（データ、UIではない）
     Private _projectAssets As Collections.ObjectModel.ObservableCollection(Of MediaAsset)
 
-    ' [修正] GUIではなくデータ（プロジェクト資産）をセットする関数に変更
+    ' GUIではなくデータ（プロジェクト資産）をセットする関数に変更
     Public Sub SetProjectAssets(ByVal assets As Collections.ObjectModel.ObservableCollection(Of MediaAsset))
         ' The caller's collection itself is kept, so new assets are added to it.
         _projectAssets = assets
     End Sub
-    ' ▼▼▼ [追加] Form1から変換機へのアクセスを許可する ▼▼▼
+    ' ▼▼▼ Form1から変換機へのアクセスを許可する ▼▼▼
     Private _mediaEngine As MediaEngine
     Private projectFolderPath As String
 
@@ -51,13 +51,13 @@ Partial Public Class MediaPoolControl
     Private ReadOnly highlightBrush As New SolidColorBrush(Colors.DodgerBlue) With {.Opacity = 0.5}
     ' 通常時の背景色（透明）
     Private ReadOnly normalBrush As Brush = Brushes.Transparent
-    ' [追加] 二重登録を防ぐためのメモリ
+    ' 二重登録を防ぐためのメモリ
     Private addedAssetPaths As New List(Of String)
 
     Public Sub New()
         InitializeComponent()
     End Sub
-    ' ▼▼▼ [追加] 逆：モードに応じてUIの配置を変更する ▼▼▼
+    ' ▼▼▼ 逆：モードに応じてUIの配置を変更する ▼▼▼
     Public Sub SetTableImageMode(ByVal enabled As Boolean)
         ' The zero height also switches the click and drag handlers into image mode.
         If enabled Then
@@ -91,7 +91,7 @@ Partial Public Class MediaPoolControl
         }
         thumbGrid.Children.Add(img)
 
-        ' ▼▼▼ [追加] 地獄の変換中オーバーレイを被せる（白い棒バージョン） ▼▼▼
+        ' ▼▼▼ 地獄の変換中オーバーレイを被せる（白い棒バージョン） ▼▼▼
         Dim overlayBorder As New Border With {
 .Background = New SolidColorBrush(Color.FromArgb(170, 0, 0, 0))
 }
@@ -110,10 +110,10 @@ Partial Public Class MediaPoolControl
             .Foreground = Brushes.White,
             .HorizontalAlignment = HorizontalAlignment.Center
         }
-        ' ▼▼▼ [修正] "P" だけだと0を代入できないエラーになるため、"P0" にする ▼▼▼
+        ' ▼▼▼ "P" だけだと0を代入できないエラーになるため、"P0" にする ▼▼▼
         progressText.SetBinding(TextBlock.TextProperty, New Binding("ProxyProgress") With {.StringFormat = "P0"})
 
-        ' ▼▼▼ [追加] % の隣にゲージ（ProgressBar）をもう1つ作る ▼▼▼
+        ' ▼▼▼ % の隣にゲージ（ProgressBar）をもう1つ作る ▼▼▼
         Dim progressGauge As New ProgressBar With {
             .Minimum = 0,
             .Maximum = 1,
@@ -152,7 +152,7 @@ Partial Public Class MediaPoolControl
         ' selected.
         SelectItem(item)
     End Sub
-    ' ▼▼▼ [追加] あらいぐまの追いかけアイテム管理人 ▼▼▼
+    ' ▼▼▼ あらいぐまの追いかけアイテム管理人 ▼▼▼
     Private Sub Item_MouseMove(sender As Object, e As MouseEventArgs)
         If e.LeftButton = MouseButtonState.Pressed Then
             ' Dragging into the edit is disabled in image mode, which is flagged by the zero
@@ -243,7 +243,7 @@ Partial Public Class MediaPoolControl
         e.Handled = True
     End Sub
 
-    ' ▼▼▼ [追加] プロジェクトデータをもとに、UIを丸ごと再構築する関数 ▼▼▼
+    ' ▼▼▼ プロジェクトデータをもとに、UIを丸ごと再構築する関数 ▼▼▼
     Public Sub RebuildUI()
         VideoPoolPanel.Children.Clear()
         ImagePoolPanel.Children.Clear()
@@ -283,7 +283,7 @@ Partial Public Class MediaPoolControl
                      End Function)
         End If
     End Sub
-    ' ▼▼▼ [追加] 音声素材を一覧に追加する（画像と全く同じUIロジック） ▼▼▼
+    ' ▼▼▼ 音声素材を一覧に追加する（画像と全く同じUIロジック） ▼▼▼
     Public Sub AddAudioItem(ByVal asset As MediaAsset)
         Dim item As New Border With {
         .Width = 120, .Margin = New Thickness(5), .DataContext = asset,
@@ -374,7 +374,7 @@ Partial Public Class MediaPoolControl
 
         ImagePoolPanel.Children.Add(item)
 
-        ' [修正] 呼び出し関数を共通関数へ変更
+        ' 呼び出し関数を共通関数へ変更
         SelectItem(item)
     End Sub
 
@@ -390,7 +390,7 @@ Partial Public Class MediaPoolControl
         For Each file In allFiles
             Dim ext As String = IO.Path.GetExtension(file).ToLower()
 
-            ' ▼▼▼ [修正] D&Dした瞬間にプールへ追加し、バックグラウンドで変換を開始する ▼▼▼
+            ' ▼▼▼ D&Dした瞬間にプールへ追加し、バックグラウンドで変換を開始する ▼▼▼
             If addedAssetPaths.Contains(file) Then
                 ' Only video items are searched, so a repeated image or audio drop selects
                 ' nothing.

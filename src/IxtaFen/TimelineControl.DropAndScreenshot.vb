@@ -32,7 +32,7 @@ Partial Public Class TimelineControl
             ' before snapping. Zero width returns early so the division never runs.
             Dim dropTime = SnapToFrame(Me.currentViewStartTime + (dropPosition.X / width) * Me.currentViewDuration)
 
-            ' ★ 修正点: ドロップ位置にクリップがある場合、その「前」に配置する
+            ' ドロップ位置にクリップがある場合、その「前」に配置する
             Dim existingClip = Me.projectData.Clips.OfType(Of VideoClip)().
                    FirstOrDefault(Function(c) dropTime >= c.StartTime AndAlso dropTime < c.GetEndTime())
 
@@ -85,7 +85,7 @@ Partial Public Class TimelineControl
                 Try
                     RaiseEvent ProgressStarted("動画情報を解析中...")
 
-                    ' ★追加: キャッシュ生成完了を待機
+                    ' キャッシュ生成完了を待機
                     Await Me.mediaEngine.CreateWaveformCacheAsync(droppedAsset.FilePath, waveformCacheFile, Nothing)
 
                     Dim newFps As Double = 30.0
@@ -125,7 +125,7 @@ Partial Public Class TimelineControl
                                 .Opacity = 1.0
                                     }
 
-                        ' ★ 追加: 新しいIDを発行して設定
+                        ' 新しいIDを発行して設定
                         newVideoClip.ClipID = GetNextAvailableClipID()
 
                         ' ★キャッシュからの高速読み込み
@@ -210,13 +210,13 @@ Partial Public Class TimelineControl
         .Opacity = 1.0
     }
 
-                    ' ★ 追加: 新しいIDを発行して設定
+                    ' 新しいIDを発行して設定
                     newClip.ClipID = GetNextAvailableClipID()
 
                     ' VideoTrack に追加
                     Me.projectData.Clips.Add(newClip)
 
-                    ' ★追加: 追加位置(左詰め)でビデオクリップ開始時間を再計算
+                    ' 追加位置(左詰め)でビデオクリップ開始時間を再計算
                     ' 全ビデオクリップを取得
                     Dim videoClips = Me.projectData.Clips.OfType(Of VideoClip)().
       OrderBy(Function(c) c.StartTime).ToList()
@@ -346,7 +346,7 @@ Partial Public Class TimelineControl
                                     .SourceStartTime = 0.0
                                     }
 
-                        ' ★ 追加: 新しいIDを発行して設定
+                        ' 新しいIDを発行して設定
                         newAudioClip.ClipID = GetNextAvailableClipID()
 
                         ' ※もし音量が小さい場合、データが正規化されていない可能性がありますが、
@@ -404,7 +404,7 @@ Partial Public Class TimelineControl
                 ' 対象のボタンを無効化（二重クリック防止）
                 Me.btnScreenshot.IsEnabled = False
 
-                ' ★新規：既存の画像メモリプーリングを全クリア
+                ' 既存の画像メモリプーリングを全クリア
                 MediaEngine.ClearCache()
 
                 ' TakeHighQualityScreenshotAsync catches its own errors, so this Catch mostly sees
@@ -428,7 +428,7 @@ Partial Public Class TimelineControl
         DoEventsWPF()
 
         Try
-            ' ★修正: 最上位クリップを取得
+            ' 最上位クリップを取得
             ' VideoTrack が専用プロパティでなくなったため、Clipsリストから取得
             Dim capturedVideoClip = Me.projectData.Clips.OfType(Of VideoClip)().
             FirstOrDefault(Function(c) ClipMatchesTime(c, Me.currentPlayheadTime))
@@ -455,12 +455,10 @@ Partial Public Class TimelineControl
                     Dim filePath As String = If(String.IsNullOrEmpty(capturedVideoClip.OriginalFilePath),
                                                capturedVideoClip.FilePath,
                                                capturedVideoClip.OriginalFilePath)
-                    ' ★★修正済み: 静的メソッドに修正
                     Dim openResult = MediaEngine.OpenMedia(filePath, videoHandle, 0, 1, 0)
                     ' A nonzero result skips playback setup, but the handle is still closed below
                     ' whenever it is nonzero.
                     If openResult = 0 Then
-                        ' ★★修正済み: 静的メソッドに修正
                         MediaEngine.InitializePlayback(videoHandle)
                         ' 動画レイヤーはこのハンドル (オリジナル素材) から描く。プレビュー用のハンドルは描いた後に戻す
                         usesOriginal = True
@@ -495,7 +493,6 @@ Partial Public Class TimelineControl
 
                 ' ファイルハンドルの解放
                 If videoHandle <> IntPtr.Zero Then
-                    ' ★★修正済み: 静的メソッドに修正
                     MediaEngine.CloseMedia(videoHandle)
                 End If
 

@@ -61,7 +61,7 @@ Partial Public Class TimelineControl
                 currentIndex += 1
 
 
-                ' ▼【追加】: [MEDIAPOOL] 専用のロード処理
+                ' [MEDIAPOOL] 専用のロード処理
             ElseIf line = "[MEDIAPOOL]" Then
                 currentIndex += 1
                 ' The media pool ends only at the exact untrimmed line "[/MEDIAPOOL]". Lines with
@@ -74,16 +74,16 @@ Partial Public Class TimelineControl
                             .ThumbnailPath = GetInternalPath(parts(1)),
                             .ProxyFilePath = GetInternalPath(parts(2)),
                             .IsProxyReady = Boolean.Parse(parts(3)),
-                            .OriginalWidth = Double.Parse(parts(4)),   ' ★追加
-                            .OriginalHeight = Double.Parse(parts(5))   ' ★追加
+                            .OriginalWidth = Double.Parse(parts(4)),
+                            .OriginalHeight = Double.Parse(parts(5))
                         }
                         asset.ThumbnailImage = ImageRenderer.GetImageSource(asset.ThumbnailPath)
-                        ' ▼【追加】: 音声の長さ(秒)をロード (後方互換性のため length を確認)
+                        ' 音声の長さ(秒)をロード (後方互換性のため length を確認)
                         If parts.Length >= 7 Then
                             asset.AudioDuration = Double.Parse(parts(6))
                         End If
 
-                        ' ▼【追加】：ロード時に波形データを復元する処理
+                        ' ロード時に波形データを復元する処理
                         Try
                             Dim tempDir = System.IO.Path.Combine(projectFolderPath, "Temp")
                             Dim fileNameBase = System.IO.Path.GetFileNameWithoutExtension(asset.FilePath)
@@ -162,7 +162,7 @@ Partial Public Class TimelineControl
                                 End If
 
                                 ' ==========================================================
-                                ' ★追加: テキストデータの復元処理
+                                ' テキストデータの復元処理
                                 ' ==========================================================
                                 currentTrack.LoadTextItems()
                             End If
@@ -253,7 +253,7 @@ Partial Public Class TimelineControl
                                 If lt.StartsWith("END ") Then Exit For
 
                                 ' ==========================================================
-                                ' ★新機能: フリースキャン式エンジン
+                                ' フリースキャン式エンジン
                                 ' ==========================================================
                                 If lt.StartsWith("[SLOT_") Then
                                     ' --- テキストスロットの読み込み ---
@@ -398,7 +398,7 @@ Partial Public Class TimelineControl
                                                     ' before they are stored.
                                                     DirectCast(c, VideoClip).FilePath = Me.GetInternalPath(tagValue)
                                                 ElseIf TypeOf c Is ImageClip Then
-                                                    ' ★追加：画像は Content をまたいで直接操作
+                                                    ' 画像は Content をまたいで直接操作
                                                     DirectCast(c, ImageClip).Content.FilePath = Me.GetInternalPath(tagValue)
                                                 ElseIf TypeOf c Is AudioClip Then
                                                     DirectCast(c, AudioClip).FilePath = tagValue
@@ -575,7 +575,7 @@ Partial Public Class TimelineControl
                                                         Case "Rows" : DirectCast(vc, TableClip).Content.RowHeights.Clear() : For Each h In tagValue.Split(New Char() {","c}) : DirectCast(vc, TableClip).Content.RowHeights.Add(Double.Parse(h)) : Next
                                                         Case "TitleData"
                                                             Dim td As String() = tagValue.Split(New Char() {"|"c})
-                                                            ' ★修正: 要素数を18 (0-17) から 9 (0-8) のチェックに変更
+                                                            ' 要素数を18 (0-17) から 9 (0-8) のチェックに変更
                                                             If td.Length >= 9 Then
                                                                 With DirectCast(vc, TableClip).Content.TitleCell
                                                                     .Text = UnescapeField(td(0)) : .FontFamily = New FontFamily(td(1)) : .FontSize = Double.Parse(td(2))
@@ -599,7 +599,7 @@ Partial Public Class TimelineControl
                                 End If
                             Next
 
-                            ' ▼ 追加：テキストの読み上げ用テキストの読み込み
+                            ' テキストの読み上げ用テキストの読み込み
                             If TypeOf c Is TextClip Then
                                 Dim tClip = DirectCast(c, TextClip)
                                 ' The file name is ClipID followed by "Yomiage.txt", for example
@@ -611,7 +611,7 @@ Partial Public Class TimelineControl
                                 End If
                             End If
 
-                            ' ▼ 【追加】: 起動時に独立した波形ファイル (.waveform) から波形データをロード
+                            ' 起動時に独立した波形ファイル (.waveform) から波形データをロード
                             If TypeOf c Is VideoClip Then
                                 Dim vc = DirectCast(c, VideoClip)
                                 Try
@@ -635,7 +635,7 @@ Partial Public Class TimelineControl
                                 End Try
                             End If
 
-                            ' ▼ 【追加】: 起動時に波形ファイルからデータをロード (AudioClip対応)
+                            ' 起動時に波形ファイルからデータをロード (AudioClip対応)
                             If TypeOf c Is AudioClip Then
                                 Dim ac = DirectCast(c, AudioClip)
 
@@ -654,7 +654,7 @@ Partial Public Class TimelineControl
                                         End If
                                     End If
 
-                                    ' 【追加】保存していた元の長さをプロジェクトデータから復元
+                                    ' 保存していた元の長さをプロジェクトデータから復元
                                     If ac.Duration <= 0 Then
                                         Dim asset = projectData.MediaAssets.FirstOrDefault(Function(a) a.FilePath = ac.FilePath)
                                         If asset IsNot Nothing Then

@@ -11,12 +11,12 @@ Imports System.Threading
 Namespace IxtaFen
 Public Class TtsWindow
     Private _sourceTextObject As TextObject
-    ' ★追加: プロジェクト保存対応のための定義
+    ' プロジェクト保存対応のための定義
     Private _trackFolderPath As String
     Private _clipId As Integer
     Private _ownerClip As TextClip
 
-    ' ★追加: バルクモードかどうかを記録
+    ' バルクモードかどうかを記録
     Private _isBulkMode As Boolean = False
     Public Property TargetTrack As TrackInfo
     Private _mediaPlayer As Windows.Media.Playback.MediaPlayer
@@ -186,7 +186,7 @@ Public Class TtsWindow
                 _ownerClip.HasYomiageFile = True
                 _ownerClip.YomiageText = textToSave
 
-                ' ★追加: 設定値をデータモデルに保存
+                ' 設定値をデータモデルに保存
                 _ownerClip.TtsPitch = CInt(TrackBarPitch.Value)
                 _ownerClip.TtsTempo = CInt(TrackBarRate.Value)
                 ' The voice is stored as a position in AllVoices, so installing or removing voices
