@@ -3,7 +3,7 @@ Imports System.Windows.Interop
 
 Namespace IxtaFen
 ''' <summary>
-''' Fönster som visar Direct2D-renderad frame med overlay och 16:9-behållning.
+''' Window that shows the Direct2D-rendered frame with an overlay, kept at 16:9.
 ''' </summary>
 Partial Public Class D2DPreviewWindow
     Inherits Window

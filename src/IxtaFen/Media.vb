@@ -73,9 +73,9 @@ Namespace IxtaFen
         Public Property FadeInFrames As Integer = 0
         Public Property FadeOutFrames As Integer = 0
 
-        ' --- YENİ EKLENEN: Animasyonlar ---
-        Public Property AnimInDuration As Integer = 0 ' Frame cinsinden giriş animasyonu süresi
-        Public Property AnimOutDuration As Integer = 0 ' Frame cinsinden çıkış animasyonu süresi
+        ' --- アニメーション ---
+        Public Property AnimInDuration As Integer = 0 ' 入りアニメーションの長さ (フレーム)
+        Public Property AnimOutDuration As Integer = 0 ' 出アニメーションの長さ (フレーム)
         Public Property AnimInEasing As AnimEasing = AnimEasing.Linear
         Public Property AnimOutEasing As AnimEasing = AnimEasing.Linear
 
@@ -85,7 +85,7 @@ Namespace IxtaFen
         <XmlIgnore>
         Public Property IsLockedAtRuntime As Boolean = False
 
-        ' --- GÖRSEL EFEKTLER ---
+        ' --- 映像エフェクト ---
         Private _EffectType As Integer = 0
         Private _EffectStrength As Double = 0.0
         Private _EffectX As Double = 0.0
@@ -153,20 +153,20 @@ Namespace IxtaFen
             End Set
         End Property
 
-        ' --- ANİMASYON MOTORU (Interpolation) ---
+        ' --- アニメーションの補間 (Interpolation) ---
         Protected Function CalculateEasing(ByVal t As Double, ByVal type As AnimEasing) As Double
-            ' t = 0.0 ile 1.0 arasında ilerleme yüzdesi
-            t = Math.Max(0.0, Math.Min(1.0, t)) ' Sınırla
+            ' t = 0.0 から 1.0 までの進行率
+            t = Math.Max(0.0, Math.Min(1.0, t)) ' 範囲を制限
             Select Case type
                 Case AnimEasing.Linear : Return t
-                Case AnimEasing.EaseIn : Return t * t ' Yavaş başla, hızlan
-                Case AnimEasing.EaseOut : Return 1.0 - (1.0 - t) * (1.0 - t) ' Hızlı başla, yavaşla
-                Case AnimEasing.Smooth : Return t * t * (3.0 - 2.0 * t) ' Akıcı S eğrisi
+                Case AnimEasing.EaseIn : Return t * t ' ゆっくり始まり、加速
+                Case AnimEasing.EaseOut : Return 1.0 - (1.0 - t) * (1.0 - t) ' 速く始まり、減速
+                Case AnimEasing.Smooth : Return t * t * (3.0 - 2.0 * t) ' なめらかな S 字カーブ
                 Case Else : Return t
             End Select
         End Function
 
-        ' Sayılar arasında yumuşak geçiş (Matematiksel Enterpolasyon)
+        ' 2つの数値の間の補間 (線形補間)
         Protected Function Lerp(ByVal start As Double, ByVal [end] As Double, ByVal t As Double) As Double
             ' t is not clamped here: 0 gives start, 1 gives end, and values outside 0 to 1
             ' extrapolate.
@@ -174,7 +174,7 @@ Namespace IxtaFen
         End Function
 
 
-        ' --- 3D ROTASYON ve MATRIX Homography Hesaplamaları ---
+        ' --- 3D 回転と行列 (Homography) の計算 ---
         Private _DeformEditMode As Integer = 0
 
         Public Property DeformEditMode As Integer
@@ -233,7 +233,7 @@ Namespace IxtaFen
         ''' clears it even if a step throws.
         ''' </summary>
         Public Sub UpdateTransformedPoints(ByVal baseWidth As Double, ByVal baseHeight As Double)
-            ' Re-entrancy koruması
+            ' 再入防止
             If Me._isUpdatingTransformedPoints Then Return
             Me._isUpdatingTransformedPoints = True
             Try
@@ -287,7 +287,7 @@ Namespace IxtaFen
 
                 ' 0 selects 3D rotation. Any other value uses the manually placed corners.
                 If Me.DeformEditMode = 0 Then
-                    ' MODE 0: 3D ROTASYON (RotX, RotY, Rotation, DeformScale, FocalLength)
+                    ' MODE 0: 3D 回転 (RotX, RotY, Rotation, DeformScale, FocalLength)
                     Dim cornersLocal As Point3D() = New Point3D() {
                         New Point3D(-halfWidth, -halfHeight, 0.0),
                         New Point3D(halfWidth, -halfHeight, 0.0),
@@ -371,7 +371,7 @@ Namespace IxtaFen
                                 cx = tmpX : cy = tmpY
                         End Select
 
-                        ' Perspektif projeksiyon (0,0,0 orijinine göre)
+                        ' 透視投影 (原点 0,0,0 基準)
                         ' A corner turned to focalLen or more toward the viewer (a 3840-wide clip
                         ' past about 51 degrees of RotY at 1500) would give a zero or negative
                         ' denominator, so it is held at 1: the corner is pushed far out instead of
@@ -380,7 +380,7 @@ Namespace IxtaFen
                         array(k) = New System.Windows.Point(canvasCenterX + cx * persFactor, canvasCenterY + cy * persFactor)
                     Next
                 Else
-                    ' MODE 1: HOMOGRAPHY / MANUEL SÜRÜKLE
+                    ' MODE 1: HOMOGRAPHY / 手動ドラッグ
                     Dim baseLocal As System.Windows.Point() = New System.Windows.Point() {
                         Me.PointTL, Me.PointTR, Me.PointBL, Me.PointBR
                     }
@@ -403,7 +403,7 @@ Namespace IxtaFen
                 ' the previous array keeps the previous values.
                 Me.TransformedPoints = array
 
-                ' 2D Homography (Direct Linear Transformation) matrisini hesapla
+                ' 2D Homography (Direct Linear Transformation) の行列を計算
                 Dim u0 As Double = array(0).X : Dim v0 As Double = array(0).Y
                 Dim u1 As Double = array(1).X : Dim v1 As Double = array(1).Y
                 Dim u3 As Double = array(3).X : Dim v3 As Double = array(3).Y
@@ -437,7 +437,7 @@ Namespace IxtaFen
                     Me._h(7) = g23                ' h
                     Me._h(8) = 1.0                ' i
 
-                    ' Tersi matrisi hesapla
+                    ' 逆行列を計算
                     Dim hA As Double = Me._h(0), hB As Double = Me._h(1), hC As Double = Me._h(2)
                     Dim hD As Double = Me._h(3), hE As Double = Me._h(4), hF As Double = Me._h(5)
                     Dim hG As Double = Me._h(6), hH As Double = Me._h(7), hI As Double = Me._h(8)
@@ -497,31 +497,31 @@ Namespace IxtaFen
 
     Public Class VideoClip
         Inherits VisualClip
-        ' --- HER ŞEY BURADA ---
+        ' --- 動画クリップのプロパティ ---
         Public Property FilePath As String
         Public Property OriginalFilePath As String
         Public Property FPS As Double
         Public Property TotalFrames As Long
 
-        ' Dalga formu verisi (Ses puanları)
+        ' 波形データ (音声のピーク値)
         Public Property WaveformData As Short()
 
         ''' <summary>
         ''' Seconds, unlike the frame counts used for fades.
         ''' </summary>
-        Public Property SourceStartTime As Double = 0.0 ' Videodaki kırpma başlangıcı (Saniye)
+        Public Property SourceStartTime As Double = 0.0 ' 動画内の切り出し開始位置 (秒)
         Public Property IsStillImage As Boolean = False
         Public Property ThumbnailPath As String = ""
         ''' <summary>
         ''' Defaults to 1920 by 1080 until set.
         ''' </summary>
-        Public Property Width As Double = 1920 ' Varsayılan genişlik
-        Public Property Height As Double = 1080 ' Varsayılan yükseklik
+        Public Property Width As Double = 1920 ' 既定の幅
+        Public Property Height As Double = 1080 ' 既定の高さ
         Public Property Volume As Double = 1.0
 
-        ' --- YENİ EKLENEN SES ÖZELLİKLERİ ---
-        Public Property AudioFadeInFrames As Integer = 0  ' Sesin yavaşça duymaya gelmesi (Frame)
-        Public Property AudioFadeOutFrames As Integer = 0 ' Sesin yavaşça kesilmesi (Frame)
+        ' --- 音声のプロパティ ---
+        Public Property AudioFadeInFrames As Integer = 0  ' 音声のフェードイン (フレーム)
+        Public Property AudioFadeOutFrames As Integer = 0 ' 音声のフェードアウト (フレーム)
 
         Public Property IsSolidColor As Boolean = False
 
@@ -540,11 +540,11 @@ Namespace IxtaFen
             End Get
             Set(ByVal value As String)
                 Try
-                    ' String (ör. "#FF0000") formatından Renk nesnesine çevir
+                    ' 文字列 (例: "#FF0000") から Color に変換
                     Dim col As Object = System.Windows.Media.ColorConverter.ConvertFromString(value)
                     Me.SolidColor = If(col IsNot Nothing, CType(col, System.Windows.Media.Color), New System.Windows.Media.Color())
                 Catch
-                    ' Hatalı veri olursa siyaha dön
+                    ' 不正なデータなら黒にする
                     Me.SolidColor = System.Windows.Media.Colors.Black
                 End Try
             End Set
@@ -595,7 +595,7 @@ Namespace IxtaFen
             End Set
         End Property
 
-        ' Bitiş zamanı (StartTime + Duration)
+        ' 終了時刻 (StartTime + Duration)
         Public Function GetEndTime() As Double
             Return StartTime + Duration
         End Function

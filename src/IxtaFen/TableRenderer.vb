@@ -42,7 +42,7 @@ Public Class TableRenderer
             rowY(rows) = currentY
             Dim totalHeight As Double = currentY
 
-            ' --- Render Overskrift (Titel) ---
+            ' --- タイトルの描画 ---
             If Not String.IsNullOrEmpty(table.TitleCell.Text) Then
                 Dim tc = table.TitleCell
                 Dim typeface As New System.Windows.Media.Typeface(tc.FontFamily, FontStyles.Normal, FontWeights.Normal, FontStretches.Normal)
@@ -86,7 +86,7 @@ Public Class TableRenderer
                         End Select
                 End Select
 
-                ' Baggrund for Titel
+                ' タイトルの背景
                 If tc.BackgroundColor.A > 0 Then
                     Dim bg As New SolidColorBrush(tc.BackgroundColor)
                     bg.Freeze()
@@ -96,7 +96,7 @@ Public Class TableRenderer
                 dc.DrawText(ft, New Point(titleX + tc.OffsetX, titleY + tc.OffsetY))
             End If
 
-            ' --- Render Cellebaggrunde ---
+            ' --- セル背景の描画 ---
             For Each cell In table.Cells
                 ' Cells whose indices fall outside the grid are skipped here. DrawToD2D still
                 ' packs them.
@@ -115,7 +115,7 @@ Public Class TableRenderer
                 End If
             Next
 
-            ' --- Render billeder i celler ---
+            ' --- セル内の画像の描画 ---
             For Each cell In table.Cells
                 If cell.RowIndex >= 0 AndAlso cell.RowIndex < rows AndAlso cell.ColIndex >= 0 AndAlso cell.ColIndex < cols Then
                     If cell.CellImage IsNot Nothing Then
@@ -127,7 +127,7 @@ Public Class TableRenderer
                         Dim imgW As Double = cell.CellImage.PixelWidth
                         Dim imgH As Double = cell.CellImage.PixelHeight
 
-                        ' Skaler så hele billedet ses (Aspect Fit)
+                        ' 画像全体が見えるように拡大縮小 (Aspect Fit)
                         Dim scaleX As Double = w / imgW
                         Dim scaleY As Double = h / imgH
                         ' For example, a 200x100 cell with a 400x400 image gives scale min(0.5,
@@ -136,7 +136,7 @@ Public Class TableRenderer
                         Dim newW As Double = imgW * scale
                         Dim newH As Double = imgH * scale
 
-                        ' Centrer inden for cellen + offsets
+                        ' セル内で中央に配置 + オフセット
                         Dim drawX As Double = x + (w - newW) / 2 + cell.OffsetX
                         Dim drawY As Double = y + (h - newH) / 2 + cell.OffsetY
                         dc.DrawImage(cell.CellImage, New Rect(drawX, drawY, newW, newH))
@@ -144,33 +144,33 @@ Public Class TableRenderer
                 End If
             Next
 
-            ' --- Render tabelrammer ---
+            ' --- 罫線の描画 ---
             If table.BorderThickness > 0 Then
                 ' The grid is drawn after images so the lines stay visible over them.
                 Dim borderBrush As New SolidColorBrush(table.BorderColor)
                 borderBrush.Freeze()
                 Dim borderPen As New Pen(borderBrush, table.BorderThickness)
                 borderPen.LineJoin = table.BorderLineJoin
-                borderPen.MiterLimit = 10 ' Gør hjørnet skarpere, hvis den bliver spids
+                borderPen.MiterLimit = 10 ' 角が尖るときはより鋭くする
                 borderPen.Freeze()
 
-                ' Lodrette linjer
+                ' 縦線
                 For c = 1 To cols - 1
                     ' Only interior lines are drawn here, so c starts at 1. The outer edges come
                     ' from the rectangle below.
                     Dim posX As Double = originX + colX(c)
                     dc.DrawLine(borderPen, New Point(posX, originY), New Point(posX, originY + totalHeight))
                 Next
-                ' Vandrette linjer
+                ' 横線
                 For r = 1 To rows - 1
                     Dim posY As Double = originY + rowY(r)
                     dc.DrawLine(borderPen, New Point(originX, posY), New Point(originX + totalWidth, posY))
                 Next
-                ' Ydre ramme
+                ' 外枠
                 dc.DrawRectangle(Nothing, borderPen, New Rect(originX, originY, totalWidth, totalHeight))
             End If
 
-            ' --- Render tekst i celler ---
+            ' --- セル内のテキストの描画 ---
             For Each cell In table.Cells
                 If cell.RowIndex >= 0 AndAlso cell.RowIndex < rows AndAlso cell.ColIndex >= 0 AndAlso cell.ColIndex < cols Then
                     If Not String.IsNullOrEmpty(cell.Text) Then
@@ -202,7 +202,7 @@ Public Class TableRenderer
                         x += cell.OffsetX
                         textDrawY += cell.OffsetY
 
-                        ' Med 'MaxTextWidth' = w, behøver vi ikke PushClip endnu (men fint at have for længere tekster).
+                        ' 'MaxTextWidth' = w なので PushClip はまだ不要 (長いテキストのためにあってもよい)。
                         dc.PushClip(New RectangleGeometry(New Rect(x, y, w, h)))
                         ' The clip follows OffsetX but keeps the row's top and height. Text moved
                         ' by OffsetY is cut off at the cell edges.
@@ -212,7 +212,7 @@ Public Class TableRenderer
                 End If
             Next
 
-            ' --- Render Highlight (Valgt Celle) ---
+            ' --- ハイライトの描画 (選択セル) ---
             If drawHighlight AndAlso table.SelectedRow >= 0 AndAlso table.SelectedRow < rows AndAlso table.SelectedCol >= 0 AndAlso table.SelectedCol < cols Then
                 Dim x As Double = originX + colX(table.SelectedCol)
                 Dim y As Double = originY + rowY(table.SelectedRow)
