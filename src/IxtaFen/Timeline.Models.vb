@@ -1,6 +1,6 @@
 Namespace IxtaFen
 ''' <summary>
-''' Hình học của shape.
+''' Geometry of a shape.
 ''' </summary>
 Public Enum ShapeType
     ''' <summary>
@@ -19,7 +19,7 @@ Public Enum ShapeType
 End Enum
 
 ''' <summary>
-''' Loại hiệu ứng chuyển cảnh giữa 2 shape.
+''' Kind of transition effect between two shapes.
 ''' </summary>
 Public Enum TransitionType
     None = 0
