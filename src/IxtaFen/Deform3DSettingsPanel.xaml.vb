@@ -10,13 +10,13 @@ Namespace IxtaFen
 ''' the clip and then raises RenderRequested. Changes made while no clip is set are ignored.
 ''' </summary>
 Public Class Deform3DSettingsPanel
-    ' 当参数改变时，通知 Editor 重新渲染预览
+    ' パラメータが変わったとき、Editor にプレビューの再描画を通知する
     Public Event RenderRequested As EventHandler
 
-    ' 关联的数据源
+    ' 関連付けられたデータソース
     Private _targetClip As VisualClip
 
-    ' 标记位，防止程序初始化 UI 时误触发事件
+    ' UI の初期化中にイベントが誤って発火しないためのフラグ
     Private _isInternalChange As Boolean = False
 
     Public Sub New()
@@ -27,7 +27,7 @@ Public Class Deform3DSettingsPanel
     End Sub
 
     ''' <summary>
-    ''' 设置关联的 Clip，并刷新 UI
+    ''' Sets the associated clip and refreshes the UI.
     ''' </summary>
     Public Sub SetClip(clip As VisualClip)
         ' Passing Nothing leaves the controls showing the previous clip's values. The handlers
@@ -37,7 +37,7 @@ Public Class Deform3DSettingsPanel
     End Sub
 
     ''' <summary>
-    ''' 将 Clip 的数值同步到 UI 控件上，不触发事件
+    ''' Copies the clip's values into the UI controls without raising events.
     ''' </summary>
     Public Sub UpdateUI()
         If _targetClip Is Nothing Then Return
@@ -47,13 +47,13 @@ Public Class Deform3DSettingsPanel
         ' not overwrite the clip.
         _isInternalChange = True
 
-        ' 1. 3D 参数同步
+        ' 1. 3D パラメータの同期
         sldRotX.Value = _targetClip.RotX
         sldRotY.Value = _targetClip.RotY
         sldRotZ.Value = _targetClip.Rotation
         sldScale.Value = _targetClip.DeformScale
 
-        ' 欧拉顺序 RadioButton
+        ' オイラー順序 RadioButton
         Select Case _targetClip.EulerOrder
             Case 0 : rbZYX.IsChecked = True
             Case 1 : rbZXY.IsChecked = True
@@ -61,7 +61,7 @@ Public Class Deform3DSettingsPanel
             Case 3 : rbXYZ.IsChecked = True
         End Select
 
-        ' 位置同步 (区分普通视频与文字)
+        ' 位置の同期 (通常の動画とテキストを区別)
         If TypeOf _targetClip Is TextClip Then
             ' For text clips the position is read from AdjustPosition. The slider handler keeps it
             ' equal to Position.
@@ -69,23 +69,23 @@ Public Class Deform3DSettingsPanel
             sldPosX.Value = tc.Content.AdjustPosition.X
             sldPosY.Value = tc.Content.AdjustPosition.Y
         Else
-            ' 普通视频
+            ' 通常の動画
             sldPosX.Value = _targetClip.Position.X
             sldPosY.Value = _targetClip.Position.Y
         End If
 
-        ' 2. 手动四角校正同步
+        ' 2. 手動四隅補正の同期
         sldTLX.Value = _targetClip.PointTL.X : sldTLY.Value = _targetClip.PointTL.Y
         sldTRX.Value = _targetClip.PointTR.X : sldTRY.Value = _targetClip.PointTR.Y
         sldBLX.Value = _targetClip.PointBL.X : sldBLY.Value = _targetClip.PointBL.Y
         sldBRX.Value = _targetClip.PointBR.X : sldBRY.Value = _targetClip.PointBR.Y
 
-        ' 3. 手动微调同步
+        ' 3. 手動微調整の同期
         sldManualOffsetX.Value = _targetClip.ManualOffsetX
         sldManualOffsetY.Value = _targetClip.ManualOffsetY
         sldManualScale.Value = _targetClip.ManualScale
 
-        ' 4. 模式切换面板同步
+        ' 4. モード切替パネルの同期
         If _targetClip.DeformEditMode = 0 Then
             Grid3D.Visibility = Visibility.Visible
             GridManual.Visibility = Visibility.Collapsed
@@ -103,7 +103,7 @@ Public Class Deform3DSettingsPanel
     End Sub
 
     ' ==========================================
-    ' 事件响应 (通用)
+    ' イベント処理 (共通)
     ' ==========================================
 
     Private Sub OnSliderValueChanged(sender As Object, e As RoutedPropertyChangedEventArgs(Of Double))
@@ -113,15 +113,15 @@ Public Class Deform3DSettingsPanel
 
         Dim slider = DirectCast(sender, Slider)
 
-        ' 根据控件名称分流赋值
+        ' コントロール名で振り分けて代入
         Select Case slider.Name
-            ' 3D 参数
+            ' 3D パラメータ
             Case "sldRotX" : _targetClip.RotX = slider.Value
             Case "sldRotY" : _targetClip.RotY = slider.Value
             Case "sldRotZ" : _targetClip.Rotation = slider.Value
             Case "sldScale" : _targetClip.DeformScale = slider.Value
 
-            ' 位置 (兼容文字 Clip)
+            ' 位置 (テキストの Clip にも対応)
             Case "sldPosX"
                 _targetClip.Position = New Point(slider.Value, _targetClip.Position.Y)
                 ' AdjustPosition is what UpdateUI reads back for text clips, so it has to be
@@ -131,7 +131,7 @@ Public Class Deform3DSettingsPanel
                 _targetClip.Position = New Point(_targetClip.Position.X, slider.Value)
                 If TypeOf _targetClip Is TextClip Then DirectCast(_targetClip, TextClip).Content.AdjustPosition = _targetClip.Position
 
-            ' 手动四角校正
+            ' 手動四隅補正
             Case "sldTLX" : _targetClip.PointTL = New Point(slider.Value, _targetClip.PointTL.Y)
             Case "sldTLY" : _targetClip.PointTL = New Point(_targetClip.PointTL.X, slider.Value)
             Case "sldTRX" : _targetClip.PointTR = New Point(slider.Value, _targetClip.PointTR.Y)
@@ -141,13 +141,13 @@ Public Class Deform3DSettingsPanel
             Case "sldBRX" : _targetClip.PointBR = New Point(slider.Value, _targetClip.PointBR.Y)
             Case "sldBRY" : _targetClip.PointBR = New Point(_targetClip.PointBR.X, slider.Value)
 
-            ' 手动微调
+            ' 手動微調整
             Case "sldManualOffsetX" : _targetClip.ManualOffsetX = slider.Value
             Case "sldManualOffsetY" : _targetClip.ManualOffsetY = slider.Value
             Case "sldManualScale" : _targetClip.ManualScale = slider.Value
         End Select
 
-        ' 通知父级刷新画面
+        ' 親に画面の再描画を通知
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
     End Sub
 
@@ -165,7 +165,7 @@ Public Class Deform3DSettingsPanel
         RaiseEvent RenderRequested(Me, EventArgs.Empty)
     End Sub
 
-    ' 切换模式标签
+    ' モード切替タブ
     Private Sub Tab_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs)
         Dim borderSender = TryCast(sender, Border)
         If borderSender IsNot Nothing AndAlso _targetClip IsNot Nothing Then
@@ -182,7 +182,7 @@ Public Class Deform3DSettingsPanel
     End Sub
 
     Private Sub RegisterSliderEvents()
-        ' 使用循环绑定所有包含的 Slider，避免写成臃肿的 AddHandler 列表
+        ' 含まれるすべての Slider にループでハンドラを付ける (AddHandler を長々と並べないため)
         Dim allSliders = {sldRotX, sldRotY, sldRotZ, sldPosX, sldPosY, sldScale, sldTLX, sldTLY, sldTRX, sldTRY, sldBLX, sldBLY, sldBRX, sldBRY, sldManualOffsetX, sldManualOffsetY, sldManualScale}
         For Each s In allSliders
             AddHandler s.ValueChanged, AddressOf OnSliderValueChanged
@@ -195,7 +195,7 @@ Public Class Deform3DSettingsPanel
     End Sub
 
     Private Sub BtnReset_Click(sender As Object, e As RoutedEventArgs)
-        ' 重置按钮向外发出渲染请求
+        ' リセットボタンから外へ再描画を要求
         If _targetClip IsNot Nothing Then
             RaiseEvent RenderRequested(Me, EventArgs.Empty)
         End If

@@ -12,7 +12,7 @@ Public Class FadeInOut
     Public Property FadeOutResult As Integer
 
     ''' <summary>
-    ''' Constructor nhận currentIn, currentOut và isAudioMode
+    ''' Takes currentIn, currentOut and isAudioMode.
     ''' </summary>
     Public Sub New(currentIn As Integer, currentOut As Integer, Optional isAudioMode As Boolean = False)
         InitializeComponent()
@@ -21,7 +21,7 @@ Public Class FadeInOut
         SldIn.Value = currentIn
         SldOut.Value = currentOut
 
-        ' Chọn tiêu đề "Video" hoặc "Audio" để hiển thị
+        ' 表示するタイトル ("Video" か "Audio") を選ぶ
         If isAudioMode Then
             TxtTitleVideo.Visibility = Visibility.Collapsed
             TxtTitleAudio.Visibility = Visibility.Visible
@@ -32,8 +32,8 @@ Public Class FadeInOut
     End Sub
 
     ''' <summary>
-    ''' Nút quick-set cho Fade In
-    ''' Tag = số giây. Nhân với 30 (FPS) để được số khung hình.
+    ''' Quick-set button for Fade In.
+    ''' Tag = seconds. Times 30 (FPS) gives the frame count.
     ''' </summary>
     Private Sub BtnInQuickSet_Click(sender As Object, e As RoutedEventArgs)
         ' Tag is the XAML string, e.g. "3"; 3 * 30 gives 90 frames, assuming 30 fps. The largest
@@ -44,7 +44,7 @@ Public Class FadeInOut
     End Sub
 
     ''' <summary>
-    ''' Nút quick-set cho Fade Out
+    ''' Quick-set button for Fade Out.
     ''' </summary>
     Private Sub BtnOutQuickSet_Click(sender As Object, e As RoutedEventArgs)
         Dim btn As Button = CType(sender, Button)
